@@ -241,8 +241,10 @@ Partial Public Class CTRL_BookCapture
             'de excel.
             ImportDetailFromExcelBarButtonItem.Enabled = False
 
-            If m_DetailsControlGroup IsNot Nothing AndAlso (FieldsDET Is Nothing OrElse Not FieldsDET.Count > 0) Then
+            If m_DetailsControlGroup IsNot Nothing Then
                 m_DetailsControlGroup.AddItem(GetLayoutItem(dgvSummatories, "Tabla de sumatorias", False))
+            End If
+            If FieldsDET Is Nothing OrElse Not FieldsDET.Count > 0 Then
                 ExportDetailToExcelBarButtonItem.Enabled = False
             End If
 

@@ -25,7 +25,7 @@ Partial Public Class CTRL_BookCapture
     Friend WithEvents picEdit As PictureBox
     Friend WithEvents lblNumDoc As Label
     Friend WithEvents NewDocumentBarButtonItem As DevExpress.XtraBars.BarButtonItem
-    Friend WithEvents EbookCapturaRibbonPage As DevExpress.XtraBars.Ribbon.RibbonPage
+    Public WithEvents EbookCapturaRibbonPage As DevExpress.XtraBars.Ribbon.RibbonPage
     Friend WithEvents ABCRibbonPageGroup As DevExpress.XtraBars.Ribbon.RibbonPageGroup
     Friend WithEvents AdvancedSearchBarButtonItem As DevExpress.XtraBars.BarButtonItem
     Friend WithEvents ImportDocumentBarButtonItem As DevExpress.XtraBars.BarButtonItem
@@ -105,29 +105,29 @@ Partial Public Class CTRL_BookCapture
     ''' <summary>
     ''' Bracketed because ReadOnly is a VB keyword. It is False until a caller sets it.
     ''' </summary>
-    Property [ReadOnly]() As Boolean
+    Private _ReadOnly As Boolean
 
     ''' <summary>
     ''' Remains 0 until something assigns it.
     ''' </summary>
-    Property SavedDocumentNumber() As Integer
+    Private _SavedDocumentNumber As Integer
 
-    Property FormNameBarStaticItem() As DevExpress.XtraBars.BarStaticItem
+    Private _FormNameBarStaticItem As DevExpress.XtraBars.BarStaticItem
 
-    Property ProgramMessageBarStaticItem() As DevExpress.XtraBars.BarStaticItem
+    Private _ProgramMessageBarStaticItem As DevExpress.XtraBars.BarStaticItem
 
-    Property ProgressBarEditItem() As DevExpress.XtraBars.BarEditItem
+    Private _ProgressBarEditItem As DevExpress.XtraBars.BarEditItem
 
-    Property ExitBarButtonItem() As DevExpress.XtraBars.BarButtonItem
+    Private _ExitBarButtonItem As DevExpress.XtraBars.BarButtonItem
 
-    Property RepositoryItemProgressBar1() As DevExpress.XtraEditors.Repository.RepositoryItemProgressBar
+    Private _RepositoryItemProgressBar1 As DevExpress.XtraEditors.Repository.RepositoryItemProgressBar
 
     ''' <summary>
     ''' Nothing until the hosting code assigns it.
     ''' </summary>
-    Public Property FormParent() As Form
+    Private _FormParent As Form
 
-    Property UrlDocumentation() As String
+    Private _UrlDocumentation As String
 
     Private m_SavedDocument As Boolean
 

@@ -1,0 +1,69 @@
+-- Example data, run on a new database after src/Data/schema.sql.
+-- Formulas name other fields in square brackets: [CANTIDAD]*[PRECIO].
+
+INSERT INTO Users (ID, Login, Iniciales, Password) VALUES
+    (1, 'demo', 'DEM', 'demo'),
+    (2, 'otro', 'OTR', 'otro');
+
+INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, Report1, Report2,
+                    OptionalProcess, OptionalParameters, TaskList1, TaskList2, isMonthlyBook) VALUES
+    (1, 'PEDIDOS', 'Pedidos de clientes', 1, 'PedidosENC', 'PedidosDET', '', '', '', '', 0, 0, 0),
+    (2, 'CONTROLES_COMPLEMENTARIOS', 'Controles complementarios de plantillas', 0, 'eBookComplementaryControls', '', '', '', '', '', 0, 0, 0);
+
+INSERT INTO eBookTemplates (Id, ParentTemplate, Description) VALUES (1, 0, 'Pedidos de clientes');
+
+INSERT INTO eBookTemplatePages (NUM_DOC, TemplateId, Name, Description, [Order]) VALUES
+    (1, 1, 'General', 'Datos generales del pedido', 0),
+    (2, 1, 'Adicionales', 'Observaciones y archivo adjunto', 1);
+
+INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, PageIndex, Coord_X, Coord_Y, Width, TabIndex,
+                                 MultiLine, Hide, isMandatory, isTotalizable, isBaseField, isReadOnly, Formula, CalculationOrder, LinkToBook, Length) VALUES
+    (1, 'E', 'CLIENTE',       'Cliente',            'CLAVE',   0,   0,  0, 100, 1, 0, 0, 0, 0, 1, 0, '', 0, 0, 10),
+    (1, 'E', 'NOMBRE',        'Nombre del cliente', 'TEXTO',   0, 100,  0, 300, 2, 0, 0, 1, 0, 1, 0, '', 0, 0, 100),
+    (1, 'E', 'FECHA',         'Fecha del pedido',   'FECHA',   0,   0, 30, 100, 3, 0, 0, 0, 0, 1, 0, '', 0, 0, 0),
+    (1, 'E', 'DESCUENTO',     'Descuento',          'NUMERO',  0, 100, 30, 100, 4, 0, 0, 0, 0, 0, 0, '', 0, 0, 0),
+    (1, 'E', 'URGENTE',       'Urgente',            'SINO',    0, 200, 30, 100, 5, 0, 0, 0, 0, 0, 0, '', 0, 0, 0),
+    (1, 'E', 'REFERENCIA',    'Referencia interna', 'TEXTO',   0, 300, 30, 100, 6, 0, 1, 0, 0, 0, 0, '', 0, 0, 20),
+    (1, 'E', 'OBSERVACIONES', 'Observaciones',      'TEXTO',   1,   0,  0, 400, 7, 1, 0, 0, 0, 0, 0, '', 0, 0, 500),
+    (1, 'E', 'ADJUNTO',       'Archivo adjunto',    'ARCHIVO', 1,   0, 60, 400, 8, 0, 0, 0, 0, 0, 0, '', 0, 0, 250),
+    (1, 'D', 'DESCRIPCION',   'Descripción',        'TEXTO',   0,   0,  0, 300, 1, 0, 0, 1, 0, 0, 0, '', 0, 0, 100),
+    (1, 'D', 'CANTIDAD',      'Cantidad',           'NUMERO',  0, 300,  0, 100, 2, 0, 0, 0, 0, 0, 0, '', 0, 0, 0),
+    (1, 'D', 'PRECIO',        'Precio',             'NUMERO',  0, 400,  0, 100, 3, 0, 0, 0, 0, 0, 0, '', 0, 0, 0),
+    (1, 'D', 'IMPORTE',       'Importe',            'NUMERO',  0, 500,  0, 100, 4, 0, 0, 0, 1, 0, 1, '[CANTIDAD]*[PRECIO]', 1, 0, 0);
+
+INSERT INTO eBookComplementaryControls (NUM_DOC, TemplateId, Name, Caption, ControlType, PageIndex, CoordX, CoordY, Width, Height, Query) VALUES
+    (1, 1, 'lblAviso', 'El nombre del cliente es obligatorio.', 0, 0, 0, 60, 400, 20, '');
+
+CREATE TABLE IF NOT EXISTS PedidosENC (
+    CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT,
+    NUM_DOC INTEGER,
+    usuario TEXT,
+    CLIENTE TEXT,
+    NOMBRE TEXT,
+    FECHA DATETIME,
+    DESCUENTO REAL,
+    URGENTE BOOLEAN,
+    REFERENCIA TEXT,
+    OBSERVACIONES TEXT,
+    ADJUNTO TEXT
+);
+
+CREATE TABLE IF NOT EXISTS PedidosDET (
+    IDDET INTEGER PRIMARY KEY AUTOINCREMENT,
+    CVE_ENC INTEGER,
+    DESCRIPCION TEXT,
+    CANTIDAD REAL,
+    PRECIO REAL,
+    IMPORTE REAL
+);
+
+INSERT INTO PedidosENC (CVE_ENC, NUM_DOC, usuario, CLIENTE, NOMBRE, FECHA, DESCUENTO, URGENTE, REFERENCIA, OBSERVACIONES, ADJUNTO) VALUES
+    (1, 1, 'demo', 'C001', 'Comercial del Norte', '2024-03-05 00:00:00', 5.0, 1, 'REF-1', 'Entregar en almacén.', ''),
+    (2, 2, 'otro', 'C002', 'Papelería Central',   '2024-03-07 00:00:00', 0.0, 0, 'REF-2', '', '');
+
+INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
+    (1, 'Cuaderno profesional', 10, 25.5, 255.0),
+    (1, 'Bolígrafo azul',       20,  6.0, 120.0),
+    (2, 'Carpeta tamaño carta',  5, 12.0,  60.0),
+    (2, 'Engrapadora',           1, 95.0,  95.0),
+    (2, 'Caja de grapas',        3, 18.0,  54.0);

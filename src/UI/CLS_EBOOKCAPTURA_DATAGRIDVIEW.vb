@@ -1,0 +1,286 @@
+Imports System.Globalization
+Imports System.Text
+Imports BL = LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
+Imports MsgArgs = LORVAVEX.PROCNASA.EventArguments.CLS_MessageEventArgs
+
+''' <summary>A detail grid column that knows its template field.</summary>
+Public Class CLS_FieldTextBoxColumn
+    Inherits DataGridViewTextBoxColumn
+
+    Public Property Field As BL.CLS_Template_Fields
+
+    Public Overrides Function Clone() As Object
+        Dim c As CLS_FieldTextBoxColumn = CType(MyBase.Clone(), CLS_FieldTextBoxColumn)
+        c.Field = Field
+        Return c
+    End Function
+End Class
+
+''' <summary>
+''' The detail grid of a book document: one column per detail field, bound to the detail table
+''' (DataSource is set by the capture control; columns are never generated).
+''' </summary>
+Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
+    Inherits DataGridView
+
+    Public Event MyControlMessaging(sender As Object, e As MsgArgs)
+
+    Public Property Fields As BL.CLS_Template_Field_Collection
+    Public Property DocumentUI As CLS_Book_Document
+    Public Property BookId As Integer
+
+    Public Sub New()
+        AutoGenerateColumns = False
+        AllowUserToAddRows = True
+        AllowUserToDeleteRows = True
+        SelectionMode = DataGridViewSelectionMode.CellSelect
+        EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
+        RowHeadersWidth = 24
+        BackgroundColor = SystemColors.Window
+        MinimumSize = New Size(0, 120)
+    End Sub
+
+    Private ReadOnly Property DetailTable As DataTable
+        Get
+            Dim dt = TryCast(DataSource, DataTable)
+            If dt Is Nothing AndAlso TypeOf DataSource Is DataView Then dt = CType(DataSource, DataView).Table
+            Return dt
+        End Get
+    End Property
+
+    ''' <summary>Builds the columns: IDDET and CVE_ENC hidden, then the detail fields in tab order.</summary>
+    Public Sub LoadColumns(dt As DataTable)
+        AutoGenerateColumns = False
+        Columns.Clear()
+        If dt Is Nothing Then Exit Sub
+
+        For Each key In {"IDDET", "CVE_ENC"}
+            If dt.Columns.Contains(key) Then
+                Columns.Add(New DataGridViewTextBoxColumn With {
+                    .Name = key, .DataPropertyName = dt.Columns(key).ColumnName, .HeaderText = key,
+                    .Visible = False, .ReadOnly = True})
+            End If
+        Next
+
+        If Fields Is Nothing Then Exit Sub
+        For Each f In Fields
+            If f Is Nothing OrElse Not dt.Columns.Contains(f.FieldName) Then Continue For
+            If f.FieldName.Equals("IDDET", StringComparison.OrdinalIgnoreCase) OrElse f.FieldName.Equals("CVE_ENC", StringComparison.OrdinalIgnoreCase) Then Continue For
+            Dim col As New CLS_FieldTextBoxColumn With {
+                .Field = f,
+                .Name = f.FieldName,
+                .DataPropertyName = f.FieldName,
+                .HeaderText = f.Description,
+                .Visible = Not f.Hide,
+                .ReadOnly = f.isReadOnly OrElse Not String.IsNullOrWhiteSpace(f.Formula),
+                .SortMode = DataGridViewColumnSortMode.NotSortable
+            }
+            If f.Width > 0 Then col.Width = f.Width
+            If f.Length > 0 AndAlso f.FieldType.Trim.ToUpper = "TEXTO" Then col.MaxInputLength = f.Length
+            Select Case f.FieldType.Trim.ToUpper
+                Case "NUMERO"
+                    col.DefaultCellStyle.Format = "N2"
+                    col.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+                Case "FECHA"
+                    col.DefaultCellStyle.Format = "d"
+            End Select
+            If col.ReadOnly Then col.DefaultCellStyle.BackColor = SystemColors.Control
+            Columns.Add(col)
+        Next
+    End Sub
+
+    Protected Overrides Sub OnCellEnter(e As DataGridViewCellEventArgs)
+        MyBase.OnCellEnter(e)
+        If e.ColumnIndex < 0 OrElse e.ColumnIndex >= Columns.Count Then Exit Sub
+        Dim fc = TryCast(Columns(e.ColumnIndex), CLS_FieldTextBoxColumn)
+        Dim text As String = If(fc IsNot Nothing AndAlso fc.Field IsNot Nothing, fc.Field.Description, Columns(e.ColumnIndex).HeaderText)
+        RaiseEvent MyControlMessaging(Me, New MsgArgs(text))
+    End Sub
+
+    Protected Overrides Sub OnCellEndEdit(e As DataGridViewCellEventArgs)
+        MyBase.OnCellEndEdit(e)
+        Recalculate()
+    End Sub
+
+    Protected Overrides Sub OnUserDeletedRow(e As DataGridViewRowEventArgs)
+        MyBase.OnUserDeletedRow(e)
+        Recalculate()
+    End Sub
+
+    Protected Overrides Sub OnDataError(displayErrorDialogIfNoHandler As Boolean, e As DataGridViewDataErrorEventArgs)
+        ' A value that does not fit the column is reported in the status bar instead of a dialog.
+        e.ThrowException = False
+        Dim name As String = If(e.ColumnIndex >= 0 AndAlso e.ColumnIndex < Columns.Count, Columns(e.ColumnIndex).HeaderText, "")
+        RaiseEvent MyControlMessaging(Me, New MsgArgs(String.Format("Valor no válido en {0}: {1}", name, e.Exception.Message)))
+        MyBase.OnDataError(False, e)
+    End Sub
+
+    Private Sub Recalculate()
+        Try
+            If DocumentUI IsNot Nothing Then DocumentUI.CalculateFields()
+        Catch ex As Exception
+            Trace.WriteLine("CalculateFields: " & ex.Message)
+        End Try
+    End Sub
+
+#Region "Detail to and from a file"
+
+    ''' <summary>The detail columns of the file: the field columns, in grid order.</summary>
+    Private Function FileColumns(dt As DataTable) As List(Of String)
+        Dim result As New List(Of String)
+        For Each col As DataGridViewColumn In Columns
+            Dim fc = TryCast(col, CLS_FieldTextBoxColumn)
+            If fc IsNot Nothing AndAlso dt.Columns.Contains(fc.DataPropertyName) Then result.Add(fc.DataPropertyName)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>Writes the live detail rows to a CSV file: a header row of column names, then one line per row.</summary>
+    Public Sub ExportDetailToTempFile(fileName As String)
+        EndEdit()
+        Dim dt = DetailTable
+        If dt Is Nothing Then Throw New InvalidOperationException("El detalle no tiene datos.")
+        Dim names = FileColumns(dt)
+        Dim inv = CultureInfo.InvariantCulture
+        Dim sb As New StringBuilder
+        sb.AppendLine(String.Join(",", names.Select(Function(n) CsvQuote(n))))
+        For Each r As DataRow In dt.Rows
+            If r.RowState = DataRowState.Deleted OrElse r.RowState = DataRowState.Detached Then Continue For
+            Dim cells As New List(Of String)
+            For Each n In names
+                Dim v = r(n)
+                Dim s As String
+                If IsDBNull(v) Then
+                    s = ""
+                ElseIf TypeOf v Is Date Then
+                    s = CDate(v).ToString("yyyy-MM-dd HH:mm:ss", inv)
+                ElseIf TypeOf v Is IFormattable Then
+                    s = CType(v, IFormattable).ToString(Nothing, inv)
+                Else
+                    s = v.ToString
+                End If
+                cells.Add(CsvQuote(s))
+            Next
+            sb.AppendLine(String.Join(",", cells))
+        Next
+        IO.File.WriteAllText(fileName, sb.ToString, Encoding.UTF8)
+    End Sub
+
+    ''' <summary>
+    ''' Replaces the detail rows with those of a CSV file written by ExportDetailToTempFile (columns
+    ''' matched to the detail fields by name, ignoring case). Returns True on success.
+    ''' </summary>
+    Public Function ImportDetailDataFromTempExcel(fileName As String) As Boolean
+        Try
+            Dim dt = DetailTable
+            If dt Is Nothing OrElse String.IsNullOrEmpty(fileName) OrElse Not IO.File.Exists(fileName) Then Return False
+            Dim records = ReadCsv(IO.File.ReadAllText(fileName, Encoding.UTF8))
+            If records.Count = 0 Then Return False
+
+            Dim allowed = FileColumns(dt)
+            Dim map As New List(Of KeyValuePair(Of Integer, DataColumn))
+            For i As Integer = 0 To records(0).Count - 1
+                Dim name = records(0)(i).Trim
+                Dim match = allowed.FirstOrDefault(Function(n) n.Equals(name, StringComparison.OrdinalIgnoreCase))
+                If match IsNot Nothing Then map.Add(New KeyValuePair(Of Integer, DataColumn)(i, dt.Columns(match)))
+            Next
+            If map.Count = 0 Then
+                MessageBox.Show("El archivo no tiene columnas del detalle.", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Return False
+            End If
+
+            CancelEdit()
+            EndEdit()
+            ' The grid's new-row placeholder must not become a row while the rows are replaced.
+            Dim allowAdd As Boolean = AllowUserToAddRows
+            AllowUserToAddRows = False
+            CurrentCell = Nothing
+            Try
+                ' Existing rows are marked deleted, so saving removes them from the book.
+                For Each r As DataRow In dt.Rows.Cast(Of DataRow).ToList()
+                    If r.RowState = DataRowState.Detached Then Continue For
+                    If r.RowState <> DataRowState.Deleted Then r.Delete()
+                Next
+                For k As Integer = 1 To records.Count - 1
+                    Dim rec = records(k)
+                    If rec.All(Function(s) s.Trim = "") Then Continue For
+                    Dim nr = dt.NewRow()
+                    For Each m In map
+                        If m.Key < rec.Count Then nr(m.Value) = ToColumnValue(rec(m.Key), m.Value.DataType)
+                    Next
+                    dt.Rows.Add(nr)
+                Next
+            Finally
+                AllowUserToAddRows = allowAdd
+            End Try
+            Recalculate()
+            Return True
+        Catch ex As Exception
+            MessageBox.Show(String.Format("ImportDetailDataFromTempExcel: {0}", ex.Message), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return False
+        End Try
+    End Function
+
+    Private Shared Function ToColumnValue(s As String, type As Type) As Object
+        If s Is Nothing OrElse s.Trim = "" Then Return If(type Is GetType(String), CObj(""), DBNull.Value)
+        If type Is GetType(String) Then Return s
+        Dim inv = CultureInfo.InvariantCulture
+        If type Is GetType(Double) OrElse type Is GetType(Decimal) OrElse type Is GetType(Single) Then
+            Dim d As Double
+            If Double.TryParse(s, NumberStyles.Any, inv, d) OrElse Double.TryParse(s, NumberStyles.Any, CultureInfo.CurrentCulture, d) Then Return Convert.ChangeType(d, type)
+            Throw New FormatException(String.Format("'{0}' no es un número.", s))
+        End If
+        If type Is GetType(Date) Then
+            Dim d As Date
+            If Date.TryParse(s, inv, DateTimeStyles.None, d) OrElse Date.TryParse(s, d) Then Return d
+            Throw New FormatException(String.Format("'{0}' no es una fecha.", s))
+        End If
+        If type Is GetType(Boolean) Then Return "|1|S|SI|Y|YES|TRUE|V|".Contains("|" & s.Trim.ToUpperInvariant & "|")
+        Return Convert.ChangeType(s, type, inv)
+    End Function
+
+    Private Shared Function CsvQuote(s As String) As String
+        If s.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return s
+        Return """" & s.Replace("""", """""") & """"
+    End Function
+
+    ''' <summary>Splits CSV text into records of fields (quoted fields may hold commas, quotes and line breaks).</summary>
+    Private Shared Function ReadCsv(text As String) As List(Of List(Of String))
+        Dim records As New List(Of List(Of String))
+        Dim rec As New List(Of String)
+        Dim cur As New StringBuilder
+        Dim quoted As Boolean = False
+        Dim i As Integer = 0
+        If text.Length > 0 AndAlso text(0) = ChrW(&HFEFF) Then i = 1
+        While i < text.Length
+            Dim c = text(i)
+            If quoted Then
+                If c = """"c Then
+                    If i + 1 < text.Length AndAlso text(i + 1) = """"c Then
+                        cur.Append(""""c) : i += 1
+                    Else
+                        quoted = False
+                    End If
+                Else
+                    cur.Append(c)
+                End If
+            ElseIf c = """"c Then
+                quoted = True
+            ElseIf c = ","c Then
+                rec.Add(cur.ToString) : cur.Clear()
+            ElseIf c = ControlChars.Cr OrElse c = ControlChars.Lf Then
+                If c = ControlChars.Cr AndAlso i + 1 < text.Length AndAlso text(i + 1) = ControlChars.Lf Then i += 1
+                rec.Add(cur.ToString) : cur.Clear()
+                records.Add(rec) : rec = New List(Of String)
+            Else
+                cur.Append(c)
+            End If
+            i += 1
+        End While
+        If cur.Length > 0 OrElse rec.Count > 0 Then rec.Add(cur.ToString) : records.Add(rec)
+        Return records
+    End Function
+
+#End Region
+
+End Class
