@@ -67,3 +67,14 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
     (2, 'Carpeta tamaño carta',  5, 12.0,  60.0),
     (2, 'Engrapadora',           1, 95.0,  95.0),
     (2, 'Caja de grapas',        3, 18.0,  54.0);
+
+-- Part C: a second book of template 1 (its own tables), to import from and export to.
+INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, Report1, Report2,
+                    OptionalProcess, OptionalParameters, TaskList1, TaskList2, isMonthlyBook) VALUES
+    (3, 'PEDIDOS_SUCURSAL', 'Pedidos de la sucursal', 1, 'PedidosSucENC', 'PedidosSucDET', '', '', '', '', 0, 0, 0);
+CREATE TABLE PedidosSucENC (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, NOMBRE TEXT,
+    FECHA DATETIME, DESCUENTO REAL, URGENTE BOOLEAN, REFERENCIA TEXT, OBSERVACIONES TEXT, ADJUNTO TEXT);
+CREATE TABLE PedidosSucDET (IDDET INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER, DESCRIPCION TEXT, CANTIDAD REAL, PRECIO REAL, IMPORTE REAL);
+INSERT INTO PedidosSucENC (CVE_ENC, NUM_DOC, usuario, CLIENTE, NOMBRE, FECHA, DESCUENTO, URGENTE, REFERENCIA, OBSERVACIONES, ADJUNTO) VALUES
+    (1, 1, 'demo', 'S001', 'Abarrotes del Sur', '2024-04-02 00:00:00', 2.0, 0, 'SUC-1', '', '');
+INSERT INTO PedidosSucDET (IDDET, CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES (1, 1, 'Folder', 4, 3.5, 14.0);

@@ -6,16 +6,17 @@ Imports LORVAVEX.PROCNASA.DataAccess
 Namespace Forms
 
     ''' <summary>
-    ''' Advanced search: lists the documents of Book (restricted by PredefinedFilter) with the columns of Fields,
-    ''' filtered by "field contains text". Aceptar or a double click returns the row's NUM_DOC in SelectedDocument.
+    ''' Advanced search: lists the documents of Book that meet PredefinedFilter and the values the user gives for any of
+    ''' Fields (one row each, in their order), with the columns of Fields. Aceptar or a double click returns the row's NUM_DOC.
     ''' </summary>
     Public Class xEBB140017
         Inherits Form
 
         Protected ReadOnly grid As DataGridView = PartsForms.NewListGrid()
         Protected ReadOnly searchBar As New ToolStrip With {.GripStyle = ToolStripGripStyle.Hidden}
-        Private ReadOnly cboField As New ToolStripComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 180}
-        Private ReadOnly txtValue As New ToolStripTextBox With {.Width = 180}
+        ''' <summary>One row per field of Fields: its description and the value to look for.</summary>
+        Protected ReadOnly valuesGrid As New DataGridView With {.Dock = DockStyle.Top, .Height = 150, .AllowUserToAddRows = False,
+            .AllowUserToDeleteRows = False, .RowHeadersVisible = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
         Private ReadOnly btnSearch As New ToolStripButton With {.Text = "Buscar"}
 
         ''' <summary>The fields offered as columns and search fields; Nothing shows every column.</summary>
@@ -27,16 +28,16 @@ Namespace Forms
 
         Public Sub New()
             Text = "Búsqueda avanzada"
-            Size = New Size(800, 500)
+            Size = New Size(800, 560)
             StartPosition = FormStartPosition.CenterParent
             Dim buttons = PartsForms.AddOkCancel(Me)
-            searchBar.Items.AddRange(New ToolStripItem() {New ToolStripLabel("Campo:"), cboField, New ToolStripLabel("Contiene:"), txtValue, btnSearch})
+            valuesGrid.Columns(valuesGrid.Columns.Add("Campo", "Campo")).ReadOnly = True
+            valuesGrid.Columns.Add("Valor", "Valor")
+            searchBar.Items.Add(btnSearch)
             Controls.Add(grid)
             Controls.Add(searchBar)
+            Controls.Add(valuesGrid)
             AddHandler btnSearch.Click, Sub() Search()
-            AddHandler txtValue.KeyDown, Sub(s, e)
-                                             If e.KeyCode = Keys.Enter Then Search() : e.SuppressKeyPress = True
-                                         End Sub
             AddHandler grid.CellDoubleClick, Sub(s, e)
                                                  If e.RowIndex >= 0 Then buttons.Item1.PerformClick()
                                              End Sub
@@ -49,55 +50,65 @@ Namespace Forms
 
         Protected Overrides Sub OnLoad(e As EventArgs)
             MyBase.OnLoad(e)
+            FillValues()
             Search()
         End Sub
 
-        ''' <summary>Lists the documents of Book that meet PredefinedFilter and the search bar.</summary>
+        ''' <summary>One empty value row per field of Fields.</summary>
+        Protected Sub FillValues()
+            valuesGrid.Rows.Clear()
+            For Each f In If(Fields, New CLS_Template_Field_Collection)
+                valuesGrid.Rows(valuesGrid.Rows.Add(If(f.Description.Trim() = "", f.FieldName, f.Description), "")).Tag = f
+            Next
+            valuesGrid.Visible = valuesGrid.Rows.Count > 0
+        End Sub
+
+        ''' <summary>The WHERE condition for the predefined filter and the given values (blank ones skipped), adding their
+        ''' parameters to args: a NUMERO field with a numeric value must equal it, any other field must contain the text.</summary>
+        Friend Shared Function BuildFilter(predefined As String, values As IEnumerable(Of KeyValuePair(Of CLS_Template_Fields, String)), args As List(Of Object)) As String
+            Dim conditions As New List(Of String)
+            If Not String.IsNullOrWhiteSpace(predefined) Then conditions.Add("(" & predefined & ")")
+            For Each v In values
+                Dim text = If(v.Value, "").Trim()
+                If text = "" Then Continue For
+                If v.Key.FieldType.Trim().ToUpper() = "NUMERO" AndAlso IsNumeric(text) Then
+                    conditions.Add(String.Format("[{0}] = @p{1}", v.Key.FieldName, args.Count))
+                    args.Add(CDbl(text))
+                Else
+                    conditions.Add(String.Format("CAST([{0}] AS TEXT) LIKE @p{1}", v.Key.FieldName, args.Count))
+                    args.Add("%" & text & "%")
+                End If
+            Next
+            Return String.Join(" AND ", conditions)
+        End Function
+
+        ''' <summary>Lists the documents of Book that meet PredefinedFilter and the given values.</summary>
         Protected Sub Search()
             If Book Is Nothing OrElse String.IsNullOrWhiteSpace(Book.HeaderTableName) Then grid.DataSource = Nothing : Return
-            Dim conditions As New List(Of String)
+            valuesGrid.EndEdit()
             Dim args As New List(Of Object)
-            If Not String.IsNullOrWhiteSpace(PredefinedFilter) Then conditions.Add("(" & PredefinedFilter & ")")
-            Dim field = TryCast(cboField.SelectedItem, SearchField)
-            If field IsNot Nothing AndAlso txtValue.Text.Trim <> "" Then
-                conditions.Add(String.Format("CAST([{0}] AS TEXT) LIKE @p0", field.Name))
-                args.Add("%" & txtValue.Text.Trim & "%")
-            End If
-            Dim sql = String.Format("SELECT * FROM [{0}]{1} ORDER BY NUM_DOC", Book.HeaderTableName,
-                                    If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions)))
-            Dim dt = SqlHelper.ExecuteDataTable(sql, args.ToArray())
-            grid.DataSource = dt
-            ShowFieldColumns(dt)
+            Dim filter = BuildFilter(PredefinedFilter, valuesGrid.Rows.Cast(Of DataGridViewRow)().Select(
+                                     Function(r) New KeyValuePair(Of CLS_Template_Fields, String)(CType(r.Tag, CLS_Template_Fields), CStr(r.Cells(1).Value))), args)
+            Dim sql = String.Format("SELECT * FROM [{0}]{1} ORDER BY NUM_DOC", Book.HeaderTableName, If(filter = "", "", " WHERE " & filter))
+            grid.DataSource = SqlHelper.ExecuteDataTable(sql, args.ToArray())
+            ShowFieldColumns()
         End Sub
 
-        ''' <summary>Shows only the columns of Fields (NUM_DOC always), titled with their descriptions; fills the field list once.</summary>
-        Private Sub ShowFieldColumns(dt As DataTable)
-            Dim shown As New List(Of SearchField)
-            For Each column As DataGridViewColumn In grid.Columns
-                Dim f = If(Fields Is Nothing, Nothing, Fields.FirstOrDefault(Function(x) String.Equals(x.FieldName, column.DataPropertyName, StringComparison.OrdinalIgnoreCase)))
-                column.Visible = Fields Is Nothing OrElse f IsNot Nothing OrElse column.DataPropertyName.Equals("NUM_DOC", StringComparison.OrdinalIgnoreCase)
-                If f IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(f.Description) Then column.HeaderText = f.Description
-                If column.Visible Then shown.Add(New SearchField With {.Name = column.DataPropertyName, .Caption = column.HeaderText})
+        ''' <summary>Shows only the columns of Fields (NUM_DOC always), in their order, titled with their descriptions.</summary>
+        Private Sub ShowFieldColumns()
+            If Fields Is Nothing Then Return
+            Dim shown As New List(Of DataGridViewColumn)
+            For Each f In Fields
+                Dim column = grid.Columns.Cast(Of DataGridViewColumn)().FirstOrDefault(Function(c) String.Equals(c.DataPropertyName, f.FieldName, StringComparison.OrdinalIgnoreCase))
+                If column Is Nothing Then Continue For
+                If f.Description.Trim() <> "" Then column.HeaderText = f.Description
+                column.DisplayIndex = shown.Count
+                shown.Add(column)
             Next
-            If cboField.Items.Count = 0 Then
-                cboField.Items.AddRange(shown.ToArray())
-                If cboField.Items.Count > 0 Then cboField.SelectedIndex = 0
-            End If
+            For Each column As DataGridViewColumn In grid.Columns
+                column.Visible = shown.Contains(column) OrElse column.DataPropertyName.Equals("NUM_DOC", StringComparison.OrdinalIgnoreCase)
+            Next
         End Sub
-
-        ''' <summary>Forgets the field list (another book's columns are coming).</summary>
-        Protected Sub ResetSearchFields()
-            cboField.Items.Clear()
-            txtValue.Clear()
-        End Sub
-
-        Private Class SearchField
-            Public Name As String
-            Public Caption As String
-            Public Overrides Function ToString() As String
-                Return Caption
-            End Function
-        End Class
     End Class
 
     ''' <summary>The advanced search under its other name.</summary>
@@ -121,14 +132,22 @@ Namespace Forms
         End Sub
 
         Protected Overrides Sub OnLoad(e As EventArgs)
-            Dim books = If(AllowImport, PartsData.GetBooks(), New List(Of CLS_BookInfo))
+            ' Books with a template: they hold documents.
+            Dim books = If(AllowImport, PartsData.GetBooks().Where(Function(b) b.TemplateId > 0).ToList(), New List(Of CLS_BookInfo))
             If Book IsNot Nothing AndAlso Not books.Any(Function(b) b.Id = Book.Id) Then books.Insert(0, Book)
+            tscBooks.ComboBox.BindingContext = BindingContext
             tscBooks.ComboBox.DisplayMember = "Name"
             tscBooks.ComboBox.DataSource = books
             If Book IsNot Nothing Then tscBooks.ComboBox.SelectedItem = books.First(Function(b) b.Id = Book.Id)
+            ' Another book is searched by its own template's fields, without this book's predefined filter.
+            Dim first = Tuple.Create(Book, Fields, PredefinedFilter)
             AddHandler tscBooks.SelectedIndexChanged, Sub()
                                                           Book = TryCast(tscBooks.ComboBox.SelectedItem, CLS_BookInfo)
-                                                          ResetSearchFields()
+                                                          Dim same = first.Item1 IsNot Nothing AndAlso Book IsNot Nothing AndAlso Book.Id = first.Item1.Id
+                                                          Fields = If(same, first.Item2, New CLS_Book().GetFixedFields("E") +
+                                                                      CLS_Template_Field_Collection.getTemplateFields(If(Book Is Nothing, 0, Book.TemplateId), "E"))
+                                                          PredefinedFilter = If(same, first.Item3, "")
+                                                          FillValues()
                                                           Search()
                                                       End Sub
             MyBase.OnLoad(e)
@@ -147,6 +166,7 @@ Namespace Forms
 
         Protected Overrides Sub OnLoad(e As EventArgs)
             If Book Is Nothing Then Book = New CLS_Book().GetBook(BookId)
+            If Fields Is Nothing Then Fields = New CLS_Book().GetFixedFields("E") + CLS_Template_Field_Collection.getTemplateFields(Book.TemplateId, "E")
             MyBase.OnLoad(e)
         End Sub
     End Class

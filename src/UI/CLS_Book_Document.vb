@@ -318,6 +318,8 @@ Public Class CLS_Book_Document
             Dim n = TryCast(c, CTRL_NUMERO)
             If n IsNot Nothing AndAlso n.Field.LinkToBook > 0 Then n.ClearLink()
         Next
+        ' Called after an import filled the tables: Mono's grid leaves out the last row added while it shows the new-row line.
+        If m_Detail IsNot Nothing AndAlso m_Detail.AllowUserToAddRows Then m_Detail.AllowUserToAddRows = False : m_Detail.AllowUserToAddRows = True
     End Sub
 
 End Class

@@ -262,9 +262,12 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
             src.SetNumDocto(numDoc)
             If src.dtEnc.Rows.Count = 0 Then Throw New Exception(String.Format("El documento {0} a importar no existe.", numDoc))
 
-            NewDocument()
-            Dim hdr As DataRow = dtEnc.Rows(0)
+            ' The row is filled before it is added: bound editors show the values of a row as it arrives.
+            ClearTables()
+            Dim hdr As DataRow = dtEnc.NewRow()
+            If dtEnc.Columns.Contains("usuario") Then hdr("usuario") = gUsuario.Login
             CopyValues(src.dtEnc.Rows(0), hdr, HeaderKeys)
+            dtEnc.Rows.Add(hdr)
             For Each sr As DataRow In src.dtDet.Rows
                 Dim r As DataRow = dtDet.NewRow()
                 CopyValues(sr, r, DetailKeys)
