@@ -52,6 +52,7 @@ Namespace Forms
             MyBase.OnLoad(e)
             FillValues()
             Search()
+            ActiveControl = valuesGrid ' not the first button (Cancelar), which Enter would press
         End Sub
 
         ''' <summary>One empty value row per field of Fields.</summary>
