@@ -67,3 +67,29 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
     (2, 'Carpeta tamaño carta',  5, 12.0,  60.0),
     (2, 'Engrapadora',           1, 95.0,  95.0),
     (2, 'Caja de grapas',        3, 18.0,  54.0);
+
+-- Part F: integrator PEDIDO_CLIENTE: the order (book 1) with its client's file (one-to-one), contacts (one-to-many)
+-- and other orders (query), all related by CLIENTE; one process button.
+INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName) VALUES
+    (3, 'CLIENTES', 'Clientes', 2, 'ClientesENC', 'ClientesDET'),
+    (4, 'CONTACTOS', 'Contactos de clientes', 3, 'ContactosENC', '');
+INSERT INTO eBookTemplates (Id, ParentTemplate, Description) VALUES (2, 0, 'Clientes'), (3, 0, 'Contactos');
+INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, Coord_X, Coord_Y, Width, TabIndex, Length) VALUES
+    (2, 'E', 'CLIENTE', 'Cliente', 'CLAVE', 0, 0, 100, 1, 10),
+    (2, 'E', 'RFC', 'RFC', 'TEXTO', 100, 0, 150, 2, 13),
+    (3, 'E', 'CLIENTE', 'Cliente', 'CLAVE', 0, 0, 100, 1, 10),
+    (3, 'E', 'CONTACTO', 'Contacto', 'TEXTO', 0, 30, 200, 2, 60);
+CREATE TABLE ClientesENC (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, RFC TEXT);
+CREATE TABLE ClientesDET (IDDET INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER);
+CREATE TABLE ContactosENC (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, CONTACTO TEXT NOT NULL);
+INSERT INTO ClientesENC (NUM_DOC, usuario, CLIENTE, RFC) VALUES (1, 'demo', 'C001', 'CNO800101AB1');
+INSERT INTO ContactosENC (NUM_DOC, usuario, CLIENTE, CONTACTO) VALUES (1, 'demo', 'C001', 'Ana Ruiz'), (2, 'demo', 'C002', 'Luis Paz');
+INSERT INTO eBookReports (Id, [Key], Title, Query) VALUES (10, 'PEDIDOS_CLIENTE', 'Pedidos del cliente', 'SELECT NUM_DOC, FECHA, NOMBRE, CLIENTE FROM PedidosENC');
+INSERT INTO eBookIntegrators (NUM_DOC, [Key], BookName) VALUES (1, 'PEDIDO_CLIENTE', 'PEDIDOS');
+INSERT INTO eBookIntegratorPages (NUM_DOC, IntegratorId, [Order], Name, Description, BookName, ReportKey, PageType, RelationType) VALUES
+    (1, 1, 0, 'Cliente', 'Ficha del cliente', 'CLIENTES', '', 0, 0),
+    (2, 1, 1, 'Contactos', 'Contactos del cliente', 'CONTACTOS', '', 0, 1),
+    (3, 1, 2, 'Pedidos', 'Otros pedidos del cliente', '', 'PEDIDOS_CLIENTE', 1, 0);
+INSERT INTO eBookIntegratorFieldRelations (PageId, FieldName, ParentFieldName) VALUES (1, 'CLIENTE', 'CLIENTE'), (2, 'CLIENTE', 'CLIENTE'), (3, 'CLIENTE', 'CLIENTE');
+INSERT INTO eBookProcessButtons (ProgramName, SectionName, ProgramId, PanelCaption, Caption, Process, Parameters) VALUES
+    ('Integrator', 'CapturaInsumos', 1, 'Procesos', 'Ejecutar proceso', '/bin/true', '@NUM_DOC');

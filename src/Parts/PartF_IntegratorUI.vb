@@ -86,8 +86,8 @@ Public Class TabularBookXtraUserControl
                 Case "ARCHIVO" : editor = New CTRL_FILE(field, Nothing)
                 Case Else : editor = If(field.MultiLine, CType(New CTRL_MEMO(field, Nothing), CTRL_BASE), New CTRL_TEXTO(field, Nothing))
             End Select
+            BookHeaderXtraUserControl1.Controls.Add(editor) ' placed first, so its binding follows the list's current row
             editor.BindTable(Table)
-            BookHeaderXtraUserControl1.Controls.Add(editor)
         Next
         BookGridControl.DataSource = Table
     End Sub
@@ -229,9 +229,27 @@ Namespace Global.LORVAVEX.MINETRA.WinForms.Common.Classes
             Return If(v Is Nothing OrElse IsDBNull(v), "", v.ToString)
         End Function
 
-        ''' <summary>Reads the stored layout; the stand-in's LayoutControl cannot apply one, so the layout is left as built.</summary>
+        ''' <summary>
+        ''' Applies the stored layout, when there is one, to the layout's tabbed groups:
+        ''' &lt;Layout&gt;&lt;TabbedGroup Name="..." Selected="page"&gt;&lt;Page Name="..."/&gt;...&lt;/TabbedGroup&gt;&lt;/Layout&gt;
+        ''' puts the listed pages in that order, drops the pages it does not list and selects Selected.
+        ''' </summary>
         Public Shared Sub RestoreLayout(formName As String, controlName As String, key As String, layout As DevExpress.XtraLayout.LayoutControl)
             Dim xml = GetLayoutXml(formName, controlName, key)
+            If xml.Trim = "" OrElse layout Is Nothing Then Return
+            For Each saved In XElement.Parse(xml).Elements("TabbedGroup")
+                Dim tabbed = TryCast(layout.Items.FindByName(CStr(saved.@Name)), DevExpress.XtraLayout.TabbedControlGroup)
+                If tabbed Is Nothing Then Continue For
+                Dim order = saved.Elements("Page").Select(Function(p) CStr(p.@Name)).ToList()
+                For Each page In tabbed.TabPages.Where(Function(p) Not order.Contains(p.Name))
+                    tabbed.RemoveTabPage(page)
+                Next
+                For Each name In order
+                    Dim page = tabbed.TabPages.FirstOrDefault(Function(p) p.Name = name)
+                    If page IsNot Nothing Then tabbed.InsertTabPage(order.IndexOf(name), page)
+                Next
+                tabbed.SelectedTabPage = tabbed.TabPages.FirstOrDefault(Function(p) p.Name = CStr(saved.@Selected))
+            Next
         End Sub
 
     End Class

@@ -203,12 +203,24 @@ Namespace DevExpress.XtraEditors
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The editors' text box. Mono's makes its window as soon as it turns visible, even with no window
+    ''' around it; this one waits until its parent has one, so an editor built on a worker thread (the
+    ''' integrator loads books so) gets its window on the thread that shows it.
+    ''' </summary>
+    Public Class EditBox
+        Inherits TextBox
+        Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+            If IsHandleCreated OrElse (Parent IsNot Nothing AndAlso Parent.IsHandleCreated) Then MyBase.OnVisibleChanged(e)
+        End Sub
+    End Class
+
     ''' <summary>A single-line text editor. EditValue is the text (Nothing when empty).</summary>
     Public Class TextEdit
         Inherits BaseEdit
 
         Public Sub New()
-            Me.New(New TextBox())
+            Me.New(New EditBox())
         End Sub
 
         Protected Sub New(box As TextBox)
@@ -235,7 +247,7 @@ Namespace DevExpress.XtraEditors
     Public Class MemoEdit
         Inherits TextEdit
         Public Sub New()
-            MyBase.New(New TextBox With {.Multiline = True, .AcceptsReturn = True, .ScrollBars = ScrollBars.Vertical})
+            MyBase.New(New EditBox With {.Multiline = True, .AcceptsReturn = True, .ScrollBars = ScrollBars.Vertical})
             Size = New Size(100, 60)
         End Sub
     End Class
@@ -248,7 +260,7 @@ Namespace DevExpress.XtraEditors
         Inherits BaseEdit
 
         Public Sub New()
-            MyBase.New(New TextBox())
+            MyBase.New(New EditBox())
             AddHandler InnerControl.Validated, Sub() Commit()
             AddHandler InnerControl.KeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then Commit()
         End Sub
