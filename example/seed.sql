@@ -67,3 +67,14 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
     (2, 'Carpeta tamaño carta',  5, 12.0,  60.0),
     (2, 'Engrapadora',           1, 95.0,  95.0),
     (2, 'Caja de grapas',        3, 18.0,  54.0);
+
+-- Part E: signing. Book 1 has a hierarchical cycle (group 1, then group 2) and a non-hierarchical one (group 3); jefe signs in none.
+INSERT INTO eBookSignatureCycles (NUM_DOC, BookId, Description, TipodeCiclo) VALUES
+    (1, 1, 'Autorización del pedido', 0),
+    (2, 1, 'Revisión del pedido', 1);
+INSERT INTO eBookSignerGroups (NUM_DOC, CicloId, Descripcion, OrdenJerarquico) VALUES
+    (1, 1, 'Ventas', 1),
+    (2, 1, 'Dirección', 2),
+    (3, 2, 'Revisores', 1);
+INSERT INTO eBookSigners (GrupoId, Iniciales) VALUES (1, 'DEM'), (2, 'OTR'), (3, 'DEM'), (3, 'OTR');
+INSERT INTO Users (ID, Login, Iniciales, Password) VALUES (3, 'jefe', 'JEF', 'jefe');

@@ -76,11 +76,11 @@ Partial Public Class CTRL_BookCapture
                         ' the group, while 2 users with 2 signatures moves on to the next.
                         If UsuariosDT IsNot Nothing AndAlso UsuariosDT.Rows.Count > 0 AndAlso Firmas IsNot Nothing AndAlso Firmas.Rows.Count > 0 Then
                             If UsuariosDT.Rows.Count > Firmas.Rows.Count Then
-                                ClaveDeGrupo = Grupo.Item("CicloId")
+                                ClaveDeGrupo = Grupo.Item("NUM_DOC")
                                 Exit For
                             End If
                         Else
-                            ClaveDeGrupo = Grupo.Item("CicloId")
+                            ClaveDeGrupo = Grupo.Item("NUM_DOC")
                             Exit For
                         End If
                     Next
@@ -96,11 +96,9 @@ Partial Public Class CTRL_BookCapture
                             'Puede Firmar
                             Dim Firmas As DataTable = SignBAL.GetEntityObjectByGroup(ClaveDeGrupo)
                             If Firmas IsNot Nothing AndAlso Firmas.Rows.Count > 0 Then
-                                ' A repeat is matched on the user's initials and m_num_doc, but
-                                ' CreateFirma stores the number read from txtNumDoc. Both must
-                                ' hold the same document number for this check to find an earlier
-                                ' signature.
-                                Dim SignRows() As DataRow = Firmas.Select(String.Format("{0} = '{1}' and {2} = {3}", CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.Iniciales.ToString(), gUsuario.Iniciales, CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.IdDocumento.ToString(), m_num_doc))
+                                ' A repeat is matched on the user's initials and the number read
+                                ' from txtNumDoc, as CreateFirma stores it.
+                                Dim SignRows() As DataRow = Firmas.Select(String.Format("{0} = '{1}' and {2} = {3}", CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.Iniciales.ToString(), gUsuario.Iniciales, CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.IdDocumento.ToString(), CInt(Val(txtNumDoc.Text))))
                                 If SignRows.Length > 0 Then
                                     'El Usuario ya ha firmado este Documento
                                     Throw New Exception("El usuario ya ha firmado este documento")
@@ -131,7 +129,7 @@ Partial Public Class CTRL_BookCapture
                         If UsuariosDT IsNot Nothing AndAlso UsuariosDT.Rows.Count > 0 Then
                             Dim UserNameList As DataRow() = UsuariosDT.Select(String.Format("{0} = '{1}'", CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_UsuariosFirmantesInfo.Field.Iniciales.ToString(), gUsuario.Iniciales))
                             If UserNameList.Length > 0 Then
-                                ClaveDeGrupo = Grupo.Item("CicloId")
+                                ClaveDeGrupo = Grupo.Item("NUM_DOC")
                                 Exit For
                             End If
                         End If
@@ -141,7 +139,7 @@ Partial Public Class CTRL_BookCapture
                         'Puede Firmar
                         Dim Firmas As DataTable = SignBAL.GetEntityObjectByGroup(ClaveDeGrupo)
                         If Firmas IsNot Nothing AndAlso Firmas.Rows.Count > 0 Then
-                            Dim SignRows() As DataRow = Firmas.Select(String.Format("{0} = '{1}' and {2} = {3}", CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.Iniciales.ToString(), gUsuario.Iniciales, CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.IdDocumento.ToString(), m_num_doc))
+                            Dim SignRows() As DataRow = Firmas.Select(String.Format("{0} = '{1}' and {2} = {3}", CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.Iniciales.ToString(), gUsuario.Iniciales, CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_FirmaDelDocumentoInfo.Field.IdDocumento.ToString(), CInt(Val(txtNumDoc.Text))))
                             If SignRows IsNot Nothing AndAlso SignRows.Length > 0 Then
                                 'El Usuario ya ha firmado este Documento
                                 Throw New Exception("El usuario ya ha firmado este documento")
