@@ -1,5 +1,5 @@
 ' The example host: signs a user in, seeds its database when missing and opens a capture control.
-'   eBookExample.exe [--user LOGIN] [--permisos 0,8] BOOK_ID
+'   eBookExample.exe [--user LOGIN] [--permisos 0,8] [--session N] BOOK_ID
 '   eBookExample.exe [--user LOGIN] [--permisos 0,8] --integrator KEY [DOCUMENT]
 Imports System.Configuration
 Imports System.IO
@@ -51,7 +51,14 @@ Public Module Program
         Dim key = Argument(args, "--integrator")
         Dim rest = args.Where(Function(a, i) Not a.StartsWith("--") AndAlso (i = 0 OrElse Not args(i - 1).StartsWith("--"))).ToList()
         If key IsNot Nothing Then Return HostForm.ForIntegrator(key, If(rest.Count > 0, CInt(rest(0)), 0))
-        Return HostForm.ForBook(If(rest.Count > 0, CInt(rest(0)), 0))
+        Dim host = HostForm.ForBook(If(rest.Count > 0, CInt(rest(0)), 0))
+        host.BookCapture.SessionId = CInt(If(Argument(args, "--session"), "0"))
+        Return host
+    End Function
+
+    ''' <summary>A handler that a book's special event may name (eBookExample.Program.Confirm): asks the question given as InParameters.</summary>
+    Public Function Confirm(owner As Form, inParameters As String, outParameters As String) As Boolean
+        Return MessageBox.Show(owner, inParameters, "eBook", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes
     End Function
 
     Private Function Argument(args As String(), name As String) As String

@@ -67,3 +67,17 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
     (2, 'Carpeta tamaño carta',  5, 12.0,  60.0),
     (2, 'Engrapadora',           1, 95.0,  95.0),
     (2, 'Caja de grapas',        3, 18.0,  54.0);
+
+-- Part B: a linked number field, a monthly book (March 2024) whose document links to order 1, a stored filter and a session.
+ALTER TABLE PedidosENC ADD COLUMN PEDIDO_ORIGEN REAL;
+INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, PageIndex, Coord_Y, Width, TabIndex, LinkToBook) VALUES
+    (1, 'E', 'PEDIDO_ORIGEN', 'Pedido de origen', 'NUMERO', 1, 90, 100, 9, 1);
+INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, isMonthlyBook) VALUES
+    (3, 'PEDIDOS_MES', 'Pedidos del mes', 1, 'dbENC03243', 'dbDET03243', 1);
+CREATE TABLE dbENC03243 (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, NOMBRE TEXT,
+    FECHA DATETIME, DESCUENTO REAL, URGENTE BOOLEAN, REFERENCIA TEXT, OBSERVACIONES TEXT, ADJUNTO TEXT, PEDIDO_ORIGEN REAL);
+CREATE TABLE dbDET03243 (IDDET INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER, DESCRIPCION TEXT, CANTIDAD REAL, PRECIO REAL, IMPORTE REAL);
+INSERT INTO dbENC03243 (NUM_DOC, usuario, CLIENTE, NOMBRE, PEDIDO_ORIGEN) VALUES (1, 'demo', 'C001', 'Comercial del Norte', 1);
+INSERT INTO eBookFilters (Id, Description, FilterText) VALUES (1, 'Pedidos de un usuario', 'usuario = @PARM01');
+INSERT INTO SessionVariables (SessionId, Name, Value) VALUES
+    (1, 'BOOK.BOOK_ID', '1'), (1, 'BOOK.VIEW_ID', '1'), (1, 'BOOK.DOC_NUMBER', '1'), (1, 'BOOK.FILTER_ID', '1'), (1, 'BOOK.FILTER_PARM01', 'demo');

@@ -16,6 +16,12 @@ Partial Public Class CTRL_BookCapture
         End Try
     End Sub
 
+    ''' <summary>Windows Forms raises KeyDown on the focused child only: the command keys it gets reach EC110013_KeyDown too.</summary>
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If msg.HWnd <> Handle AndAlso (keyData And (Keys.Control Or Keys.Alt)) <> Keys.None Then OnKeyDown(New KeyEventArgs(keyData))
+        Return MyBase.ProcessCmdKey(msg, keyData)
+    End Function
+
     ''' <summary>Creates the document object shared by the header controls and the grids.</summary>
     Private Sub LoadDocumentUI()
         Me.objDocumentUI = New CLS_Book_Document(Me.txtNumDoc, CObj(HeaderControls), CType(Me.dgvDetail, DataGridView), Me.dgvSummatories, Nothing, Me.lblDocumentInformation)
@@ -67,6 +73,8 @@ Partial Public Class CTRL_BookCapture
             txtNumDoc.Text = ""
             PrepareNewDocument()
         ElseIf objDocumentUI IsNot Nothing Then
+            ' Mono's grid leaves out the last row added to its table while it shows the new-row line: redrawn.
+            If dgvDetail.AllowUserToAddRows Then dgvDetail.AllowUserToAddRows = False : dgvDetail.AllowUserToAddRows = True
             objDocumentUI.UpdateTotals()
         End If
     End Sub

@@ -23,16 +23,11 @@ Public Class CLS_PERFORMHELP
         If m_Filter.Trim <> "" Then sql &= " WHERE " & m_Filter
         Dim dt As DataTable = Global.LORVAVEX.PROCNASA.DataAccess.SqlHelper.ExecuteDataTable(sql)
 
-        ' Captions: each column takes its header when one is given.
-        For i As Integer = 0 To fields.Length - 1
-            If Not String.IsNullOrWhiteSpace(fields(i)) AndAlso Not String.IsNullOrWhiteSpace(headers(i)) AndAlso dt.Columns.Contains(fields(i)) Then
-                dt.Columns(fields(i)).Caption = headers(i)
-            End If
-        Next
-
-        Dim row As DataRow = Global.LORVAVEX.PROCNASA.Funciones.ayudaF4x_(dt, "", m_Info.Description, m_Info.Field1,
-                                                               m_Info.Field1, m_Info.Field2, m_Info.Header2,
-                                                               m_Info.Field3, m_Info.Header3, m_Info.Field4, m_Info.Header4)
+        ' The picker shows all six columns, each under its header.
+        Dim row As DataRow = Nothing
+        Using frm As New Global.LORVAVEX.PROCNASA.FRM_AyudaF4(dt, "", m_Info.Description, fields, headers)
+            If frm.ShowDialog() = DialogResult.OK Then row = frm.SelectedRow
+        End Using
         If row IsNot Nothing AndAlso m_TextBox IsNot Nothing Then
             Dim v = row(m_Info.Field1)
             If IsDBNull(v) Then

@@ -96,13 +96,12 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
         End Sub
 
         ''' <summary>1 when gUsuario may change the loaded document (a new one, his own, or he has
-        ''' Admin_CatalogosGenerales or lacks DocumentosLibro); else 0.</summary>
+        ''' Admin_CatalogosGenerales); else 0.</summary>
         Public Function ValidateDocumentforModification() As Integer
             Dim hdr = HeaderRow()
             If IsNewHeader(hdr) Then Return 1
             If gUsuario Is Nothing Then Return 0
             If gUsuario.Permisos(EnumPermisos.Admin_CatalogosGenerales) Then Return 1
-            If Not gUsuario.Permisos(EnumPermisos.DocumentosLibro) Then Return 1
             If dtEnc.Columns.Contains("usuario") AndAlso
                String.Equals(hdr("usuario").ToString().Trim(), If(gUsuario.Login, "").Trim(), StringComparison.OrdinalIgnoreCase) Then Return 1
             Return 0
