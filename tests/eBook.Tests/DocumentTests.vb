@@ -112,6 +112,7 @@ Public Class DocumentTests
             Dim c = ui.OpenBook(1).BookCapture
             Load(c, "")
             Editor(c, "NOMBRE").Text = "Nuevo cliente"
+            c.BookDataset.dtDet.Rows.Add()
             c.BookDataset.dtDet.Rows.Add(Nothing, Nothing, "Lápiz", 4.0, 2.5)
             Editor(c, "NOMBRE").Focus()
             Press(Editor(c, "NOMBRE"), Keys.Control Or Keys.G)
