@@ -102,6 +102,12 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
         Recalculate()
     End Sub
 
+    ''' <summary>Leaving the grid commits the row being captured (Mono's grid keeps it pending), so a save sees it.</summary>
+    Protected Overrides Sub OnLeave(e As EventArgs)
+        MyBase.OnLeave(e)
+        If DataSource IsNot Nothing AndAlso EndEdit() Then BindingContext(DataSource).EndCurrentEdit()
+    End Sub
+
     Protected Overrides Sub OnUserDeletedRow(e As DataGridViewRowEventArgs)
         MyBase.OnUserDeletedRow(e)
         Recalculate()

@@ -112,14 +112,20 @@ Public Class DocumentTests
             Dim c = ui.OpenBook(1).BookCapture
             Load(c, "")
             Editor(c, "NOMBRE").Text = "Nuevo cliente"
-            c.BookDataset.dtDet.Rows.Add()
-            c.BookDataset.dtDet.Rows.Add(Nothing, Nothing, "Lápiz", 4.0, 2.5)
-            Editor(c, "NOMBRE").Focus()
-            Press(Editor(c, "NOMBRE"), Keys.Control Or Keys.G)
+            Dim g = c.dgvDetail
+            g.Focus()
+            g.CurrentCell = g.Rows(0).Cells("DESCRIPCION")
+            For Each cell In {"DESCRIPCION=Lápiz", "CANTIDAD=4", "PRECIO=2.5"}
+                g.CurrentCell = g.Rows(g.CurrentCell.RowIndex).Cells(cell.Split("="c)(0))
+                g.BeginEdit(True)
+                g.EditingControl.Text = cell.Split("="c)(1)
+                g.NotifyCurrentCellDirty(True)
+            Next
+            Press(g.EditingControl, Keys.Control Or Keys.G)
             Assert.Equal({"Documento grabado correctamente."}, ui.Messages)
             Assert.Equal("3", c.txtNumDoc.Text)
             Assert.Equal("demo", Scalar("SELECT usuario FROM PedidosENC WHERE NUM_DOC = 3 AND NOMBRE = 'Nuevo cliente'"))
-            Assert.Equal(10.0, Scalar("SELECT d.IMPORTE FROM PedidosDET d JOIN PedidosENC e ON e.CVE_ENC = d.CVE_ENC WHERE e.NUM_DOC = 3"))
+            Assert.Equal("Lápiz 10.0", Scalar("SELECT GROUP_CONCAT(DESCRIPCION || ' ' || IMPORTE) FROM PedidosDET d JOIN PedidosENC e ON e.CVE_ENC = d.CVE_ENC WHERE e.NUM_DOC = 3"))
             Assert.Equal(10.0, CDbl(CType(c.dgvSummatories.DataSource, DataTable).Rows(0)("IMPORTE")))
             Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM Bitacora WHERE Text LIKE '%Graba el documento [3]%'"))
         End Using
