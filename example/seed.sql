@@ -71,7 +71,7 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
 -- Part B: a linked number field, a monthly book (March 2024) whose document links to order 1, a stored filter and a session.
 ALTER TABLE PedidosENC ADD COLUMN PEDIDO_ORIGEN REAL;
 INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, PageIndex, Coord_Y, Width, TabIndex, LinkToBook) VALUES
-    (1, 'E', 'PEDIDO_ORIGEN', 'Pedido de origen', 'NUMERO', 1, 90, 100, 9, 1);
+    (1, 'E', 'PEDIDO_ORIGEN', 'Pedido de origen', 'NUMERO', 1, 90, 200, 9, 1);
 INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, isMonthlyBook) VALUES
     (3, 'PEDIDOS_MES', 'Pedidos del mes', 1, 'dbENC03243', 'dbDET03243', 1);
 CREATE TABLE dbENC03243 (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, NOMBRE TEXT,
