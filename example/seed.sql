@@ -104,3 +104,17 @@ INSERT INTO eBookIntegratorPages (NUM_DOC, IntegratorId, [Order], Name, Descript
 INSERT INTO eBookIntegratorFieldRelations (PageId, FieldName, ParentFieldName) VALUES (1, 'CLIENTE', 'CLIENTE'), (2, 'CLIENTE', 'CLIENTE'), (3, 'CLIENTE', 'CLIENTE');
 INSERT INTO eBookProcessButtons (ProgramName, SectionName, ProgramId, PanelCaption, Caption, Process, Parameters) VALUES
     ('Integrator', 'CapturaInsumos', 1, 'Procesos', 'Ejecutar proceso', '/bin/true', '@NUM_DOC');
+
+-- Part B: a linked number field, a monthly book (March 2024) whose document links to order 1, a stored filter and a session.
+ALTER TABLE PedidosENC ADD COLUMN PEDIDO_ORIGEN REAL;
+INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, PageIndex, Coord_Y, Width, TabIndex, LinkToBook) VALUES
+    (1, 'E', 'PEDIDO_ORIGEN', 'Pedido de origen', 'NUMERO', 1, 90, 200, 9, 1);
+INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, isMonthlyBook) VALUES
+    (5, 'PEDIDOS_MES', 'Pedidos del mes', 1, 'dbENC03245', 'dbDET03245', 1);
+CREATE TABLE dbENC03245 (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, NOMBRE TEXT,
+    FECHA DATETIME, DESCUENTO REAL, URGENTE BOOLEAN, REFERENCIA TEXT, OBSERVACIONES TEXT, ADJUNTO TEXT, PEDIDO_ORIGEN REAL);
+CREATE TABLE dbDET03245 (IDDET INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER, DESCRIPCION TEXT, CANTIDAD REAL, PRECIO REAL, IMPORTE REAL);
+INSERT INTO dbENC03245 (NUM_DOC, usuario, CLIENTE, NOMBRE, PEDIDO_ORIGEN) VALUES (1, 'demo', 'C001', 'Comercial del Norte', 1);
+INSERT INTO eBookFilters (Id, Description, FilterText) VALUES (1, 'Pedidos de un usuario', 'usuario = @PARM01');
+INSERT INTO SessionVariables (SessionId, Name, Value) VALUES
+    (1, 'BOOK.BOOK_ID', '1'), (1, 'BOOK.VIEW_ID', '1'), (1, 'BOOK.DOC_NUMBER', '1'), (1, 'BOOK.FILTER_ID', '1'), (1, 'BOOK.FILTER_PARM01', 'demo');

@@ -9,7 +9,7 @@ Public Class Ui
 
     ''' <summary>The texts of the message boxes shown while this instance lives, in order.</summary>
     Public ReadOnly Messages As New List(Of String)
-    ''' <summary>Answers given to the message boxes in turn; OK (or Yes) once they run out.</summary>
+    ''' <summary>Answers given to the message boxes in turn; OK once they run out, which a yes/no box takes as neither.</summary>
     Public ReadOnly Answers As New Queue(Of DialogResult)
     ''' <summary>What to do with a form other than a message box that a job opens modally.</summary>
     Public Property OnDialog As Action(Of Form)
