@@ -68,13 +68,64 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
     (2, 'Engrapadora',           1, 95.0,  95.0),
     (2, 'Caja de grapas',        3, 18.0,  54.0);
 
+-- Part E: signing. Book 1 has a hierarchical cycle (group 1, then group 2) and a non-hierarchical one (group 3); jefe signs in none.
+INSERT INTO eBookSignatureCycles (NUM_DOC, BookId, Description, TipodeCiclo) VALUES
+    (1, 1, 'Autorización del pedido', 0),
+    (2, 1, 'Revisión del pedido', 1);
+INSERT INTO eBookSignerGroups (NUM_DOC, CicloId, Descripcion, OrdenJerarquico) VALUES
+    (1, 1, 'Ventas', 1),
+    (2, 1, 'Dirección', 2),
+    (3, 2, 'Revisores', 1);
+INSERT INTO eBookSigners (GrupoId, Iniciales) VALUES (1, 'DEM'), (2, 'OTR'), (3, 'DEM'), (3, 'OTR');
+INSERT INTO Users (ID, Login, Iniciales, Password) VALUES (3, 'jefe', 'JEF', 'jefe');
+
+-- Part F: integrator PEDIDO_CLIENTE: the order (book 1) with its client's file (one-to-one), contacts (one-to-many)
+-- and other orders (query), all related by CLIENTE; one process button.
+INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName) VALUES
+    (3, 'CLIENTES', 'Clientes', 2, 'ClientesENC', 'ClientesDET'),
+    (4, 'CONTACTOS', 'Contactos de clientes', 3, 'ContactosENC', '');
+INSERT INTO eBookTemplates (Id, ParentTemplate, Description) VALUES (2, 0, 'Clientes'), (3, 0, 'Contactos');
+INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, Coord_X, Coord_Y, Width, TabIndex, Length) VALUES
+    (2, 'E', 'CLIENTE', 'Cliente', 'CLAVE', 0, 0, 100, 1, 10),
+    (2, 'E', 'RFC', 'RFC', 'TEXTO', 100, 0, 150, 2, 13),
+    (3, 'E', 'CLIENTE', 'Cliente', 'CLAVE', 0, 0, 100, 1, 10),
+    (3, 'E', 'CONTACTO', 'Contacto', 'TEXTO', 0, 30, 200, 2, 60);
+CREATE TABLE ClientesENC (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, RFC TEXT);
+CREATE TABLE ClientesDET (IDDET INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER);
+CREATE TABLE ContactosENC (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, CONTACTO TEXT NOT NULL);
+INSERT INTO ClientesENC (NUM_DOC, usuario, CLIENTE, RFC) VALUES (1, 'demo', 'C001', 'CNO800101AB1');
+INSERT INTO ContactosENC (NUM_DOC, usuario, CLIENTE, CONTACTO) VALUES (1, 'demo', 'C001', 'Ana Ruiz'), (2, 'demo', 'C002', 'Luis Paz');
+INSERT INTO eBookReports (Id, [Key], Title, Query) VALUES (10, 'PEDIDOS_CLIENTE', 'Pedidos del cliente', 'SELECT NUM_DOC, FECHA, NOMBRE, CLIENTE FROM PedidosENC');
+INSERT INTO eBookIntegrators (NUM_DOC, [Key], BookName) VALUES (1, 'PEDIDO_CLIENTE', 'PEDIDOS');
+INSERT INTO eBookIntegratorPages (NUM_DOC, IntegratorId, [Order], Name, Description, BookName, ReportKey, PageType, RelationType) VALUES
+    (1, 1, 0, 'Cliente', 'Ficha del cliente', 'CLIENTES', '', 0, 0),
+    (2, 1, 1, 'Contactos', 'Contactos del cliente', 'CONTACTOS', '', 0, 1),
+    (3, 1, 2, 'Pedidos', 'Otros pedidos del cliente', '', 'PEDIDOS_CLIENTE', 1, 0);
+INSERT INTO eBookIntegratorFieldRelations (PageId, FieldName, ParentFieldName) VALUES (1, 'CLIENTE', 'CLIENTE'), (2, 'CLIENTE', 'CLIENTE'), (3, 'CLIENTE', 'CLIENTE');
+INSERT INTO eBookProcessButtons (ProgramName, SectionName, ProgramId, PanelCaption, Caption, Process, Parameters) VALUES
+    ('Integrator', 'CapturaInsumos', 1, 'Procesos', 'Ejecutar proceso', '/bin/true', '@NUM_DOC');
+
+-- Part B: a linked number field, a monthly book (March 2024) whose document links to order 1, a stored filter and a session.
+ALTER TABLE PedidosENC ADD COLUMN PEDIDO_ORIGEN REAL;
+INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, PageIndex, Coord_Y, Width, TabIndex, LinkToBook) VALUES
+    (1, 'E', 'PEDIDO_ORIGEN', 'Pedido de origen', 'NUMERO', 1, 90, 200, 9, 1);
+INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, isMonthlyBook) VALUES
+    (5, 'PEDIDOS_MES', 'Pedidos del mes', 1, 'dbENC03245', 'dbDET03245', 1);
+CREATE TABLE dbENC03245 (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, NOMBRE TEXT,
+    FECHA DATETIME, DESCUENTO REAL, URGENTE BOOLEAN, REFERENCIA TEXT, OBSERVACIONES TEXT, ADJUNTO TEXT, PEDIDO_ORIGEN REAL);
+CREATE TABLE dbDET03245 (IDDET INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER, DESCRIPCION TEXT, CANTIDAD REAL, PRECIO REAL, IMPORTE REAL);
+INSERT INTO dbENC03245 (NUM_DOC, usuario, CLIENTE, NOMBRE, PEDIDO_ORIGEN) VALUES (1, 'demo', 'C001', 'Comercial del Norte', 1);
+INSERT INTO eBookFilters (Id, Description, FilterText) VALUES (1, 'Pedidos de un usuario', 'usuario = @PARM01');
+INSERT INTO SessionVariables (SessionId, Name, Value) VALUES
+    (1, 'BOOK.BOOK_ID', '1'), (1, 'BOOK.VIEW_ID', '1'), (1, 'BOOK.DOC_NUMBER', '1'), (1, 'BOOK.FILTER_ID', '1'), (1, 'BOOK.FILTER_PARM01', 'demo');
+
 -- Part C: a second book of template 1 (its own tables), to import from and export to.
 INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, Report1, Report2,
                     OptionalProcess, OptionalParameters, TaskList1, TaskList2, isMonthlyBook) VALUES
-    (3, 'PEDIDOS_SUCURSAL', 'Pedidos de la sucursal', 1, 'PedidosSucENC', 'PedidosSucDET', '', '', '', '', 0, 0, 0);
+    (6, 'PEDIDOS_SUCURSAL', 'Pedidos de la sucursal', 1, 'PedidosSucENC', 'PedidosSucDET', '', '', '', '', 0, 0, 0);
 CREATE TABLE PedidosSucENC (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, NUM_DOC INTEGER, usuario TEXT, CLIENTE TEXT, NOMBRE TEXT,
-    FECHA DATETIME, DESCUENTO REAL, URGENTE BOOLEAN, REFERENCIA TEXT, OBSERVACIONES TEXT, ADJUNTO TEXT);
+    FECHA DATETIME, DESCUENTO REAL, URGENTE BOOLEAN, REFERENCIA TEXT, OBSERVACIONES TEXT, ADJUNTO TEXT, PEDIDO_ORIGEN REAL);
 CREATE TABLE PedidosSucDET (IDDET INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER, DESCRIPCION TEXT, CANTIDAD REAL, PRECIO REAL, IMPORTE REAL);
-INSERT INTO PedidosSucENC (CVE_ENC, NUM_DOC, usuario, CLIENTE, NOMBRE, FECHA, DESCUENTO, URGENTE, REFERENCIA, OBSERVACIONES, ADJUNTO) VALUES
-    (1, 1, 'demo', 'S001', 'Abarrotes del Sur', '2024-04-02 00:00:00', 2.0, 0, 'SUC-1', '', '');
+INSERT INTO PedidosSucENC (CVE_ENC, NUM_DOC, usuario, CLIENTE, NOMBRE, FECHA, DESCUENTO, URGENTE, REFERENCIA, OBSERVACIONES, ADJUNTO, PEDIDO_ORIGEN) VALUES
+    (1, 1, 'demo', 'S001', 'Abarrotes del Sur', '2024-04-02 00:00:00', 2.0, 0, 'SUC-1', '', '', 1);
 INSERT INTO PedidosSucDET (IDDET, CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES (1, 1, 'Folder', 4, 3.5, 14.0);

@@ -44,7 +44,7 @@ Public Class PartCTests
             c.AdvancedSearchBarButtonItem.PerformClick()
             Ui.Pump()
             Assert.Equal({"Número de documento", "Usuario", "Cliente", "Nombre del cliente", "Fecha del pedido", "Descuento", "Urgente",
-                          "Referencia interna", "Observaciones", "Archivo adjunto"}, captions)
+                          "Referencia interna", "Observaciones", "Archivo adjunto", "Pedido de origen"}, captions)
             Assert.Equal("1", list)
             Assert.Equal("1", c.txtNumDoc.Text)
             Assert.Equal("C001", Header(c, "CLIENTE"))
@@ -72,7 +72,8 @@ Public Class PartCTests
             Assert.Equal("Abarrotes del Sur", Header(c, "NOMBRE"))
             Assert.Equal({"Folder"}, c.dgvDetail.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells("DESCRIPCION").Value)))
             Assert.Equal("", c.txtNumDoc.Text)
-            Assert.True(IsDBNull(c.BookDataset.dtEnc.Rows(0)("NUM_DOC")))
+            Assert.Equal("", Header(c, "PEDIDO_ORIGEN"))
+            Assert.True(IsDBNull(c.BookDataset.dtEnc.Rows(0)("NUM_DOC")) AndAlso IsDBNull(c.BookDataset.dtEnc.Rows(0)("PEDIDO_ORIGEN")))
             Assert.Equal(1L, SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM Bitacora WHERE Text LIKE '%Intenta la importación del documento [1]'"))
             Assert.Empty(ui.Messages)
         End Using
@@ -91,12 +92,14 @@ Public Class PartCTests
             c.SelectNextControl(c.txtNumDoc, True, True, True, True)
             Dim books As String() = Nothing
             ui.OnDialog = Sub(f)
-                              books = f.Controls.OfType(Of ComboBox)().Single().Items.Cast(Of Object)().Select(Function(b) CStr(b.Name)).ToArray()
+                              Dim combo = f.Controls.OfType(Of ComboBox)().Single()
+                              books = combo.Items.Cast(Of Object)().Select(Function(b) CStr(b.Name)).ToArray()
+                              combo.SelectedIndex = 1
                               f.BeginInvoke(Sub() Click(f, "btnOK")) ' its message box comes after this tick
                           End Sub
             c.ExportDocumentBarButtonItem.PerformClick()
             Ui.Pump()
-            Assert.Equal({"PEDIDOS_SUCURSAL"}, books)
+            Assert.Equal({"PEDIDOS_MES", "PEDIDOS_SUCURSAL"}, books)
             Assert.Equal("Documento exportado al book [PEDIDOS_SUCURSAL] con el número 2.", ui.Messages.Last())
             Assert.Equal(2L, SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM PedidosSucENC e JOIN PedidosSucDET d ON d.CVE_ENC = e.CVE_ENC WHERE e.NUM_DOC = 2 AND e.NOMBRE = 'Comercial del Norte'"))
             Assert.Equal("", c.txtNumDoc.Text)
@@ -145,15 +148,15 @@ Public Class PartCTests
     Public Sub ImportMatchesValuesByFieldNameAndLeavesTheKeysNew()
         Using ui As New Ui("otro")
             Dim doc As New BL.CLS_Book_Document(New BL.CLS_Book().GetBook(1))
-            doc.ImportDocument(3, 1)
+            doc.ImportDocument(6, 1)
             Dim hdr = doc.dtEnc.Rows(0)
             Assert.Equal({"S001", "Abarrotes del Sur", "otro"}, {hdr("CLIENTE"), hdr("NOMBRE"), hdr("usuario")})
-            Assert.Equal(2.0, hdr("DESCUENTO"))
+            Assert.Equal({2.0, 1.0}, {hdr("DESCUENTO"), hdr("PEDIDO_ORIGEN")})
             Assert.True(IsDBNull(hdr("CVE_ENC")) AndAlso IsDBNull(hdr("NUM_DOC")))
             Dim det = doc.dtDet.Rows.Cast(Of DataRow)().Single()
             Assert.Equal({"Folder", "14"}, {CStr(det("DESCRIPCION")), CStr(det("IMPORTE"))})
             Assert.True(IsDBNull(det("IDDET")) AndAlso IsDBNull(det("CVE_ENC")))
-            Dim ex = Record.Exception(Sub() doc.ImportDocument(3, 9))
+            Dim ex = Record.Exception(Sub() doc.ImportDocument(6, 9))
             Assert.Equal("El documento 9 a importar no existe.", ex.Message)
         End Using
     End Sub
