@@ -321,7 +321,11 @@ Public Class CLS_Book_Document
     Public Sub ClearLinkReferences()
         For Each c In FieldControls()
             Dim n = TryCast(c, CTRL_NUMERO)
-            If n IsNot Nothing AndAlso n.Field.LinkToBook > 0 Then n.ClearLink()
+            If n Is Nothing OrElse n.Field.LinkToBook <= 0 Then Continue For
+            n.ClearLink()
+            ' An editor on a page not shown yet is not bound yet: the row is cleared too.
+            Dim hdr = HeaderRow()
+            If hdr IsNot Nothing AndAlso hdr.Table.Columns.Contains(n.Field.FieldName) Then hdr(n.Field.FieldName) = DBNull.Value
         Next
         ' Called after an import filled the tables: Mono's grid leaves out the last row added while it shows the new-row line.
         If m_Detail IsNot Nothing AndAlso m_Detail.AllowUserToAddRows Then m_Detail.AllowUserToAddRows = False : m_Detail.AllowUserToAddRows = True
