@@ -67,3 +67,12 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
     (2, 'Carpeta tamaño carta',  5, 12.0,  60.0),
     (2, 'Engrapadora',           1, 95.0,  95.0),
     (2, 'Caja de grapas',        3, 18.0,  54.0);
+
+-- Part D: two reports on the book (the user picks one), its optional process and a task list.
+INSERT INTO eBookReports (Id, [Key], Title, Query) VALUES
+    (1, 'PEDIDO_DETALLE', 'Partidas del pedido', 'SELECT d.DESCRIPCION, d.CANTIDAD, d.PRECIO, d.IMPORTE FROM PedidosDET d JOIN PedidosENC e ON e.CVE_ENC = d.CVE_ENC WHERE e.NUM_DOC = @p0 ORDER BY d.IDDET'),
+    (2, 'PEDIDO_DATOS', 'Datos del pedido', 'SELECT NUM_DOC, CLIENTE, NOMBRE, FECHA FROM PedidosENC WHERE NUM_DOC = @p0');
+INSERT INTO eBookTaskListProcesses (NUM_DOC, TaskListId, [Order], Process, Parameters) VALUES
+    (1, 1, 1, '/bin/true', '--pedido @NUM_DOC'),
+    (2, 1, 2, '/bin/echo', 'pedido');
+UPDATE eBooks SET Report1 = '1', Report2 = '2', OptionalProcess = '/bin/true', OptionalParameters = '--pedido @NUM_DOC', TaskList1 = 1 WHERE Id = 1;

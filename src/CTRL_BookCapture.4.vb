@@ -159,6 +159,15 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
         Cursor = Cursors.WaitCursor
 
         Try
+            SetProgramMessage("Exportando el detalle...")
+            TempDetailFileName = IO.Path.Combine(IO.Path.GetTempPath(), "eBookDetalle_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            dgvDetail.ExportDetailToTempFile(TempDetailFileName)
+            Try
+                Process.Start(TempDetailFileName)
+            Catch ex As System.ComponentModel.Win32Exception
+                ' No program for spreadsheets on this desktop: the file waits to be edited elsewhere.
+            End Try
+            ImportDetailFromExcelBarButtonItem.Enabled = True
         Catch ex As Exception
             MessageBox.Show($"LoadDetailFromExcelToolStripButton_Click: {ex.Message}")
         Finally

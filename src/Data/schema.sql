@@ -231,3 +231,17 @@ CREATE TABLE IF NOT EXISTS eBookFileAttachments (
     Content BLOB,
     Fecha TEXT
 );
+
+-- Part D: task lists. A book's TaskList1/TaskList2 name a TaskListId; its processes run in [Order] for the current
+-- document, Parameters with @NUM_DOC as for the book's optional process.
+CREATE TABLE IF NOT EXISTS eBookTaskListProcesses (
+    NUM_DOC INTEGER PRIMARY KEY,
+    TaskListId INTEGER NOT NULL,
+    [Order] INTEGER NOT NULL DEFAULT 0,
+    Process TEXT NOT NULL,
+    Parameters TEXT
+);
+
+-- Part D: the toolbar's Agenda and Contactos, the rows of each user (Usuario is his login).
+CREATE TABLE IF NOT EXISTS Agenda (NUM_DOC INTEGER PRIMARY KEY, Usuario TEXT NOT NULL, Fecha TEXT, Asunto TEXT);
+CREATE TABLE IF NOT EXISTS Contactos (NUM_DOC INTEGER PRIMARY KEY, Usuario TEXT NOT NULL, Nombre TEXT, Telefono TEXT, Correo TEXT);

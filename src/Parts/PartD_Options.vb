@@ -26,8 +26,10 @@ Namespace Forms
             AddHandler buttons.Item1.Click, AddressOf SaveNote
         End Sub
 
-        Protected Overrides Sub OnLoad(e As EventArgs)
-            MyBase.OnLoad(e)
+        ' The form is kept between clicks: each time it is shown it lists the stored notes.
+        Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+            MyBase.OnVisibleChanged(e)
+            If Not Visible Then Return
             Dim lines As New List(Of String)
             For Each row As DataRow In SqlHelper.ExecuteDataTable("SELECT Fecha, Usuario, Nota FROM eBookNotes WHERE TableName = @p0 AND DocumentNumber = @p1 ORDER BY NUM_DOC", tableName, numDoc).Rows
                 lines.Add(String.Format("{0} {1}: {2}", row("Fecha"), row("Usuario"), row("Nota")))
@@ -45,7 +47,7 @@ Namespace Forms
         End Sub
     End Class
 
-    ''' <summary>Shows the formulas of the template's fields in calculation order.</summary>
+    ''' <summary>Lists the header and detail fields with their formulas and calculation order.</summary>
     Public Class xEBC400011
         Inherits Form
 
@@ -69,7 +71,7 @@ Namespace Forms
                 dt.Columns.Add(colName)
             Next
             If Fields IsNot Nothing Then
-                For Each f In Fields.Where(Function(x) Not String.IsNullOrWhiteSpace(x.Formula)).OrderBy(Function(x) x.CalculationOrder)
+                For Each f In Fields
                     dt.Rows.Add(f.Section, f.FieldName, f.Description, f.CalculationOrder, f.Formula)
                 Next
             End If
@@ -77,21 +79,26 @@ Namespace Forms
         End Sub
     End Class
 
-    ''' <summary>Key help: where the documentation of this capture is.</summary>
+    ''' <summary>Key help: the keys the capture answers, and a link to its documentation when it is set.</summary>
     Public Class EA100020
         Inherits Form
 
-        Private ReadOnly lnkUrl As New LinkLabel With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter}
+        Friend ReadOnly txtKeys As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ReadOnly = True, .Text = String.Join(Environment.NewLine,
+            "Ctrl+N  Nuevo documento", "Ctrl+G  Guardar", "Ctrl+B  Búsqueda avanzada", "Ctrl+I  Importar documento", "Ctrl+A  Ayuda de teclas",
+            "Ctrl+S  Salir", "Ctrl+R  Reportes", "Alt+A  Agenda", "Alt+S  Calculadora", "Alt+D  Contactos", "Alt+C  Calendario",
+            "Alt+P  Soporte", "Alt+L  Cambiar contraseña", "Alt+Z  Salir", "F4  Ayuda de documentos (en el número de documento)")}
+        Friend ReadOnly lnkUrl As New LinkLabel With {.Dock = DockStyle.Bottom, .Height = 24}
 
         Public Property UrlDocumentation As String
 
         Public Sub New()
-            Text = "Ayuda"
-            Size = New Size(480, 160)
+            Text = "Ayuda de teclas"
+            Size = New Size(420, 400)
             StartPosition = FormStartPosition.CenterParent
             PartsForms.AddOkCancel(Me, False)
             Controls.Add(lnkUrl)
-            lnkUrl.BringToFront()
+            Controls.Add(txtKeys)
+            txtKeys.BringToFront()
             AddHandler lnkUrl.LinkClicked, Sub()
                                                Try
                                                    Process.Start(UrlDocumentation)
@@ -103,12 +110,8 @@ Namespace Forms
 
         Protected Overrides Sub OnLoad(e As EventArgs)
             MyBase.OnLoad(e)
-            If String.IsNullOrWhiteSpace(UrlDocumentation) Then
-                lnkUrl.Text = "No hay documentación configurada para esta opción."
-                lnkUrl.LinkArea = New LinkArea(0, 0)
-            Else
-                lnkUrl.Text = UrlDocumentation
-            End If
+            lnkUrl.Visible = Not String.IsNullOrWhiteSpace(UrlDocumentation)
+            lnkUrl.Text = UrlDocumentation
         End Sub
     End Class
 
@@ -130,7 +133,7 @@ Namespace Forms
 
 End Namespace
 
-''' <summary>The six general tools (Alt+A, S, D, C, P, L in the capture).</summary>
+''' <summary>The six general tools (Alt+A, S, D, C, P, L in the capture); Calculadora and Soporte come from the host's appSettings.</summary>
 Public Class XtraMinetraToolBar
     Public bbtnAgenda As DevExpress.XtraBars.BarButtonItem
     Public bbtnCalculadora As DevExpress.XtraBars.BarButtonItem
@@ -140,30 +143,29 @@ Public Class XtraMinetraToolBar
     Public bbtnPassword As DevExpress.XtraBars.BarButtonItem
 
     Public Sub New()
-        bbtnAgenda = NewTool("bbtnAgenda", "Agenda", Nothing)
+        bbtnAgenda = NewTool("bbtnAgenda", "Agenda", Sub() ShowUserRows("Agenda", "Fecha", "Asunto"))
         bbtnCalculadora = NewTool("bbtnCalculadora", "Calculadora", AddressOf ShowCalculator)
-        bbtnContactos = NewTool("bbtnContactos", "Contactos", Nothing)
+        bbtnContactos = NewTool("bbtnContactos", "Contactos", Sub() ShowUserRows("Contactos", "Nombre", "Telefono", "Correo"))
         bbtnCalendario = NewTool("bbtnCalendario", "Calendario", AddressOf ShowCalendar)
-        bbtnSoporte = NewTool("bbtnSoporte", "Soporte", Nothing)
-        bbtnPassword = NewTool("bbtnPassword", "Cambiar contraseña", Nothing)
+        bbtnSoporte = NewTool("bbtnSoporte", "Soporte", Sub() MessageBox.Show("Soporte técnico: " & Setting("Soporte"), "Soporte", MessageBoxButtons.OK, MessageBoxIcon.Information))
+        bbtnPassword = NewTool("bbtnPassword", "Cambiar contraseña", AddressOf ShowPassword)
     End Sub
 
-    ''' <summary>A tool that runs action, or tells that it is not available when action is Nothing.</summary>
     Private Shared Function NewTool(name As String, caption As String, action As Action) As DevExpress.XtraBars.BarButtonItem
         Dim item As New DevExpress.XtraBars.BarButtonItem With {.Name = name, .Caption = caption}
-        AddHandler item.ItemClick, Sub(sender, e)
-                                       If action IsNot Nothing Then
-                                           action()
-                                       Else
-                                           MessageBox.Show(String.Format("La opción {0} no está disponible.", caption), "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                                       End If
-                                   End Sub
+        AddHandler item.ItemClick, Sub(sender, e) action()
         Return item
     End Function
 
+    ''' <summary>A value of the host's configuration (appSettings), or "".</summary>
+    Private Shared Function Setting(key As String) As String
+        Return If(Configuration.ConfigurationManager.AppSettings(key), "")
+    End Function
+
+    ''' <summary>Starts the calculator program that the host's configuration names (key Calculadora).</summary>
     Private Shared Sub ShowCalculator()
         Try
-            Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, "gnome-calculator", "calc.exe"))
+            Process.Start(Setting("Calculadora"))
         Catch ex As Exception
             MessageBox.Show("No se encontró la calculadora.", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
@@ -173,6 +175,59 @@ Public Class XtraMinetraToolBar
         Using frm As New Form With {.Text = "Calendario", .FormBorderStyle = FormBorderStyle.FixedDialog, .AutoSize = True,
                                     .AutoSizeMode = AutoSizeMode.GrowAndShrink, .StartPosition = FormStartPosition.CenterScreen}
             frm.Controls.Add(New MonthCalendar)
+            frm.ShowDialog()
+        End Using
+    End Sub
+
+    ''' <summary>A grid of the signed-in user's rows of table (keyed by NUM_DOC, owned by Usuario); Aceptar stores the added, changed and deleted rows.</summary>
+    Private Shared Sub ShowUserRows(table As String, ParamArray columns As String())
+        Dim login = Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.Login
+        Dim dt = SqlHelper.ExecuteDataTable(String.Format("SELECT NUM_DOC, {0} FROM {1} WHERE Usuario = @p0 ORDER BY NUM_DOC", String.Join(", ", columns), table), login)
+        Using frm As New Form With {.Text = table, .Size = New Size(640, 400), .StartPosition = FormStartPosition.CenterScreen}
+            Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .DataSource = dt, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
+            frm.Controls.Add(grid)
+            PartsForms.AddOkCancel(frm)
+            AddHandler frm.Load, Sub() grid.Columns("NUM_DOC").Visible = False
+            If frm.ShowDialog() <> DialogResult.OK Then Return
+            grid.EndEdit()
+            Dim values = Function(r As DataRow) columns.Select(Function(c) r(c))
+            For Each r As DataRow In dt.Rows
+                Select Case r.RowState
+                    Case DataRowState.Added
+                        SqlHelper.ExecuteNonQuery(String.Format("INSERT INTO {0} ({1}, Usuario) VALUES ({2}, @p{3})", table, String.Join(", ", columns),
+                                                  String.Join(", ", columns.Select(Function(c, i) "@p" & i)), columns.Length), values(r).Concat({login}).ToArray())
+                    Case DataRowState.Modified
+                        SqlHelper.ExecuteNonQuery(String.Format("UPDATE {0} SET {1} WHERE NUM_DOC = @p{2}", table,
+                                                  String.Join(", ", columns.Select(Function(c, i) c & " = @p" & i)), columns.Length), values(r).Concat({r("NUM_DOC")}).ToArray())
+                    Case DataRowState.Deleted
+                        SqlHelper.ExecuteNonQuery(String.Format("DELETE FROM {0} WHERE NUM_DOC = @p0", table), r("NUM_DOC", DataRowVersion.Original))
+                End Select
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Changes the signed-in user's password in the users table: the current one, then the new one twice.</summary>
+    Private Shared Sub ShowPassword()
+        Using frm As New Form With {.Text = "Cambiar contraseña", .ClientSize = New Size(320, 140), .FormBorderStyle = FormBorderStyle.FixedDialog, .StartPosition = FormStartPosition.CenterScreen}
+            Dim boxes As New List(Of TextBox)
+            For Each caption In {"Contraseña actual", "Contraseña nueva", "Confirmar"}
+                frm.Controls.Add(New Label With {.Text = caption, .Location = New Point(8, 12 + boxes.Count * 30), .AutoSize = True})
+                boxes.Add(New TextBox With {.UseSystemPasswordChar = True, .Location = New Point(140, 8 + boxes.Count * 30), .Width = 170})
+                frm.Controls.Add(boxes.Last)
+            Next
+            AddHandler PartsForms.AddOkCancel(frm).Item1.Click,
+                Sub()
+                    If boxes(1).Text = "" OrElse boxes(1).Text <> boxes(2).Text Then
+                        MessageBox.Show("La contraseña nueva y su confirmación no coinciden.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                        frm.DialogResult = DialogResult.None
+                    ElseIf SqlHelper.ExecuteNonQuery("UPDATE Users SET Password = @p0 WHERE ID = @p1 AND Password = @p2", boxes(1).Text,
+                                                     Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.ID, boxes(0).Text) = 0 Then
+                        MessageBox.Show("La contraseña actual no es correcta.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                        frm.DialogResult = DialogResult.None
+                    Else
+                        MessageBox.Show("La contraseña se cambió.", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    End If
+                End Sub
             frm.ShowDialog()
         End Using
     End Sub

@@ -1,5 +1,5 @@
 Imports System.Globalization
-Imports System.Text
+Imports ClosedXML.Excel
 Imports BL = LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
 Imports MsgArgs = LORVAVEX.PROCNASA.EventArguments.CLS_MessageEventArgs
 
@@ -135,46 +135,38 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
         Return result
     End Function
 
-    ''' <summary>Writes the live detail rows to a CSV file: a header row of column names, then one line per row.</summary>
+    ''' <summary>Writes the live detail rows to a spreadsheet (.xlsx): a header row of column names, then one row per detail row.</summary>
     Public Sub ExportDetailToTempFile(fileName As String)
         EndEdit()
         Dim dt = DetailTable
         If dt Is Nothing Then Throw New InvalidOperationException("El detalle no tiene datos.")
         Dim names = FileColumns(dt)
-        Dim inv = CultureInfo.InvariantCulture
-        Dim sb As New StringBuilder
-        sb.AppendLine(String.Join(",", names.Select(Function(n) CsvQuote(n))))
-        For Each r As DataRow In dt.Rows
-            If r.RowState = DataRowState.Deleted OrElse r.RowState = DataRowState.Detached Then Continue For
-            Dim cells As New List(Of String)
-            For Each n In names
-                Dim v = r(n)
-                Dim s As String
-                If IsDBNull(v) Then
-                    s = ""
-                ElseIf TypeOf v Is Date Then
-                    s = CDate(v).ToString("yyyy-MM-dd HH:mm:ss", inv)
-                ElseIf TypeOf v Is IFormattable Then
-                    s = CType(v, IFormattable).ToString(Nothing, inv)
-                Else
-                    s = v.ToString
-                End If
-                cells.Add(CsvQuote(s))
+        Using wb As New XLWorkbook()
+            Dim ws = wb.Worksheets.Add("Detalle")
+            For c As Integer = 0 To names.Count - 1
+                ws.Cell(1, c + 1).Value = names(c)
             Next
-            sb.AppendLine(String.Join(",", cells))
-        Next
-        IO.File.WriteAllText(fileName, sb.ToString, Encoding.UTF8)
+            Dim rowNo As Integer = 1
+            For Each r As DataRow In dt.Rows
+                If r.RowState = DataRowState.Deleted OrElse r.RowState = DataRowState.Detached Then Continue For
+                rowNo += 1
+                For c As Integer = 0 To names.Count - 1
+                    ws.Cell(rowNo, c + 1).Value = XLCellValue.FromObject(r(names(c)))
+                Next
+            Next
+            wb.SaveAs(fileName)
+        End Using
     End Sub
 
     ''' <summary>
-    ''' Replaces the detail rows with those of a CSV file written by ExportDetailToTempFile (columns
+    ''' Replaces the detail rows with those of the spreadsheet written by ExportDetailToTempFile (columns
     ''' matched to the detail fields by name, ignoring case). Returns True on success.
     ''' </summary>
     Public Function ImportDetailDataFromTempExcel(fileName As String) As Boolean
         Try
             Dim dt = DetailTable
             If dt Is Nothing OrElse String.IsNullOrEmpty(fileName) OrElse Not IO.File.Exists(fileName) Then Return False
-            Dim records = ReadCsv(IO.File.ReadAllText(fileName, Encoding.UTF8))
+            Dim records = ReadSheet(fileName)
             If records.Count = 0 Then Return False
 
             Dim allowed = FileColumns(dt)
@@ -239,45 +231,21 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
         Return Convert.ChangeType(s, type, inv)
     End Function
 
-    Private Shared Function CsvQuote(s As String) As String
-        If s.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return s
-        Return """" & s.Replace("""", """""") & """"
-    End Function
-
-    ''' <summary>Splits CSV text into records of fields (quoted fields may hold commas, quotes and line breaks).</summary>
-    Private Shared Function ReadCsv(text As String) As List(Of List(Of String))
+    ''' <summary>The first sheet's used cells as text, row by row (numbers and dates in the invariant culture).</summary>
+    Private Shared Function ReadSheet(fileName As String) As List(Of List(Of String))
         Dim records As New List(Of List(Of String))
-        Dim rec As New List(Of String)
-        Dim cur As New StringBuilder
-        Dim quoted As Boolean = False
-        Dim i As Integer = 0
-        If text.Length > 0 AndAlso text(0) = ChrW(&HFEFF) Then i = 1
-        While i < text.Length
-            Dim c = text(i)
-            If quoted Then
-                If c = """"c Then
-                    If i + 1 < text.Length AndAlso text(i + 1) = """"c Then
-                        cur.Append(""""c) : i += 1
-                    Else
-                        quoted = False
-                    End If
-                Else
-                    cur.Append(c)
-                End If
-            ElseIf c = """"c Then
-                quoted = True
-            ElseIf c = ","c Then
-                rec.Add(cur.ToString) : cur.Clear()
-            ElseIf c = ControlChars.Cr OrElse c = ControlChars.Lf Then
-                If c = ControlChars.Cr AndAlso i + 1 < text.Length AndAlso text(i + 1) = ControlChars.Lf Then i += 1
-                rec.Add(cur.ToString) : cur.Clear()
-                records.Add(rec) : rec = New List(Of String)
-            Else
-                cur.Append(c)
-            End If
-            i += 1
-        End While
-        If cur.Length > 0 OrElse rec.Count > 0 Then rec.Add(cur.ToString) : records.Add(rec)
+        Using wb As New XLWorkbook(fileName)
+            Dim ws = wb.Worksheet(1)
+            If ws.LastRowUsed() Is Nothing Then Return records
+            Dim lastCol = ws.LastColumnUsed().ColumnNumber()
+            For r As Integer = 1 To ws.LastRowUsed().RowNumber()
+                Dim rec As New List(Of String)
+                For c As Integer = 1 To lastCol
+                    rec.Add(ws.Cell(r, c).Value.ToString(CultureInfo.InvariantCulture))
+                Next
+                records.Add(rec)
+            Next
+        End Using
         Return records
     End Function
 
