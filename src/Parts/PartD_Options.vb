@@ -184,14 +184,18 @@ Public Class XtraMinetraToolBar
         Dim login = Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.Login
         Dim dt = SqlHelper.ExecuteDataTable(String.Format("SELECT NUM_DOC, {0} FROM {1} WHERE Usuario = @p0 ORDER BY NUM_DOC", String.Join(", ", columns), table), login)
         Using frm As New Form With {.Text = table, .Size = New Size(640, 400), .StartPosition = FormStartPosition.CenterScreen}
-            Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .DataSource = dt, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
+            Dim rows As New BindingSource(dt, "")
+            Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .DataSource = rows, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
             frm.Controls.Add(grid)
             PartsForms.AddOkCancel(frm)
             AddHandler frm.Load, Sub() grid.Columns("NUM_DOC").Visible = False
             If frm.ShowDialog() <> DialogResult.OK Then Return
             grid.EndEdit()
+            rows.EndEdit()
             Dim values = Function(r As DataRow) columns.Select(Function(c) r(c))
             For Each r As DataRow In dt.Rows
+                ' A row left blank (Mono's grid adds one when the new row is clicked) is not stored.
+                If r.RowState = DataRowState.Added AndAlso values(r).All(Function(v) v.ToString = "") Then Continue For
                 Select Case r.RowState
                     Case DataRowState.Added
                         SqlHelper.ExecuteNonQuery(String.Format("INSERT INTO {0} ({1}, Usuario) VALUES ({2}, @p{3})", table, String.Join(", ", columns),
