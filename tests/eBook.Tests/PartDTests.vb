@@ -128,7 +128,7 @@ Public Class PartDTests
                               f.Close()
                           End Sub
             capture.FormulationsBarButtonItem.PerformClick()
-            Assert.Equal(12, rows.Length)
+            Assert.Equal(CLng(SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM eBookTemplateFields WHERE TemplateId = 1")), rows.LongLength)
             Assert.Contains("E|CLIENTE|Cliente|0|", rows)
             Assert.Contains("D|IMPORTE|Importe|1|[CANTIDAD]*[PRECIO]", rows)
         End Using
