@@ -119,6 +119,15 @@ INSERT INTO eBookFilters (Id, Description, FilterText) VALUES (1, 'Pedidos de un
 INSERT INTO SessionVariables (SessionId, Name, Value) VALUES
     (1, 'BOOK.BOOK_ID', '1'), (1, 'BOOK.VIEW_ID', '1'), (1, 'BOOK.DOC_NUMBER', '1'), (1, 'BOOK.FILTER_ID', '1'), (1, 'BOOK.FILTER_PARM01', 'demo');
 
+-- Part D: two reports on the book (the user picks one), its optional process and a task list.
+INSERT INTO eBookReports (Id, [Key], Title, Query) VALUES
+    (1, 'PEDIDO_DETALLE', 'Partidas del pedido', 'SELECT d.DESCRIPCION, d.CANTIDAD, d.PRECIO, d.IMPORTE FROM PedidosDET d JOIN PedidosENC e ON e.CVE_ENC = d.CVE_ENC WHERE e.NUM_DOC = @p0 ORDER BY d.IDDET'),
+    (2, 'PEDIDO_DATOS', 'Datos del pedido', 'SELECT NUM_DOC, CLIENTE, NOMBRE, FECHA FROM PedidosENC WHERE NUM_DOC = @p0');
+INSERT INTO eBookTaskListProcesses (NUM_DOC, TaskListId, [Order], Process, Parameters) VALUES
+    (1, 1, 1, '/bin/true', '--pedido @NUM_DOC'),
+    (2, 1, 2, '/bin/echo', 'pedido');
+UPDATE eBooks SET Report1 = '1', Report2 = '2', OptionalProcess = '/bin/true', OptionalParameters = '--pedido @NUM_DOC', TaskList1 = 1 WHERE Id = 1;
+
 -- Part C: a second book of template 1 (its own tables), to import from and export to.
 INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, Report1, Report2,
                     OptionalProcess, OptionalParameters, TaskList1, TaskList2, isMonthlyBook) VALUES
