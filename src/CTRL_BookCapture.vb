@@ -103,7 +103,7 @@ Partial Public Class CTRL_BookCapture
 #Region "Propiedades"
 
     ''' <summary>
-    ''' Bracketed because ReadOnly is a VB keyword. It is False until a caller sets it.
+    ''' Backs the [ReadOnly] property. It is False until a caller sets it.
     ''' </summary>
     Private _ReadOnly As Boolean
 
