@@ -1,4 +1,4 @@
-' Stand-in for DevExpress.Utils (DefaultBoolean, HorzAlignment, AppearanceObject, ImageCollection, ImageCollectionStreamer, SuperToolTip and its items), written from the project's callers, built on Windows Forms.
+' Stand-in for DevExpress.Utils (DefaultBoolean, HorzAlignment, AppearanceObject, ImageCollection, ImageCollectionStreamer, SuperToolTip and its items; also two small bases the stand-in shares), written from the project's callers, built on Windows Forms.
 Imports System.ComponentModel
 
 Namespace DevExpress.Utils
@@ -6,12 +6,10 @@ Namespace DevExpress.Utils
     Public Enum DefaultBoolean
         [True] = 0
         [False] = 1
-        [Default] = 2
     End Enum
 
     Public Enum HorzAlignment
         [Default] = 0
-        Near = 1
         Center = 2
         Far = 3
     End Enum
@@ -117,7 +115,6 @@ Namespace DevExpress.Utils
 
         Friend Function GetAlignment(defaultAlign As ContentAlignment) As ContentAlignment
             Select Case TextOptions.HAlignment
-                Case HorzAlignment.Near : Return ContentAlignment.MiddleLeft
                 Case HorzAlignment.Center : Return ContentAlignment.MiddleCenter
                 Case HorzAlignment.Far : Return ContentAlignment.MiddleRight
             End Select
@@ -130,83 +127,61 @@ Namespace DevExpress.Utils
     Public Class ImageCollectionStreamer
     End Class
 
-    ''' <summary>A list of images addressed by index or key, with blank images as placeholders.</summary>
-    Public Class ImageCollection
+    ''' <summary>A component whose BeginInit and EndInit do nothing.</summary>
+    Public MustInherit Class InitializableComponent
         Inherits Component
         Implements ISupportInitialize
-
-        Private m_ImageSize As New Size(16, 16)
-        Public ReadOnly Property Images As ImageCollectionImages
-        Public Property ImageStream As ImageCollectionStreamer
-
-        Public Sub New()
-            Images = New ImageCollectionImages(Me)
-        End Sub
-
-        Public Sub New(container As IContainer)
-            Me.New()
-            If container IsNot Nothing Then container.Add(Me)
-        End Sub
-
-        Public Property ImageSize As Size
-            Get
-                Return m_ImageSize
-            End Get
-            Set(value As Size)
-                m_ImageSize = value
-            End Set
-        End Property
-
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit
         End Sub
         Public Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
     End Class
 
+    ''' <summary>A panel that repaints when its text changes (subclasses draw the text as a caption).</summary>
+    Public Class CaptionPanel
+        Inherits Panel
+        Public Sub New()
+            DoubleBuffered = True
+        End Sub
+        Protected Overrides Sub OnTextChanged(e As EventArgs)
+            MyBase.OnTextChanged(e)
+            Invalidate()
+        End Sub
+    End Class
+
+    Public Class ImageCollection
+        Inherits InitializableComponent
+        Public ReadOnly Property Images As ImageCollectionImages
+        Public Property ImageStream As ImageCollectionStreamer
+        Public Property ImageSize As New Size(16, 16)
+
+        Public Sub New(container As IContainer)
+            Images = New ImageCollectionImages(Me)
+            If container IsNot Nothing Then container.Add(Me)
+        End Sub
+    End Class
+
     Public Class ImageCollectionImages
         Inherits System.Collections.ObjectModel.Collection(Of Image)
         Private ReadOnly m_Owner As ImageCollection
-        Private ReadOnly m_Keys As New List(Of String)
 
         Friend Sub New(owner As ImageCollection)
             m_Owner = owner
         End Sub
 
-        ''' <summary>Names the image at index; pads the list with blank images when it is shorter.</summary>
+        ''' <summary>Names the image at index (its Tag); pads the list with blank images when it is shorter.</summary>
         Public Sub SetKeyName(index As Integer, key As String)
             While Count <= index
                 Add(New Bitmap(Math.Max(1, m_Owner.ImageSize.Width), Math.Max(1, m_Owner.ImageSize.Height)))
             End While
-            While m_Keys.Count <= index
-                m_Keys.Add("")
-            End While
-            m_Keys(index) = key
+            Me(index).Tag = key
         End Sub
-
-        Public ReadOnly Property Keys As IList(Of String)
-            Get
-                Return m_Keys.AsReadOnly()
-            End Get
-        End Property
-
-        Default Public Overloads ReadOnly Property Item(key As String) As Image
-            Get
-                Dim i As Integer = m_Keys.IndexOf(key)
-                Return If(i >= 0 AndAlso i < Count, MyBase.Item(i), Nothing)
-            End Get
-        End Property
-    End Class
-
-    Public MustInherit Class BaseToolTipItem
-        ''' <summary>The plain text this item contributes to the tooltip.</summary>
-        Friend MustOverride Function PlainText() As String
     End Class
 
     Public Class ToolTipItem
-        Inherits BaseToolTipItem
         Public Property Text As String = ""
         Public Property LeftIndent As Integer
-        Friend Overrides Function PlainText() As String
+        Public Overrides Function ToString() As String
             Return New String(" "c, Math.Max(0, LeftIndent \ 3)) & Text
         End Function
     End Class
@@ -216,18 +191,17 @@ Namespace DevExpress.Utils
     End Class
 
     Public Class ToolTipSeparatorItem
-        Inherits BaseToolTipItem
-        Friend Overrides Function PlainText() As String
+        Public Overrides Function ToString() As String
             Return "────────"
         End Function
     End Class
 
-    ''' <summary>A tooltip made of titles, texts and separators; shown as plain lines of text.</summary>
+    ''' <summary>A tooltip made of titles, texts and separators; shown as one line of text per item.</summary>
     Public Class SuperToolTip
-        Public ReadOnly Property Items As New List(Of BaseToolTipItem)
+        Public ReadOnly Property Items As New List(Of Object)
 
         Public Overrides Function ToString() As String
-            Return String.Join(Environment.NewLine, Items.Select(Function(i) i.PlainText()))
+            Return String.Join(Environment.NewLine, Items.Select(Function(i) i.ToString()))
         End Function
     End Class
 

@@ -9,25 +9,14 @@ Namespace DevExpress.XtraBars
     Public Enum BarItemVisibility
         Always = 0
         Never = 1
-        OnlyInRuntime = 2
-        OnlyInCustomizing = 3
     End Enum
 
     Public Class ItemClickEventArgs
         Inherits EventArgs
-        Public ReadOnly Property Item As BarItem
-        Public Sub New(item As BarItem)
-            Me.Item = item
-        End Sub
     End Class
 
-    Public Delegate Sub ItemClickEventHandler(sender As Object, e As ItemClickEventArgs)
-
     Public Class BarItemImageOptions
-        Public Property ImageIndex As Integer = -1
         Public Property LargeImageIndex As Integer = -1
-        Public Property Image As Image
-        Public Property LargeImage As Image
     End Class
 
     ''' <summary>
@@ -43,9 +32,8 @@ Namespace DevExpress.XtraBars
         Private m_SuperTip As SuperToolTip
         Public Property Name As String = ""
         Public Property Id As Integer
-        Public Property Tag As Object
         Public ReadOnly Property ImageOptions As New BarItemImageOptions
-        Public Event ItemClick As ItemClickEventHandler
+        Public Event ItemClick(sender As Object, e As ItemClickEventArgs)
         Friend Event Changed As EventHandler
 
         Public Property Caption As String
@@ -86,25 +74,17 @@ Namespace DevExpress.XtraBars
 
         Friend ReadOnly Property IsShown As Boolean
             Get
-                Return m_Visibility = BarItemVisibility.Always OrElse m_Visibility = BarItemVisibility.OnlyInRuntime
+                Return m_Visibility = BarItemVisibility.Always
             End Get
         End Property
 
         Public Sub PerformClick()
-            If m_Enabled Then OnItemClick(New ItemClickEventArgs(Me))
-        End Sub
-
-        Protected Overridable Sub OnItemClick(e As ItemClickEventArgs)
-            RaiseEvent ItemClick(Me, e)
+            If m_Enabled Then RaiseEvent ItemClick(Me, New ItemClickEventArgs())
         End Sub
 
         Protected Sub OnChanged()
             RaiseEvent Changed(Me, EventArgs.Empty)
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return If(m_Caption <> "", m_Caption, Name)
-        End Function
     End Class
 
     Public Class BarButtonItem
@@ -120,7 +100,6 @@ Namespace DevExpress.XtraBars
         Inherits BarItem
         Private m_EditValue As Object
         Private m_Edit As RepositoryItem
-        Public Property Width As Integer = 150
 
         Public Property EditValue As Object
             Get
@@ -141,29 +120,6 @@ Namespace DevExpress.XtraBars
         End Property
     End Class
 
-    ''' <summary>The items shown by a ribbon group or a status bar; raises Changed when it changes.</summary>
-    Public Class BarItemLinkCollection
-        Inherits Collection(Of BarItem)
-        Friend Event Changed As EventHandler
-        Protected Overrides Sub InsertItem(index As Integer, item As BarItem)
-            MyBase.InsertItem(index, item) : RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub RemoveItem(index As Integer)
-            MyBase.RemoveItem(index) : RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub SetItem(index As Integer, item As BarItem)
-            MyBase.SetItem(index, item) : RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub ClearItems()
-            MyBase.ClearItems() : RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Public Sub AddRange(items As IEnumerable(Of BarItem))
-            For Each i As BarItem In items
-                Add(i)
-            Next
-        End Sub
-    End Class
-
     ''' <summary>Runs an action on the UI thread of a control (directly when already on it).</summary>
     Friend Module UiThread
         Friend Sub Run(target As Control, action As Action)
@@ -176,117 +132,118 @@ Namespace DevExpress.XtraBars
         End Sub
     End Module
 
+    ''' <summary>The views shown for bar items: each is updated (on the owner's UI thread) when its item changes.</summary>
+    Friend Class ItemViews(Of TView)
+        Private ReadOnly m_Owner As Control
+        Private ReadOnly m_Update As Action(Of BarItem, TView)
+        Private ReadOnly m_Views As New List(Of Tuple(Of BarItem, TView))
+
+        Friend Sub New(owner As Control, update As Action(Of BarItem, TView))
+            m_Owner = owner : m_Update = update
+        End Sub
+
+        Friend Sub Clear()
+            For Each v In m_Views
+                RemoveHandler v.Item1.Changed, AddressOf ItemChanged
+            Next
+            m_Views.Clear()
+        End Sub
+
+        Friend Sub Add(item As BarItem, view As TView)
+            m_Views.Add(Tuple.Create(item, view))
+            AddHandler item.Changed, AddressOf ItemChanged
+            m_Update(item, view)
+        End Sub
+
+        Private Sub ItemChanged(sender As Object, e As EventArgs)
+            UiThread.Run(m_Owner, Sub()
+                                      For Each v In m_Views.Where(Function(t) t.Item1 Is sender).ToList()
+                                          m_Update(v.Item1, v.Item2)
+                                      Next
+                                  End Sub)
+        End Sub
+    End Class
+
 End Namespace
 
 Namespace DevExpress.XtraBars.Ribbon
 
-    Public Class RibbonPageGroup
+    ''' <summary>A list that raises Changed when it changes or when a RibbonPart in it does.</summary>
+    Public Class RibbonList(Of T)
+        Inherits Collection(Of T)
+        Friend Event Changed As EventHandler
+
+        Private Sub Relay(sender As Object, e As EventArgs)
+            RaiseEvent Changed(Me, EventArgs.Empty)
+        End Sub
+
+        Private Sub Hook(item As T, add As Boolean)
+            Dim p = TryCast(CObj(item), RibbonPart)
+            If p Is Nothing Then Return
+            If add Then AddHandler p.Changed, AddressOf Relay Else RemoveHandler p.Changed, AddressOf Relay
+        End Sub
+
+        Protected Overrides Sub InsertItem(index As Integer, item As T)
+            MyBase.InsertItem(index, item)
+            Hook(item, True)
+            Relay(Me, EventArgs.Empty)
+        End Sub
+
+        Protected Overrides Sub RemoveItem(index As Integer)
+            Hook(Me(index), False)
+            MyBase.RemoveItem(index)
+            Relay(Me, EventArgs.Empty)
+        End Sub
+
+        Protected Overrides Sub ClearItems()
+            For Each i In Me
+                Hook(i, False)
+            Next
+            MyBase.ClearItems()
+            Relay(Me, EventArgs.Empty)
+        End Sub
+
+        Public Sub AddRange(items As IEnumerable(Of T))
+            For Each i In items
+                Add(i)
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>A page or group: raises Changed when its Text or its list changes.</summary>
+    Public MustInherit Class RibbonPart
         Inherits Component
         Private m_Text As String = ""
         Public Property Name As String = ""
-        Public ReadOnly Property ItemLinks As New BarItemLinkCollection
         Friend Event Changed As EventHandler
-
-        Public Sub New()
-            AddHandler ItemLinks.Changed, Sub() RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Public Sub New(text As String)
-            Me.New()
-            m_Text = text
-        End Sub
 
         Public Property Text As String
             Get
                 Return m_Text
             End Get
             Set(value As String)
-                m_Text = value : RaiseEvent Changed(Me, EventArgs.Empty)
+                m_Text = value : OnChanged()
             End Set
         End Property
-    End Class
 
-    Public Class RibbonPageGroupCollection
-        Inherits Collection(Of RibbonPageGroup)
-        Friend Event Changed As EventHandler
-        Private Sub Relay(sender As Object, e As EventArgs)
+        Protected Sub OnChanged()
             RaiseEvent Changed(Me, EventArgs.Empty)
         End Sub
-        Protected Overrides Sub InsertItem(index As Integer, item As RibbonPageGroup)
-            MyBase.InsertItem(index, item)
-            AddHandler item.Changed, AddressOf Relay
-            Relay(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub RemoveItem(index As Integer)
-            RemoveHandler Item(index).Changed, AddressOf Relay
-            MyBase.RemoveItem(index)
-            Relay(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub ClearItems()
-            For Each g As RibbonPageGroup In Me
-                RemoveHandler g.Changed, AddressOf Relay
-            Next
-            MyBase.ClearItems()
-            Relay(Me, EventArgs.Empty)
-        End Sub
-        Public Sub AddRange(groups As IEnumerable(Of RibbonPageGroup))
-            For Each g As RibbonPageGroup In groups
-                Add(g)
-            Next
+    End Class
+
+    Public Class RibbonPageGroup
+        Inherits RibbonPart
+        Public ReadOnly Property ItemLinks As New RibbonList(Of BarItem)
+        Public Sub New()
+            AddHandler ItemLinks.Changed, Sub() OnChanged()
         End Sub
     End Class
 
     Public Class RibbonPage
-        Inherits Component
-        Private m_Text As String = ""
-        Public Property Name As String = ""
-        Public ReadOnly Property Groups As New RibbonPageGroupCollection
-        Friend Event Changed As EventHandler
-
+        Inherits RibbonPart
+        Public ReadOnly Property Groups As New RibbonList(Of RibbonPageGroup)
         Public Sub New()
-            AddHandler Groups.Changed, Sub() RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Public Sub New(text As String)
-            Me.New()
-            m_Text = text
-        End Sub
-
-        Public Property Text As String
-            Get
-                Return m_Text
-            End Get
-            Set(value As String)
-                m_Text = value : RaiseEvent Changed(Me, EventArgs.Empty)
-            End Set
-        End Property
-    End Class
-
-    Public Class RibbonPageCollection
-        Inherits Collection(Of RibbonPage)
-        Friend Event Changed As EventHandler
-        Private Sub Relay(sender As Object, e As EventArgs)
-            RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub InsertItem(index As Integer, item As RibbonPage)
-            MyBase.InsertItem(index, item)
-            AddHandler item.Changed, AddressOf Relay
-            Relay(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub RemoveItem(index As Integer)
-            RemoveHandler Item(index).Changed, AddressOf Relay
-            MyBase.RemoveItem(index)
-            Relay(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub ClearItems()
-            For Each p As RibbonPage In Me
-                RemoveHandler p.Changed, AddressOf Relay
-            Next
-            MyBase.ClearItems()
-            Relay(Me, EventArgs.Empty)
-        End Sub
-        Public Sub AddRange(pages As IEnumerable(Of RibbonPage))
-            For Each p As RibbonPage In pages
-                Add(p)
-            Next
+            AddHandler Groups.Changed, Sub() OnChanged()
         End Sub
     End Class
 
@@ -301,124 +258,65 @@ Namespace DevExpress.XtraBars.Ribbon
         Private Const ButtonHeight As Integer = 58
         Private ReadOnly m_Tabs As New TabControl With {.Dock = DockStyle.Fill}
         Private ReadOnly m_ToolTip As New ToolTip()
-        Private ReadOnly m_Views As New List(Of Tuple(Of BarItem, Control))
-        Private m_Rebuilding As Boolean
-        Public ReadOnly Property Pages As New RibbonPageCollection
-        ''' <summary>Every item of the ribbon (items shown through links need not be listed here).</summary>
-        Public ReadOnly Property Items As New List(Of BarItem)
-        Private m_LargeImages As ImageCollection
+        Private ReadOnly m_Views As ItemViews(Of Button)
+        Public ReadOnly Property Pages As New RibbonList(Of RibbonPage)
 
         Public Sub New()
+            m_Views = New ItemViews(Of Button)(Me, AddressOf UpdateButton)
             Dock = DockStyle.Top
             Height = ButtonHeight + 80
             Controls.Add(m_Tabs)
             AddHandler Pages.Changed, Sub() UiThread.Run(Me, AddressOf Rebuild)
         End Sub
 
-        Public Property LargeImages As ImageCollection
-            Get
-                Return m_LargeImages
-            End Get
-            Set(value As ImageCollection)
-                m_LargeImages = value : Rebuild()
-            End Set
-        End Property
-
-        Public Property SelectedPage As RibbonPage
-            Get
-                Dim i As Integer = m_Tabs.SelectedIndex
-                Return If(i >= 0 AndAlso i < Pages.Count, Pages(i), Nothing)
-            End Get
-            Set(value As RibbonPage)
-                Dim i As Integer = Pages.IndexOf(value)
-                If i >= 0 AndAlso i < m_Tabs.TabPages.Count Then m_Tabs.SelectedIndex = i
-            End Set
-        End Property
-
         Private Sub Rebuild()
-            If m_Rebuilding Then Return
-            m_Rebuilding = True
-            Try
-                Dim selected As Integer = m_Tabs.SelectedIndex
-                For Each v In m_Views
-                    RemoveHandler v.Item1.Changed, AddressOf ItemChanged
-                Next
-                m_Views.Clear()
-                Dim oldPages = m_Tabs.TabPages.Cast(Of TabPage)().ToList()
-                m_Tabs.TabPages.Clear()
-                For Each tp In oldPages
-                    tp.Dispose()
-                Next
-                For Each page As RibbonPage In Pages
-                    Dim tp As New TabPage(page.Text) With {.Name = page.Name, .AutoScroll = True}
-                    Dim x As Integer = 3
-                    For Each group As RibbonPageGroup In page.Groups
-                        Dim box As New GroupBox With {.Text = group.Text, .Name = group.Name, .Location = New Point(x, 0)}
-                        For Each item As BarItem In group.ItemLinks
-                            Dim b As New Button With {.Tag = item, .TextImageRelation = TextImageRelation.ImageAboveText, .FlatStyle = FlatStyle.Flat}
-                            b.FlatAppearance.BorderSize = 0
-                            AddHandler b.Click, Sub(s, e) DirectCast(DirectCast(s, Control).Tag, BarItem).PerformClick()
-                            box.Controls.Add(b)
-                            m_Views.Add(Tuple.Create(item, CType(b, Control)))
-                            AddHandler item.Changed, AddressOf ItemChanged
-                            UpdateButton(item, b)
-                        Next
-                        ArrangeGroup(box)
-                        tp.Controls.Add(box)
-                        x += box.Width + 3
+            Dim selected As Integer = m_Tabs.SelectedIndex
+            m_Views.Clear()
+            Dim oldPages = m_Tabs.TabPages.Cast(Of TabPage)().ToList()
+            m_Tabs.TabPages.Clear()
+            For Each tp In oldPages
+                tp.Dispose()
+            Next
+            For Each page As RibbonPage In Pages
+                Dim tp As New TabPage(page.Text) With {.Name = page.Name, .AutoScroll = True}
+                For Each group As RibbonPageGroup In page.Groups
+                    Dim box As New GroupBox With {.Text = group.Text, .Name = group.Name}
+                    tp.Controls.Add(box)
+                    For Each item As BarItem In group.ItemLinks
+                        Dim b As New Button With {.Tag = item, .TextImageRelation = TextImageRelation.ImageAboveText, .FlatStyle = FlatStyle.Flat}
+                        b.FlatAppearance.BorderSize = 0
+                        AddHandler b.Click, Sub(s, e) DirectCast(DirectCast(s, Control).Tag, BarItem).PerformClick()
+                        box.Controls.Add(b)
+                        m_Views.Add(item, b)
                     Next
-                    m_Tabs.TabPages.Add(tp)
                 Next
-                If selected >= 0 AndAlso selected < m_Tabs.TabPages.Count Then m_Tabs.SelectedIndex = selected
-            Finally
-                m_Rebuilding = False
-            End Try
-        End Sub
-
-        Private Sub ItemChanged(sender As Object, e As EventArgs)
-            UiThread.Run(Me, Sub()
-                                 For Each v In m_Views.Where(Function(t) t.Item1 Is sender).ToList()
-                                     UpdateButton(v.Item1, DirectCast(v.Item2, Button))
-                                     If v.Item2.Parent IsNot Nothing Then ArrangeGroup(v.Item2.Parent)
-                                 Next
-                                 ArrangeGroups()
-                             End Sub)
+                m_Tabs.TabPages.Add(tp)
+            Next
+            Arrange()
+            If selected >= 0 AndAlso selected < m_Tabs.TabPages.Count Then m_Tabs.SelectedIndex = selected
         End Sub
 
         Private Sub UpdateButton(item As BarItem, b As Button)
             b.Text = item.Caption
             b.Enabled = item.Enabled
             b.Visible = item.IsShown
-            b.Image = Nothing
-            Dim i As Integer = item.ImageOptions.LargeImageIndex
-            If item.ImageOptions.LargeImage IsNot Nothing Then
-                b.Image = item.ImageOptions.LargeImage
-            ElseIf m_LargeImages IsNot Nothing AndAlso i >= 0 AndAlso i < m_LargeImages.Images.Count Then
-                b.Image = m_LargeImages.Images(i)
-            End If
             m_ToolTip.SetToolTip(b, If(item.SuperTip IsNot Nothing, item.SuperTip.ToString(), item.Caption))
             Dim w As Integer = TextRenderer.MeasureText(item.Caption, b.Font).Width + 14
             b.Size = New Size(Math.Max(56, Math.Min(w, 96)), ButtonHeight)
+            Arrange()
         End Sub
 
-        ''' <summary>Lays the shown buttons of a group in a row and sizes the frame around them.</summary>
-        Private Shared Sub ArrangeGroup(box As Control)
-            Dim x As Integer = 4
-            For Each b As Control In box.Controls
-                ' A button counts when its item is shown, even before the frame itself is visible.
-                If DirectCast(b.Tag, BarItem).IsShown Then
-                    b.Location = New Point(x, 16)
-                    x += b.Width + 2
-                End If
-            Next
-            box.Size = New Size(Math.Max(x + 2, TextRenderer.MeasureText(box.Text, box.Font).Width + 16), ButtonHeight + 22)
-        End Sub
-
-        Private Sub ArrangeGroups()
+        ''' <summary>Lays the shown buttons of each group in a row, sizes its frame, and puts the frames side by side.</summary>
+        Private Sub Arrange()
             For Each tp As TabPage In m_Tabs.TabPages
                 Dim x As Integer = 3
                 For Each box As Control In tp.Controls
-                    box.Left = x
+                    Dim bx As Integer = 4
+                    For Each b As Control In box.Controls
+                        ' A button counts when its item is shown, even before the frame itself is visible.
+                        If DirectCast(b.Tag, BarItem).IsShown Then b.Location = New Point(bx, 16) : bx += b.Width + 2
+                    Next
+                    box.Bounds = New Rectangle(x, 0, Math.Max(bx + 2, TextRenderer.MeasureText(box.Text, box.Font).Width + 16), ButtonHeight + 22)
                     x += box.Width + 3
                 Next
             Next
@@ -432,26 +330,23 @@ Namespace DevExpress.XtraBars.Ribbon
     Public Class RibbonStatusBar
         Inherits StatusStrip
 
-        Private ReadOnly m_Views As New List(Of Tuple(Of BarItem, ToolStripItem))
-        Public ReadOnly Property ItemLinks As New BarItemLinkCollection
-        Public Property Ribbon As RibbonControl
+        Private ReadOnly m_Views As ItemViews(Of ToolStripItem)
+        Public ReadOnly Property ItemLinks As New RibbonList(Of BarItem)
 
         Public Sub New()
+            m_Views = New ItemViews(Of ToolStripItem)(Me, AddressOf UpdateView)
             AddHandler ItemLinks.Changed, Sub() UiThread.Run(Me, AddressOf Rebuild)
         End Sub
 
         Private Sub Rebuild()
-            For Each v In m_Views
-                RemoveHandler v.Item1.Changed, AddressOf ItemChanged
-            Next
             m_Views.Clear()
             Items.Clear()
             For Each item As BarItem In ItemLinks
                 Dim view As ToolStripItem
                 Dim editItem = TryCast(item, BarEditItem)
                 If editItem IsNot Nothing AndAlso TypeOf editItem.Edit Is RepositoryItemProgressBar Then
-                    view = New ToolStripProgressBar With {.AutoSize = False, .Width = editItem.Width}
-                ElseIf TypeOf item Is BarStaticItem OrElse TypeOf item Is BarEditItem Then
+                    view = New ToolStripProgressBar With {.AutoSize = False, .Width = 150}
+                ElseIf TypeOf item Is BarStaticItem OrElse editItem IsNot Nothing Then
                     view = New ToolStripStatusLabel With {.TextAlign = ContentAlignment.MiddleLeft}
                 Else
                     view = New ToolStripButton()
@@ -459,18 +354,8 @@ Namespace DevExpress.XtraBars.Ribbon
                 End If
                 view.Tag = item
                 Items.Add(view)
-                m_Views.Add(Tuple.Create(item, view))
-                AddHandler item.Changed, AddressOf ItemChanged
-                UpdateView(item, view)
+                m_Views.Add(item, view)
             Next
-        End Sub
-
-        Private Sub ItemChanged(sender As Object, e As EventArgs)
-            UiThread.Run(Me, Sub()
-                                 For Each v In m_Views.Where(Function(t) t.Item1 Is sender).ToList()
-                                     UpdateView(v.Item1, v.Item2)
-                                 Next
-                             End Sub)
         End Sub
 
         Private Shared Sub UpdateView(item As BarItem, view As ToolStripItem)
@@ -484,15 +369,12 @@ Namespace DevExpress.XtraBars.Ribbon
                 bar.Maximum = Math.Max(edit.Minimum, edit.Maximum)
                 Dim value As Integer = bar.Minimum
                 Dim raw As Object = DirectCast(item, BarEditItem).EditValue
-                If raw IsNot Nothing AndAlso Not TypeOf raw Is DBNull Then
-                    Try
-                        value = Convert.ToInt32(raw)
-                    Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
-                        value = bar.Minimum
-                    End Try
-                End If
+                Try
+                    If raw IsNot Nothing AndAlso Not TypeOf raw Is DBNull Then value = Convert.ToInt32(raw)
+                Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+                End Try
                 bar.Value = Math.Max(bar.Minimum, Math.Min(bar.Maximum, value))
-            ElseIf TypeOf item Is BarEditItem AndAlso Not TypeOf item Is BarStaticItem AndAlso TypeOf view Is ToolStripStatusLabel Then
+            ElseIf TypeOf item Is BarEditItem Then
                 view.Text = Convert.ToString(DirectCast(item, BarEditItem).EditValue)
             Else
                 view.Text = item.Caption

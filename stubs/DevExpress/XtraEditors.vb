@@ -1,4 +1,4 @@
-' Stand-in for DevExpress.XtraEditors (XtraUserControl, XtraForm, PanelControl, XtraScrollableControl, LabelControl, SimpleButton, BaseEdit, TextEdit, MemoEdit, DateEdit, CheckEdit) and DevExpress.XtraEditors.Repository (RepositoryItem, RepositoryItemProgressBar), written from the project's callers, built on Windows Forms.
+' Stand-in for DevExpress.XtraEditors (XtraUserControl, PanelControl, XtraScrollableControl, LabelControl, BaseEdit, TextEdit, MemoEdit, DateEdit, CheckEdit) and DevExpress.XtraEditors.Repository (RepositoryItem, RepositoryItemProgressBar), written from the project's callers, built on Windows Forms.
 Imports System.ComponentModel
 Imports DevExpress.Utils
 
@@ -6,8 +6,7 @@ Namespace DevExpress.XtraEditors.Repository
 
     ''' <summary>The settings of an editor. Setting ReadOnly raises Changed so the editor applies it.</summary>
     Public Class RepositoryItem
-        Inherits Component
-        Implements ISupportInitialize
+        Inherits InitializableComponent
 
         Private m_ReadOnly As Boolean
         Public Property Name As String = ""
@@ -23,11 +22,6 @@ Namespace DevExpress.XtraEditors.Repository
                 RaiseEvent Changed(Me, EventArgs.Empty)
             End Set
         End Property
-
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
     End Class
 
     ''' <summary>Settings of a progress bar shown by a BarEditItem: the range of its EditValue.</summary>
@@ -43,10 +37,6 @@ Namespace DevExpress.XtraEditors
 
     Public Class XtraUserControl
         Inherits UserControl
-    End Class
-
-    Public Class XtraForm
-        Inherits Form
     End Class
 
     Public Class PanelControl
@@ -68,15 +58,9 @@ Namespace DevExpress.XtraEditors
         End Sub
     End Class
 
-    Public Class SimpleButton
-        Inherits Button
-    End Class
-
     Public Enum LabelAutoSizeMode
         [Default] = 0
         None = 1
-        Horizontal = 2
-        Vertical = 3
     End Enum
 
     ''' <summary>A Label whose Appearance (font size delta, colour, alignment) applies when its Use* option is set.</summary>
@@ -156,19 +140,15 @@ Namespace DevExpress.XtraEditors
                 Finally
                     m_Showing = False
                 End Try
-                OnEditValueChanged(EventArgs.Empty)
+                RaiseEvent EditValueChanged(Me, EventArgs.Empty)
             End Set
         End Property
-
-        Protected Overridable Sub OnEditValueChanged(e As EventArgs)
-            RaiseEvent EditValueChanged(Me, e)
-        End Sub
 
         ''' <summary>Called by subclasses when the user changed the inner control.</summary>
         Protected Sub SetValueFromInner(value As Object)
             If m_Showing OrElse Object.Equals(value, m_EditValue) Then Return
             m_EditValue = value
-            OnEditValueChanged(EventArgs.Empty)
+            RaiseEvent EditValueChanged(Me, EventArgs.Empty)
         End Sub
 
         Protected Shared Function IsEmpty(value As Object) As Boolean
@@ -176,7 +156,10 @@ Namespace DevExpress.XtraEditors
         End Function
 
         Protected MustOverride Sub ShowValue(value As Object)
-        Protected MustOverride Sub ApplyReadOnly(value As Boolean)
+
+        Protected Overridable Sub ApplyReadOnly(value As Boolean)
+            DirectCast(InnerControl, TextBox).ReadOnly = value
+        End Sub
 
         Public Overrides Property Text As String
             Get
@@ -228,18 +211,8 @@ Namespace DevExpress.XtraEditors
             AddHandler box.TextChanged, Sub() SetValueFromInner(If(box.Text.Length = 0, Nothing, box.Text))
         End Sub
 
-        Protected ReadOnly Property TextBox As TextBox
-            Get
-                Return DirectCast(InnerControl, TextBox)
-            End Get
-        End Property
-
         Protected Overrides Sub ShowValue(value As Object)
-            TextBox.Text = If(IsEmpty(value), "", Convert.ToString(value))
-        End Sub
-
-        Protected Overrides Sub ApplyReadOnly(value As Boolean)
-            TextBox.ReadOnly = value
+            InnerControl.Text = If(IsEmpty(value), "", Convert.ToString(value))
         End Sub
     End Class
 
@@ -264,15 +237,6 @@ Namespace DevExpress.XtraEditors
             AddHandler InnerControl.Validated, Sub() Commit()
             AddHandler InnerControl.KeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then Commit()
         End Sub
-
-        Public Property DateTime As Date
-            Get
-                Return If(TypeOf EditValue Is Date, CDate(EditValue), Date.MinValue)
-            End Get
-            Set(value As Date)
-                EditValue = value
-            End Set
-        End Property
 
         Private Sub Commit()
             Dim text As String = InnerControl.Text.Trim()
@@ -299,10 +263,6 @@ Namespace DevExpress.XtraEditors
                 InnerControl.Text = Convert.ToString(value)
             End If
         End Sub
-
-        Protected Overrides Sub ApplyReadOnly(value As Boolean)
-            DirectCast(InnerControl, TextBox).ReadOnly = value
-        End Sub
     End Class
 
     ''' <summary>A check box editor. EditValue is a Boolean; Nothing and DBNull show unchecked.</summary>
@@ -320,22 +280,6 @@ Namespace DevExpress.XtraEditors
                 Return DirectCast(InnerControl, CheckBox)
             End Get
         End Property
-
-        Public Property Checked As Boolean
-            Get
-                Return CheckBox.Checked
-            End Get
-            Set(value As Boolean)
-                EditValue = value
-            End Set
-        End Property
-
-        Public Event CheckedChanged As EventHandler
-
-        Protected Overrides Sub OnEditValueChanged(e As EventArgs)
-            MyBase.OnEditValueChanged(e)
-            RaiseEvent CheckedChanged(Me, e)
-        End Sub
 
         Protected Overrides Sub ShowValue(value As Object)
             Dim b As Boolean = False

@@ -5,24 +5,13 @@ Imports System.Collections.ObjectModel
 Namespace DevExpress.XtraLayout.Utils
     ''' <summary>Space around an item or inside a group, in pixels.</summary>
     Public Structure Padding
-        Public Property Left As Integer
-        Public Property Right As Integer
-        Public Property Top As Integer
-        Public Property Bottom As Integer
+        Friend ReadOnly Left, Right, Top, Bottom As Integer
         Public Sub New(all As Integer)
             Me.New(all, all, all, all)
         End Sub
         Public Sub New(left As Integer, right As Integer, top As Integer, bottom As Integer)
             Me.Left = left : Me.Right = right : Me.Top = top : Me.Bottom = bottom
         End Sub
-        Public Property All As Integer
-            Get
-                Return If(Left = Right AndAlso Left = Top AndAlso Left = Bottom, Left, -1)
-            End Get
-            Set(value As Integer)
-                Left = value : Right = value : Top = value : Bottom = value
-            End Set
-        End Property
         Friend ReadOnly Property Width As Integer
             Get
                 Return Left + Right
@@ -33,17 +22,17 @@ Namespace DevExpress.XtraLayout.Utils
                 Return Top + Bottom
             End Get
         End Property
+        ''' <summary>The rectangle r with this space taken off its sides.</summary>
+        Friend Function Shrink(r As Rectangle) As Rectangle
+            Return New Rectangle(r.X + Left, r.Y + Top, Math.Max(0, r.Width - Width), Math.Max(0, r.Height - Height))
+        End Function
     End Structure
 End Namespace
 
 Namespace DevExpress.XtraLayout
 
     Public Enum TextAlignModeItem
-        UseParentOptions = 0
-        AlignInGroups = 1
-        AlignInLayoutControl = 2
         CustomSize = 3
-        AutoSize = 4
     End Enum
 
     Public Class OptionsView
@@ -51,7 +40,7 @@ Namespace DevExpress.XtraLayout
     End Class
 
     Public Class OptionsToolTip
-        Public Property AllowHtmlString As DevExpress.Utils.DefaultBoolean = DevExpress.Utils.DefaultBoolean.Default
+        Public Property AllowHtmlString As DevExpress.Utils.DefaultBoolean
         Public Property ToolTipTitle As String = ""
         Public Property ToolTip As String = ""
 
@@ -90,7 +79,6 @@ Namespace DevExpress.XtraLayout
         Friend Container As BaseLayoutItem        ' the LayoutGroup or TabbedControlGroup holding this item
         Friend Bounds As Rectangle                ' last place given by the layout, in its container's coordinates
         Public Property CustomizationFormText As String = ""
-        Public Property Tag As Object
         Public ReadOnly Property OptionsToolTip As New OptionsToolTip
 
         Protected Sub New(defaultPadding As Integer)
@@ -160,18 +148,6 @@ Namespace DevExpress.XtraLayout
             End Set
         End Property
 
-        Public ReadOnly Property Width As Integer
-            Get
-                Return Size.Width
-            End Get
-        End Property
-
-        Public ReadOnly Property Height As Integer
-            Get
-                Return Size.Height
-            End Get
-        End Property
-
         Public Property Padding As Utils.Padding
             Get
                 Return m_Padding
@@ -181,20 +157,9 @@ Namespace DevExpress.XtraLayout
             End Set
         End Property
 
-        Public Overridable ReadOnly Property IsGroup As Boolean
+        Public ReadOnly Property IsGroup As Boolean
             Get
-                Return False
-            End Get
-        End Property
-
-        ''' <summary>The group holding this item (for a tab page: the group holding its tabbed group).</summary>
-        Public ReadOnly Property Parent As LayoutGroup
-            Get
-                Dim c As BaseLayoutItem = Container
-                While c IsNot Nothing AndAlso Not TypeOf c Is LayoutGroup
-                    c = c.Container
-                End While
-                Return DirectCast(c, LayoutGroup)
+                Return TypeOf Me Is LayoutGroup
             End Get
         End Property
 
@@ -217,10 +182,6 @@ Namespace DevExpress.XtraLayout
             Changed()
         End Sub
 
-        Public Overrides Function ToString() As String
-            Return If(m_Text <> "", m_Text, m_Name)
-        End Function
-
         ' ---- layout ----
         Friend Overridable ReadOnly Property Stretchable As Boolean
             Get
@@ -235,6 +196,10 @@ Namespace DevExpress.XtraLayout
         Friend Overridable Function CaptionWidth() As Integer
             Return 0
         End Function
+        ''' <summary>The box less this item's Padding.</summary>
+        Protected Function Inner(box As Rectangle) As Rectangle
+            Return Padding.Shrink(box)
+        End Function
         Friend Shared Sub HostControl(c As Control, parent As Control, bounds As Rectangle, used As HashSet(Of Control))
             If c.Parent IsNot parent Then
                 If c.Parent IsNot Nothing Then c.Parent.Controls.Remove(c)
@@ -246,23 +211,36 @@ Namespace DevExpress.XtraLayout
         End Sub
     End Class
 
-    ''' <summary>An item showing a control, with a caption label on its left.</summary>
-    Public Class LayoutControlItem
+    ''' <summary>An item with a text styled by AppearanceItemCaption.</summary>
+    Public MustInherit Class CaptionItem
         Inherits BaseLayoutItem
-        Private m_Control As Control
-        Private m_Caption As Label
+        Protected m_Caption As Label
         Public ReadOnly Property AppearanceItemCaption As New DevExpress.Utils.AppearanceObject
-        Public Property TextAlignMode As TextAlignModeItem = TextAlignModeItem.UseParentOptions
 
-        Public Sub New()
+        Protected Sub New()
             MyBase.New(2)
             AddHandler AppearanceItemCaption.Changed, Sub() Changed()
         End Sub
 
-        Public Sub New(control As Control)
-            Me.New()
-            m_Control = control
+        Protected Function CaptionFont() As Font
+            Return AppearanceItemCaption.GetFont(If(Owner IsNot Nothing, Owner.Font, Control.DefaultFont))
+        End Function
+
+        ''' <summary>Shows text in the caption label, styled, at bounds.</summary>
+        Protected Sub ShowCaption(text As String, host As Control, bounds As Rectangle, used As HashSet(Of Control))
+            If m_Caption Is Nothing Then m_Caption = New Label With {.AutoSize = False, .AutoEllipsis = True}
+            m_Caption.Text = text
+            m_Caption.Font = CaptionFont()
+            m_Caption.ForeColor = If(AppearanceItemCaption.ForeColor.IsEmpty, SystemColors.ControlText, AppearanceItemCaption.ForeColor)
+            m_Caption.TextAlign = AppearanceItemCaption.GetAlignment(ContentAlignment.MiddleLeft)
+            HostControl(m_Caption, host, bounds, used)
         End Sub
+    End Class
+
+    ''' <summary>An item showing a control, with a caption label on its left.</summary>
+    Public Class LayoutControlItem
+        Inherits CaptionItem
+        Private m_Control As Control
 
         Public Property Control As Control
             Get
@@ -278,10 +256,6 @@ Namespace DevExpress.XtraLayout
                 Return TextVisible AndAlso Text <> ""
             End Get
         End Property
-
-        Friend Function CaptionFont() As Font
-            Return AppearanceItemCaption.GetFont(If(Owner IsNot Nothing, Owner.Font, Windows.Forms.Control.DefaultFont))
-        End Function
 
         Friend Overrides Function CaptionWidth() As Integer
             If Not ShowsCaption Then Return 0
@@ -306,15 +280,10 @@ Namespace DevExpress.XtraLayout
         Friend Overrides Sub Place(host As Control, box As Rectangle, captionWidth As Integer, used As HashSet(Of Control))
             Bounds = box
             Dim cw As Integer = If(captionWidth > 0, captionWidth, Me.CaptionWidth())
-            Dim inner As New Rectangle(box.X + Padding.Left, box.Y + Padding.Top, Math.Max(0, box.Width - Padding.Width), Math.Max(0, box.Height - Padding.Height))
+            Dim inner As Rectangle = Me.Inner(box)
             If ShowsCaption Then
-                If m_Caption Is Nothing Then m_Caption = New Label With {.AutoSize = False, .AutoEllipsis = True}
-                m_Caption.Text = Text
-                m_Caption.Font = CaptionFont()
-                m_Caption.ForeColor = If(AppearanceItemCaption.ForeColor.IsEmpty, SystemColors.ControlText, AppearanceItemCaption.ForeColor)
-                m_Caption.TextAlign = AppearanceItemCaption.GetAlignment(ContentAlignment.MiddleLeft)
                 Dim ch As Integer = If(m_Control Is Nothing, inner.Height, Math.Min(inner.Height, Math.Max(20, Math.Min(m_Control.Height, 24))))
-                HostControl(m_Caption, host, New Rectangle(inner.X, inner.Y, Math.Max(0, Math.Min(cw - 4, inner.Width)), ch), used)
+                ShowCaption(Text, host, New Rectangle(inner.X, inner.Y, Math.Max(0, Math.Min(cw - 4, inner.Width)), ch), used)
             End If
             If m_Control IsNot Nothing Then
                 Dim w As Integer = Math.Max(0, inner.Width - If(ShowsCaption, cw, 0))
@@ -326,33 +295,17 @@ Namespace DevExpress.XtraLayout
 
     ''' <summary>A text shown at its place in the group.</summary>
     Public Class SimpleLabelItem
-        Inherits BaseLayoutItem
-        Private m_Label As Label
-        Public Property TextAlignMode As TextAlignModeItem = TextAlignModeItem.UseParentOptions
-        Public ReadOnly Property AppearanceItemCaption As New DevExpress.Utils.AppearanceObject
-
-        Public Sub New()
-            MyBase.New(2)
-            AddHandler AppearanceItemCaption.Changed, Sub() Changed()
-        End Sub
-
-        Private Function LabelFont() As Font
-            Return AppearanceItemCaption.GetFont(If(Owner IsNot Nothing, Owner.Font, Control.DefaultFont))
-        End Function
+        Inherits CaptionItem
+        Public Property TextAlignMode As TextAlignModeItem
 
         Friend Overrides Function PreferredSize(width As Integer, captionWidth As Integer) As Size
-            Dim s As Size = TextRenderer.MeasureText(If(TextVisible, Text, ""), LabelFont())
+            Dim s As Size = TextRenderer.MeasureText(If(TextVisible, Text, ""), CaptionFont())
             Return New Size(s.Width + 4 + Padding.Width, Math.Max(20, s.Height) + Padding.Height)
         End Function
 
         Friend Overrides Sub Place(host As Control, box As Rectangle, captionWidth As Integer, used As HashSet(Of Control))
             Bounds = box
-            If m_Label Is Nothing Then m_Label = New Label With {.AutoSize = False}
-            m_Label.Text = If(TextVisible, Text, "")
-            m_Label.Font = LabelFont()
-            m_Label.ForeColor = If(AppearanceItemCaption.ForeColor.IsEmpty, SystemColors.ControlText, AppearanceItemCaption.ForeColor)
-            m_Label.TextAlign = AppearanceItemCaption.GetAlignment(ContentAlignment.MiddleLeft)
-            HostControl(m_Label, host, New Rectangle(box.X + Padding.Left, box.Y + Padding.Top, Math.Max(0, box.Width - Padding.Width), Math.Max(0, box.Height - Padding.Height)), used)
+            ShowCaption(If(TextVisible, Text, ""), host, Inner(box), used)
         End Sub
     End Class
 
@@ -398,19 +351,13 @@ Namespace DevExpress.XtraLayout
         Private m_GroupBordersVisible As Boolean = True
         Private m_Frame As GroupFrame
         Friend WasShown As Boolean
-        Public Property EnableIndentsWithoutBorders As DevExpress.Utils.DefaultBoolean = DevExpress.Utils.DefaultBoolean.Default
+        Public Property EnableIndentsWithoutBorders As DevExpress.Utils.DefaultBoolean
         Public Property AllowCustomizeChildren As Boolean = True
         Public Event Shown As EventHandler
 
         Public Sub New()
             MyBase.New(5)
         End Sub
-
-        Public Overrides ReadOnly Property IsGroup As Boolean
-            Get
-                Return True
-            End Get
-        End Property
 
         Public Property GroupBordersVisible As Boolean
             Get
@@ -453,14 +400,6 @@ Namespace DevExpress.XtraLayout
             Return item
         End Function
 
-        Public Function AddItem() As LayoutControlItem
-            Return DirectCast(AddItem(New LayoutControlItem()), LayoutControlItem)
-        End Function
-
-        Public Function AddItem(text As String, control As Control) As LayoutControlItem
-            Return DirectCast(AddItem(New LayoutControlItem(control) With {.Text = text}), LayoutControlItem)
-        End Function
-
         Public Sub AddRange(items As BaseLayoutItem())
             For Each i As BaseLayoutItem In items
                 AddItem(i)
@@ -476,17 +415,9 @@ Namespace DevExpress.XtraLayout
             Return DirectCast(AddGroup(New LayoutControlGroup With {.Text = text, .Name = text}), LayoutControlGroup)
         End Function
 
-        Public Function AddGroup() As LayoutControlGroup
-            Return AddGroup("")
-        End Function
-
         Public Function AddTabbedGroup(tabbed As TabbedControlGroup) As TabbedControlGroup
             AddItem(tabbed)
             Return tabbed
-        End Function
-
-        Public Function AddTabbedGroup() As TabbedControlGroup
-            Return AddTabbedGroup(New TabbedControlGroup())
         End Function
 
         ''' <summary>Takes the item out of this group (Nothing happens when it is not here).</summary>
@@ -554,8 +485,7 @@ Namespace DevExpress.XtraLayout
                 ArrangeContent(m_Frame, New Rectangle(ins.Left + Padding.Left, ins.Top + Padding.Top,
                                                       Math.Max(0, box.Width - ins.Horizontal - Padding.Width), Math.Max(0, box.Height - ins.Vertical - Padding.Height)), used)
             Else
-                ArrangeContent(host, New Rectangle(box.X + Padding.Left, box.Y + Padding.Top,
-                                                   Math.Max(0, box.Width - Padding.Width), Math.Max(0, box.Height - Padding.Height)), used)
+                ArrangeContent(host, Inner(box), used)
             End If
         End Sub
 
@@ -655,15 +585,8 @@ Namespace DevExpress.XtraLayout
 
         ''' <summary>A frame with the group's caption.</summary>
         Private Class GroupFrame
-            Inherits Panel
+            Inherits DevExpress.Utils.CaptionPanel
             Private m_Bold As Font
-            Public Sub New()
-                DoubleBuffered = True
-            End Sub
-            Protected Overrides Sub OnTextChanged(e As EventArgs)
-                MyBase.OnTextChanged(e)
-                Invalidate()
-            End Sub
             Protected Overrides Sub OnPaint(e As PaintEventArgs)
                 MyBase.OnPaint(e)
                 Dim top As Integer = If(Text <> "", 18, 0)
@@ -705,14 +628,6 @@ Namespace DevExpress.XtraLayout
 
         Public Function AddTabPage(page As LayoutGroup) As LayoutControlGroup
             Return InsertTabPage(m_Pages.Count, page)
-        End Function
-
-        Public Function AddTabPage(text As String) As LayoutControlGroup
-            Return AddTabPage(New LayoutControlGroup With {.Text = text, .Name = text})
-        End Function
-
-        Public Function AddTabPage() As LayoutControlGroup
-            Return AddTabPage("")
         End Function
 
         Public Function InsertTabPage(index As Integer, page As LayoutGroup) As LayoutControlGroup
@@ -812,7 +727,7 @@ Namespace DevExpress.XtraLayout
         Friend Overrides Sub Place(host As Control, box As Rectangle, captionWidth As Integer, used As HashSet(Of Control))
             Bounds = box
             Dim tc = EnsureTabs()
-            HostControl(tc, host, New Rectangle(box.X + Padding.Left, box.Y + Padding.Top, Math.Max(0, box.Width - Padding.Width), Math.Max(0, box.Height - Padding.Height)), used)
+            HostControl(tc, host, Inner(box), used)
             m_Syncing = True
             Try
                 ' Same tab pages, in the same order, as the page groups.
@@ -927,19 +842,11 @@ Namespace DevExpress.XtraLayout
         End Property
 
         Public Function AddTabbedGroup() As TabbedControlGroup
-            Return m_Root.AddTabbedGroup()
+            Return m_Root.AddTabbedGroup(New TabbedControlGroup())
         End Function
 
         Public Function AddTabbedGroup(tabbed As TabbedControlGroup) As TabbedControlGroup
             Return m_Root.AddTabbedGroup(tabbed)
-        End Function
-
-        Public Function AddGroup(text As String) As LayoutControlGroup
-            Return m_Root.AddGroup(text)
-        End Function
-
-        Public Function AddItem(item As BaseLayoutItem) As BaseLayoutItem
-            Return m_Root.AddItem(item)
         End Function
 
         ''' <summary>Takes an item out of the layout, wherever it is (the root group stays).</summary>
