@@ -17,7 +17,6 @@ Public Class CLS_Book_Document
     End Class
 
     Private ReadOnly m_txtNumDoc As TextBox
-    Private ReadOnly m_HeaderPanel As Control
     Private ReadOnly m_Detail As DataGridView
     Private ReadOnly m_Totals As DataGridView
     Private ReadOnly m_lblInfo As Label
@@ -26,18 +25,13 @@ Public Class CLS_Book_Document
 
     Public Sub New(txtNumDoc As TextBox, headerControls As Object, dgvDetail As DataGridView, dgvSummatories As DataGridView, unused As Object, lblInfo As Label)
         m_txtNumDoc = txtNumDoc
-        m_HeaderPanel = TryCast(headerControls, Control)
-        If m_HeaderPanel Is Nothing Then m_HeaderPanel = New FakePanel
+        HeaderPanel = If(TryCast(headerControls, Control), New FakePanel)
         m_Detail = dgvDetail
         m_Totals = dgvSummatories
         m_lblInfo = lblInfo
     End Sub
 
     Public ReadOnly Property HeaderPanel As Control
-        Get
-            Return m_HeaderPanel
-        End Get
-    End Property
 
     ''' <summary>The header table, known from the first field control bound to it.</summary>
     Public Property HeaderTable As DataTable
@@ -49,7 +43,7 @@ Public Class CLS_Book_Document
     ''' <summary>The header field controls: those in HeaderPanel, then any other built for this document.</summary>
     Friend Function FieldControls() As List(Of CTRL_BASE)
         Dim result As New List(Of CTRL_BASE)
-        For Each c As Control In m_HeaderPanel.Controls
+        For Each c As Control In HeaderPanel.Controls
             Dim b = TryCast(c, CTRL_BASE)
             If b IsNot Nothing AndAlso b.Field IsNot Nothing Then result.Add(b)
         Next
@@ -61,17 +55,14 @@ Public Class CLS_Book_Document
 
     Private ReadOnly Property DetailTable As DataTable
         Get
-            If m_Detail Is Nothing Then Return Nothing
-            Dim dt = TryCast(m_Detail.DataSource, DataTable)
-            If dt Is Nothing AndAlso TypeOf m_Detail.DataSource Is DataView Then dt = CType(m_Detail.DataSource, DataView).Table
-            Return dt
+            Return CLS_EBOOKCAPTURA_DATAGRIDVIEW.TableOf(m_Detail)
         End Get
     End Property
 
     Private Function HeaderRow() As DataRow
         If HeaderTable Is Nothing Then Return Nothing
         For Each r As DataRow In HeaderTable.Rows
-            If r.RowState <> DataRowState.Deleted AndAlso r.RowState <> DataRowState.Detached Then Return r
+            If IsLive(r) Then Return r
         Next
         Return Nothing
     End Function
@@ -108,7 +99,7 @@ Public Class CLS_Book_Document
             Dim detFormulas = DetailFields().Where(Function(f) Not String.IsNullOrWhiteSpace(f.Formula)).OrderBy(Function(f) f.CalculationOrder).ToList()
             If det IsNot Nothing AndAlso detFormulas.Count > 0 Then
                 For Each r As DataRow In det.Rows
-                    If r.RowState = DataRowState.Deleted OrElse r.RowState = DataRowState.Detached OrElse IsBlankRow(r) Then Continue For
+                    If Not IsLive(r) OrElse IsBlankRow(r) Then Continue For
                     For Each f In detFormulas
                         If det.Columns.Contains(f.FieldName) Then SetCalculated(r, f, hdr, det)
                     Next
@@ -132,27 +123,42 @@ Public Class CLS_Book_Document
         End Try
     End Sub
 
+    ''' <summary>CalculateFields after an editor or the grid was left; a failure is only traced.</summary>
+    Friend Shared Sub Recalculate(doc As CLS_Book_Document)
+        Try
+            If doc IsNot Nothing Then doc.CalculateFields()
+        Catch ex As Exception
+            Trace.WriteLine("CalculateFields: " & ex.Message)
+        End Try
+    End Sub
+
     ''' <summary>The totals row: for each Double column, the sum of that detail column over the live rows.</summary>
     Public Sub UpdateTotals()
-        If m_Totals Is Nothing Then Exit Sub
-        Dim tot = TryCast(m_Totals.DataSource, DataTable)
+        Dim tot = TotalsRow()
         If tot Is Nothing Then Exit Sub
-        If tot.Rows.Count = 0 Then tot.Rows.Add(tot.NewRow())
         Dim det = DetailTable
-        For Each c As DataColumn In tot.Columns
+        For Each c As DataColumn In tot.Table.Columns
             If Not GetType(Double).Equals(c.DataType) Then Continue For
             If det Is Nothing OrElse Not det.Columns.Contains(c.ColumnName) Then
-                tot.Rows(0)(c) = DBNull.Value
+                tot(c) = DBNull.Value
             Else
-                tot.Rows(0)(c) = SumColumn(det, c.ColumnName)
+                tot(c) = SumColumn(det, c.ColumnName)
             End If
         Next
     End Sub
 
+    ''' <summary>The totals grid's only row (added when missing), or Nothing without a totals table.</summary>
+    Private Function TotalsRow() As DataRow
+        Dim tot = If(m_Totals Is Nothing, Nothing, TryCast(m_Totals.DataSource, DataTable))
+        If tot Is Nothing Then Return Nothing
+        If tot.Rows.Count = 0 Then tot.Rows.Add(tot.NewRow())
+        Return tot.Rows(0)
+    End Function
+
     Private Shared Function SumColumn(det As DataTable, columnName As String) As Double
         Dim total As Double = 0
         For Each r As DataRow In det.Rows
-            If r.RowState = DataRowState.Deleted OrElse r.RowState = DataRowState.Detached Then Continue For
+            If Not IsLive(r) Then Continue For
             Dim v = r(columnName)
             If Not IsDBNull(v) AndAlso IsNumeric(v) Then total += CDbl(v)
         Next
@@ -236,7 +242,7 @@ Public Class CLS_Book_Document
                 If Not f.isMandatory OrElse Not det.Columns.Contains(f.FieldName) Then Continue For
                 Dim n As Integer = 0
                 For Each r As DataRow In det.Rows
-                    If r.RowState = DataRowState.Deleted OrElse r.RowState = DataRowState.Detached OrElse IsBlankRow(r) Then Continue For
+                    If Not IsLive(r) OrElse IsBlankRow(r) Then Continue For
                     n += 1
                     If IsEmptyValue(r(f.FieldName)) Then
                         missing.Add(String.Format("{0} (renglón {1})", f.Description, n))
@@ -256,6 +262,10 @@ Public Class CLS_Book_Document
         Return r.Table.Columns.Cast(Of DataColumn)().All(Function(c) c.ColumnName.ToUpper = "IDDET" OrElse c.ColumnName.ToUpper = "CVE_ENC" OrElse IsEmptyValue(r(c)) OrElse False.Equals(r(c)))
     End Function
 
+    Friend Shared Function IsLive(r As DataRow) As Boolean
+        Return r.RowState <> DataRowState.Deleted AndAlso r.RowState <> DataRowState.Detached
+    End Function
+
     Private Shared Function IsEmptyValue(v As Object) As Boolean
         Return v Is Nothing OrElse IsDBNull(v) OrElse (TypeOf v Is String AndAlso CStr(v).Trim = "")
     End Function
@@ -266,15 +276,8 @@ Public Class CLS_Book_Document
             c.ClearValue()
         Next
         If m_lblInfo IsNot Nothing Then m_lblInfo.Text = ""
-        If m_Totals IsNot Nothing Then
-            Dim tot = TryCast(m_Totals.DataSource, DataTable)
-            If tot IsNot Nothing Then
-                If tot.Rows.Count = 0 Then tot.Rows.Add(tot.NewRow())
-                For Each col As DataColumn In tot.Columns
-                    tot.Rows(0)(col) = DBNull.Value
-                Next
-            End If
-        End If
+        Dim tot = TotalsRow()
+        If tot IsNot Nothing Then tot.ItemArray = tot.ItemArray.Select(Function(v) CObj(DBNull.Value)).ToArray()
     End Sub
 
     ''' <summary>Shows the header's NUM_DOC in the number box and who captured it in the label.</summary>

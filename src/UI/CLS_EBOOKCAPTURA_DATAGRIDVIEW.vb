@@ -40,13 +40,13 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
         MinimumSize = New Size(0, 120)
     End Sub
 
-    Private ReadOnly Property DetailTable As DataTable
-        Get
-            Dim dt = TryCast(DataSource, DataTable)
-            If dt Is Nothing AndAlso TypeOf DataSource Is DataView Then dt = CType(DataSource, DataView).Table
-            Return dt
-        End Get
-    End Property
+    ''' <summary>The table a grid shows, directly or through a DataView.</summary>
+    Friend Shared Function TableOf(grid As DataGridView) As DataTable
+        If grid Is Nothing Then Return Nothing
+        Dim dt = TryCast(grid.DataSource, DataTable)
+        If dt Is Nothing AndAlso TypeOf grid.DataSource Is DataView Then dt = CType(grid.DataSource, DataView).Table
+        Return dt
+    End Function
 
     ''' <summary>Builds the columns: IDDET and CVE_ENC hidden, then the detail fields in tab order.</summary>
     Public Sub LoadColumns(dt As DataTable)
@@ -99,7 +99,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
 
     Protected Overrides Sub OnCellEndEdit(e As DataGridViewCellEventArgs)
         MyBase.OnCellEndEdit(e)
-        Recalculate()
+        CLS_Book_Document.Recalculate(DocumentUI)
     End Sub
 
     ''' <summary>Leaving the grid commits the row being captured (Mono's grid keeps it pending), so a save sees it.</summary>
@@ -110,7 +110,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
 
     Protected Overrides Sub OnUserDeletedRow(e As DataGridViewRowEventArgs)
         MyBase.OnUserDeletedRow(e)
-        Recalculate()
+        CLS_Book_Document.Recalculate(DocumentUI)
     End Sub
 
     Protected Overrides Sub OnDataError(displayErrorDialogIfNoHandler As Boolean, e As DataGridViewDataErrorEventArgs)
@@ -119,14 +119,6 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
         Dim name As String = If(e.ColumnIndex >= 0 AndAlso e.ColumnIndex < Columns.Count, Columns(e.ColumnIndex).HeaderText, "")
         RaiseEvent MyControlMessaging(Me, New MsgArgs(String.Format("Valor no válido en {0}: {1}", name, e.Exception.Message)))
         MyBase.OnDataError(False, e)
-    End Sub
-
-    Private Sub Recalculate()
-        Try
-            If DocumentUI IsNot Nothing Then DocumentUI.CalculateFields()
-        Catch ex As Exception
-            Trace.WriteLine("CalculateFields: " & ex.Message)
-        End Try
     End Sub
 
 #Region "Detail to and from a file"
@@ -144,7 +136,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
     ''' <summary>Writes the live detail rows to a spreadsheet (.xlsx): a header row of column names, then one row per detail row.</summary>
     Public Sub ExportDetailToTempFile(fileName As String)
         EndEdit()
-        Dim dt = DetailTable
+        Dim dt = TableOf(Me)
         If dt Is Nothing Then Throw New InvalidOperationException("El detalle no tiene datos.")
         Dim names = FileColumns(dt)
         Using wb As New XLWorkbook()
@@ -154,7 +146,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
             Next
             Dim rowNo As Integer = 1
             For Each r As DataRow In dt.Rows
-                If r.RowState = DataRowState.Deleted OrElse r.RowState = DataRowState.Detached Then Continue For
+                If Not CLS_Book_Document.IsLive(r) Then Continue For
                 rowNo += 1
                 For c As Integer = 0 To names.Count - 1
                     ws.Cell(rowNo, c + 1).Value = XLCellValue.FromObject(r(names(c)))
@@ -170,7 +162,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
     ''' </summary>
     Public Function ImportDetailDataFromTempExcel(fileName As String) As Boolean
         Try
-            Dim dt = DetailTable
+            Dim dt = TableOf(Me)
             If dt Is Nothing OrElse String.IsNullOrEmpty(fileName) OrElse Not IO.File.Exists(fileName) Then Return False
             Dim records = ReadSheet(fileName)
             If records.Count = 0 Then Return False
@@ -211,7 +203,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
             Finally
                 AllowUserToAddRows = allowAdd
             End Try
-            Recalculate()
+            CLS_Book_Document.Recalculate(DocumentUI)
             Return True
         Catch ex As Exception
             MessageBox.Show(String.Format("ImportDetailDataFromTempExcel: {0}", ex.Message), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -233,7 +225,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
             If Date.TryParse(s, inv, DateTimeStyles.None, d) OrElse Date.TryParse(s, d) Then Return d
             Throw New FormatException(String.Format("'{0}' no es una fecha.", s))
         End If
-        If type Is GetType(Boolean) Then Return "|1|S|SI|Y|YES|TRUE|V|".Contains("|" & s.Trim.ToUpperInvariant & "|")
+        If type Is GetType(Boolean) Then Return CTRL_BASE.IsYes(s)
         Return Convert.ChangeType(s, type, inv)
     End Function
 

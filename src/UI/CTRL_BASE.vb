@@ -23,11 +23,13 @@ Public Class CTRL_BASE
     Private m_Loaded As Boolean
     Private m_BoundTable As DataTable
 
-    Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
+    ''' <summary>Creates the caption and editor unless load is False (the subclass then calls CtrlBaseLoad).</summary>
+    Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document, Optional load As Boolean = True)
         Me.Field = field
         Me.DocumentUI = docUI
         If field IsNot Nothing Then Me.Name = field.FieldName & "Control"
         If docUI IsNot Nothing Then docUI.RegisterControl(Me)
+        If load Then CtrlBaseLoad()
     End Sub
 
     ''' <summary>The editor this field type uses.</summary>
@@ -62,8 +64,12 @@ Public Class CTRL_BASE
         Controls.Add(Editor)
         Controls.Add(lblFieldDescription)
 
-        AddHandler Editor.Enter, AddressOf Editor_Enter
-        AddHandler Editor.Leave, AddressOf Editor_Leave
+        AddHandler Editor.Enter, Sub()
+                                     Dim text = If(Field IsNot Nothing, Field.Description, "")
+                                     RaiseEvent My_Message(Me, New MsgArgs(text))
+                                     RaiseEvent My_TextMessaging(Me, New MsgArgs(text))
+                                 End Sub
+        AddHandler Editor.Leave, Sub() CLS_Book_Document.Recalculate(DocumentUI)
     End Sub
 
     ''' <summary>Text fields limit their length through the editor's inner text box.</summary>
@@ -134,7 +140,7 @@ Public Class CTRL_BASE
                 Return DBNull.Value
             End If
             If colType Is GetType(Boolean) AndAlso TypeOf value Is String Then
-                Return "|1|S|SI|Y|YES|TRUE|V|".Contains("|" & CStr(value).Trim.ToUpperInvariant & "|")
+                Return IsYes(value)
             End If
             Return Convert.ChangeType(value, colType, CultureInfo.CurrentCulture)
         Catch
@@ -142,11 +148,15 @@ Public Class CTRL_BASE
         End Try
     End Function
 
-    ''' <summary>Empties the editor (ClearControls).</summary>
-    Public Overridable Sub ClearValue()
+    Friend Shared Function IsYes(value As Object) As Boolean
+        Return "|1|S|SI|Y|YES|TRUE|V|".Contains("|" & value.ToString.Trim.ToUpperInvariant & "|")
+    End Function
+
+    ''' <summary>Empties the editor (ClearControls); a check box is unchecked.</summary>
+    Public Sub ClearValue()
         If Editor Is Nothing Then Exit Sub
         Try
-            Editor.EditValue = Nothing
+            Editor.EditValue = If(TypeOf Editor Is DevExpress.XtraEditors.CheckEdit, CObj(False), Nothing)
         Catch ex As Exception
             Trace.WriteLine("ClearValue: " & ex.Message)
         End Try
@@ -156,23 +166,6 @@ Public Class CTRL_BASE
         If Editor IsNot Nothing Then Editor.Properties.ReadOnly = value
     End Sub
 
-    Protected Sub RaiseMessage(text As String)
-        RaiseEvent My_Message(Me, New MsgArgs(text))
-        RaiseEvent My_TextMessaging(Me, New MsgArgs(text))
-    End Sub
-
-    Private Sub Editor_Enter(sender As Object, e As EventArgs)
-        RaiseMessage(If(Field IsNot Nothing, Field.Description, ""))
-    End Sub
-
-    Private Sub Editor_Leave(sender As Object, e As EventArgs)
-        Try
-            If DocumentUI IsNot Nothing Then DocumentUI.CalculateFields()
-        Catch ex As Exception
-            Trace.WriteLine("CalculateFields: " & ex.Message)
-        End Try
-    End Sub
-
 End Class
 
 Public Class CTRL_CLAVE
@@ -180,7 +173,6 @@ Public Class CTRL_CLAVE
 
     Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
         MyBase.New(field, docUI)
-        CtrlBaseLoad()
     End Sub
 End Class
 
@@ -189,7 +181,6 @@ Public Class CTRL_TEXTO
 
     Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
         MyBase.New(field, docUI)
-        CtrlBaseLoad()
     End Sub
 End Class
 
@@ -198,7 +189,6 @@ Public Class CTRL_MEMO
 
     Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
         MyBase.New(field, docUI)
-        CtrlBaseLoad()
     End Sub
 
     Protected Overrides Function CreateEditor() As DevExpress.XtraEditors.BaseEdit
@@ -211,7 +201,6 @@ Public Class CTRL_FECHA
 
     Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
         MyBase.New(field, docUI)
-        CtrlBaseLoad()
     End Sub
 
     Protected Overrides Function CreateEditor() As DevExpress.XtraEditors.BaseEdit
@@ -239,7 +228,6 @@ Public Class CTRL_CheckBox
 
     Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
         MyBase.New(field, docUI)
-        CtrlBaseLoad()
     End Sub
 
     Protected Overrides Function CreateEditor() As DevExpress.XtraEditors.BaseEdit
@@ -252,7 +240,7 @@ Public Class CTRL_CheckBox
         If value Is Nothing OrElse IsDBNull(value) Then Return False
         If TypeOf value Is Boolean Then Return value
         If IsNumeric(value) Then Return CDbl(value) <> 0
-        Return "|1|S|SI|Y|YES|TRUE|V|".Contains("|" & value.ToString.Trim.ToUpperInvariant & "|")
+        Return IsYes(value)
     End Function
 
     Protected Overrides Function ParseValue(value As Object, colType As Type) As Object
@@ -260,13 +248,4 @@ Public Class CTRL_CheckBox
         If colType Is GetType(String) Then Return If(CBool(value), "S", "N")
         Return MyBase.ParseValue(value, colType)
     End Function
-
-    Public Overrides Sub ClearValue()
-        If Editor Is Nothing Then Exit Sub
-        Try
-            Editor.EditValue = False
-        Catch ex As Exception
-            Trace.WriteLine("ClearValue: " & ex.Message)
-        End Try
-    End Sub
 End Class

@@ -12,7 +12,7 @@ Public Class CTRL_NUMERO
     Public lnkNumero As LinkLabel
 
     Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
-        MyBase.New(field, docUI)
+        MyBase.New(field, docUI, False)
         lnkNumero = New LinkLabel With {
             .Name = "lnkNumero",
             .Text = If(field IsNot Nothing, field.Description, ""),
@@ -97,7 +97,6 @@ Public Class CTRL_FILE
 
     Public Sub New(field As BL.CLS_Template_Fields, docUI As CLS_Book_Document)
         MyBase.New(field, docUI)
-        CtrlBaseLoad()
         ' The button lives inside the editor, so it follows the editor into the visible layout.
         btnBrowse = New Button With {.Name = "btnBrowse", .Text = "...", .Width = 26, .Dock = DockStyle.Right, .TabStop = False}
         Editor.Controls.Add(btnBrowse)
