@@ -42,17 +42,15 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
         Public Function GetReportVariables(id As Integer) As List(Of EntityObjects.CLS_ReportQuestionInfo)
             Dim result As New List(Of EntityObjects.CLS_ReportQuestionInfo)
             For Each row As DataRow In SqlHelper.ExecuteDataTable("SELECT * FROM eBookReportVariables WHERE ReportId = @p0 ORDER BY Id", id).Rows
-                result.Add(New EntityObjects.CLS_ReportQuestionInfo With {.Id = CInt(row("Id")), .ReportId = id,
-                           .Name = row("Name").ToString, .Question = row("Question").ToString})
+                result.Add(New EntityObjects.CLS_ReportQuestionInfo With {.Id = RInt(row, "Id"), .ReportId = id, .Name = RStr(row, "Name"), .Question = RStr(row, "Question")})
             Next
             Return result
         End Function
 
         Private Shared Function ToInfo(dt As DataTable) As EntityObjects.CLS_ReportInfo
-            If dt.Rows.Count = 0 Then Return Nothing
-            Dim row = dt.Rows(0)
-            Return New EntityObjects.CLS_ReportInfo With {.Id = CInt(row("Id")), .Key = row("Key").ToString,
-                .Title = row("Title").ToString, .Query = row("Query").ToString}
+            Dim row = FirstRow(dt)
+            If row Is Nothing Then Return Nothing
+            Return New EntityObjects.CLS_ReportInfo With {.Id = RInt(row, "Id"), .Key = RStr(row, "Key"), .Title = RStr(row, "Title"), .Query = RStr(row, "Query")}
         End Function
     End Class
 

@@ -60,8 +60,8 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBoo
         End Function
 
         Private Shared Function ToInfo(dt As DataTable) As EntityObjects.InternalBooks.CLS_IntegratorConfig_Info
-            If dt.Rows.Count = 0 Then Return Nothing
-            Dim r = dt.Rows(0)
+            Dim r = FirstRow(dt)
+            If r Is Nothing Then Return Nothing
             Dim info As New EntityObjects.InternalBooks.CLS_IntegratorConfig_Info With {
                 .Id = RInt(r, "NUM_DOC"), .Key = RStr(r, "Key"), .BookName = RStr(r, "BookName"), .ViewKey = RStr(r, "ViewKey")}
             info.Pages = New CLS_IntegratorPage_BAL().GetPages(info.Id)

@@ -18,16 +18,13 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
 
         ''' <summary>The book with this id; a new CLS_BookInfo with Id 0 when there is none.</summary>
         Public Function GetBook(id As Integer) As CLS_BookInfo
-            Dim dt = SqlHelper.ExecuteDataTable("SELECT * FROM eBooks WHERE Id = @p0", id)
-            If dt.Rows.Count = 0 Then Return New CLS_BookInfo
-            Return FromRow(dt.Rows(0))
+            Return FromRow(FirstRow(SqlHelper.ExecuteDataTable("SELECT * FROM eBooks WHERE Id = @p0", id)))
         End Function
 
         ''' <summary>The book with this name (case-insensitive, trimmed); Nothing when there is none.</summary>
         Public Function GetBook(name As String) As CLS_BookInfo
-            Dim dt = SqlHelper.ExecuteDataTable("SELECT * FROM eBooks WHERE UPPER(TRIM(Name)) = UPPER(TRIM(@p0))", If(name, ""))
-            If dt.Rows.Count = 0 Then Return Nothing
-            Return FromRow(dt.Rows(0))
+            Dim r = FirstRow(SqlHelper.ExecuteDataTable("SELECT * FROM eBooks WHERE UPPER(TRIM(Name)) = UPPER(TRIM(@p0))", If(name, "")))
+            Return If(r Is Nothing, Nothing, FromRow(r))
         End Function
 
         Public Function GetId(name As String) As Integer
@@ -150,11 +147,9 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
 
         Public Sub New(id As Integer)
             Me.Id = id
-            Dim dt = SqlHelper.ExecuteDataTable("SELECT * FROM eBookTemplates WHERE Id = @p0", id)
-            If dt.Rows.Count > 0 Then
-                ParentTemplate = RInt(dt.Rows(0), "ParentTemplate")
-                Description = RStr(dt.Rows(0), "Description")
-            End If
+            Dim t = FirstRow(SqlHelper.ExecuteDataTable("SELECT * FROM eBookTemplates WHERE Id = @p0", id))
+            ParentTemplate = RInt(t, "ParentTemplate")
+            Description = RStr(t, "Description")
             For Each r As DataRow In SqlHelper.ExecuteDataTable("SELECT * FROM eBookTemplatePages WHERE TemplateId = @p0 ORDER BY [Order], NUM_DOC", id).Rows
                 Pages.Add(New CLS_TemplateHeaderPageInfo With {.Id = RInt(r, "NUM_DOC"), .TemplateId = RInt(r, "TemplateId"),
                           .Name = RStr(r, "Name"), .Description = RStr(r, "Description"), .Order = RInt(r, "Order")})

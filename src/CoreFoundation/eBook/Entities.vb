@@ -4,6 +4,10 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook
 
     ''' <summary>Tolerant readers of DataRow values (missing column or DBNull give the default).</summary>
     Friend Module DbRow
+        Friend Function FirstRow(dt As DataTable) As DataRow
+            Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0))
+        End Function
+
         Friend Function RStr(r As DataRow, col As String) As String
             If r Is Nothing OrElse Not r.Table.Columns.Contains(col) OrElse IsDBNull(r(col)) Then Return ""
             Return CStr(SqlHelper.ConvertValue(r(col), GetType(String)))
