@@ -57,7 +57,9 @@ Namespace Global.LORVAVEX.PROCNASA
     Friend Class FRM_AyudaF4
         Inherits Form
 
-        Private ReadOnly grid As New DataGridView
+        Private ReadOnly grid As New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False,
+            .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .AutoGenerateColumns = False,
+            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
         Public SelectedRow As DataRow
 
         Public Sub New(dt As DataTable, filter As String, title As String, fields() As String, headers() As String)
@@ -71,17 +73,6 @@ Namespace Global.LORVAVEX.PROCNASA
             Dim view As New DataView(dt)
             If Not String.IsNullOrWhiteSpace(filter) Then view.RowFilter = filter
 
-            With grid
-                .Dock = DockStyle.Fill
-                .ReadOnly = True
-                .AllowUserToAddRows = False
-                .AllowUserToDeleteRows = False
-                .MultiSelect = False
-                .SelectionMode = DataGridViewSelectionMode.FullRowSelect
-                .RowHeadersVisible = False
-                .AutoGenerateColumns = False
-                .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
-            End With
             For i As Integer = 0 To fields.Length - 1
                 Dim f As String = fields(i)
                 If String.IsNullOrWhiteSpace(f) OrElse Not dt.Columns.Contains(f) Then Continue For

@@ -16,13 +16,7 @@ Namespace Forms
         Public Sub New(tableName As String, numDoc As Integer)
             Me.tableName = tableName
             Me.numDoc = numDoc
-            Text = String.Format("Notas del documento {0}", numDoc)
-            Size = New Size(520, 420)
-            StartPosition = FormStartPosition.CenterParent
-            Dim buttons = PartsForms.AddOkCancel(Me)
-            Controls.Add(txtNote)
-            Controls.Add(txtHistory)
-            txtHistory.BringToFront()
+            Dim buttons = PartsForms.SetUpDialog(Me, String.Format("Notas del documento {0}", numDoc), New Size(520, 420), True, txtNote, txtHistory)
             AddHandler buttons.Item1.Click, AddressOf SaveNote
         End Sub
 
@@ -56,12 +50,7 @@ Namespace Forms
         Public Property Fields As CLS_Template_Field_Collection
 
         Public Sub New()
-            Text = "Fórmulas"
-            Size = New Size(720, 420)
-            StartPosition = FormStartPosition.CenterParent
-            PartsForms.AddOkCancel(Me, False)
-            Controls.Add(grid)
-            grid.BringToFront()
+            PartsForms.SetUpDialog(Me, "Fórmulas", New Size(720, 420), False, grid)
         End Sub
 
         Protected Overrides Sub OnLoad(e As EventArgs)
@@ -92,13 +81,7 @@ Namespace Forms
         Public Property UrlDocumentation As String
 
         Public Sub New()
-            Text = "Ayuda de teclas"
-            Size = New Size(420, 400)
-            StartPosition = FormStartPosition.CenterParent
-            PartsForms.AddOkCancel(Me, False)
-            Controls.Add(lnkUrl)
-            Controls.Add(txtKeys)
-            txtKeys.BringToFront()
+            PartsForms.SetUpDialog(Me, "Ayuda de teclas", New Size(420, 400), False, lnkUrl, txtKeys)
             AddHandler lnkUrl.LinkClicked, Sub()
                                                Try
                                                    Process.Start(UrlDocumentation)

@@ -57,22 +57,17 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBoo
 
         ''' <summary>The book's first cycle, or Nothing when it has none.</summary>
         Public Function GetCicloByBookId(bookId As Integer) As EntityObjects.InternalBooks.CLS_CicloDeFirmasInfo
-            Dim dt = SqlHelper.ExecuteDataTable("SELECT * FROM eBookSignatureCycles WHERE BookId = @p0 ORDER BY NUM_DOC", bookId)
-            If dt.Rows.Count = 0 Then Return Nothing
-            Return GetEntityObject(dt.Rows(0))
+            Return GetEntityObject(FirstRow(GetCiclosByBookId(bookId)))
         End Function
 
         Public Function GetEntityObject(id As Integer) As EntityObjects.InternalBooks.CLS_CicloDeFirmasInfo
-            Dim dt = SqlHelper.ExecuteDataTable("SELECT * FROM eBookSignatureCycles WHERE NUM_DOC = @p0", id)
-            If dt.Rows.Count = 0 Then Return Nothing
-            Return GetEntityObject(dt.Rows(0))
+            Return GetEntityObject(FirstRow(SqlHelper.ExecuteDataTable("SELECT * FROM eBookSignatureCycles WHERE NUM_DOC = @p0", id)))
         End Function
 
         Public Function GetEntityObject(row As DataRow) As EntityObjects.InternalBooks.CLS_CicloDeFirmasInfo
             If row Is Nothing Then Return Nothing
             Return New EntityObjects.InternalBooks.CLS_CicloDeFirmasInfo With {
-                .Id = CInt(row("NUM_DOC")),
-                .TipodeCiclo = If(IsDBNull(row("TipodeCiclo")), 0, CInt(row("TipodeCiclo")))}
+                .Id = RInt(row, "NUM_DOC"), .TipodeCiclo = RInt(row, "TipodeCiclo")}
         End Function
     End Class
 
@@ -117,12 +112,7 @@ Public Class xEBD320010
     Public Property CicloId As Integer
 
     Public Sub New()
-        Text = "Ciclos de firmas"
-        StartPosition = FormStartPosition.CenterParent
-        Size = New Size(480, 320)
-        Dim buttons = PartsForms.AddOkCancel(Me)
-        Controls.Add(grid)
-        grid.BringToFront()
+        Dim buttons = PartsForms.SetUpDialog(Me, "Ciclos de firmas", New Size(480, 320), True, grid)
         AddHandler grid.CellDoubleClick, Sub() buttons.Item1.PerformClick()
         AddHandler buttons.Item1.Click, Sub()
                                             If grid.CurrentRow Is Nothing Then DialogResult = DialogResult.None : Return

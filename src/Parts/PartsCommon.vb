@@ -17,6 +17,17 @@ Friend Module PartsForms
         Return Tuple.Create(ok, cancel)
     End Function
 
+    ''' <summary>Titles, sizes and centres the form, adds AddOkCancel's bar, then the controls; the last one fills the rest.</summary>
+    Friend Function SetUpDialog(form As Form, text As String, size As Size, withCancel As Boolean, ParamArray controls As Control()) As Tuple(Of Button, Button)
+        form.Text = text
+        form.Size = size
+        form.StartPosition = FormStartPosition.CenterParent
+        Dim buttons = AddOkCancel(form, withCancel)
+        form.Controls.AddRange(controls)
+        controls.Last.BringToFront()
+        Return buttons
+    End Function
+
     ''' <summary>A read-only, whole-row-selecting grid.</summary>
     Friend Function NewListGrid() As DataGridView
         Return New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False,
