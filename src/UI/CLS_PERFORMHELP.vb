@@ -23,7 +23,6 @@ Public Class CLS_PERFORMHELP
         If m_Filter.Trim <> "" Then sql &= " WHERE " & m_Filter
         Dim dt As DataTable = Global.LORVAVEX.PROCNASA.DataAccess.SqlHelper.ExecuteDataTable(sql)
 
-        ' The picker shows all six columns, each under its header.
         Dim row As DataRow = Nothing
         Using frm As New Global.LORVAVEX.PROCNASA.FRM_AyudaF4(dt, "", m_Info.Description, fields, headers)
             If frm.ShowDialog() = DialogResult.OK Then row = frm.SelectedRow

@@ -214,7 +214,7 @@ Namespace Global.LORVAVEX.PROCNASA.DataAccess
             Return dt
         End Function
 
-        Public Shared Function MapDeclaredType(declared As String) As Type
+        Private Shared Function MapDeclaredType(declared As String) As Type
             Dim t As String = If(declared, "").Trim().ToUpperInvariant()
             If t.Contains("BOOL") OrElse t = "BIT" Then Return GetType(Boolean)
             If t.Contains("DATE") OrElse t.Contains("TIME") Then Return GetType(DateTime)
