@@ -132,14 +132,15 @@ Public Class CLS_Book_Document
         End Try
     End Sub
 
-    ''' <summary>The totals row: for each Double column, the sum of that detail column over the live rows.</summary>
+    ''' <summary>The totals row: for each totalizable detail field, the sum of its column over the live rows.</summary>
     Public Sub UpdateTotals()
         Dim tot = TotalsRow()
         If tot Is Nothing Then Exit Sub
         Dim det = DetailTable
+        Dim totalized = DetailFields().Where(Function(f) f.isTotalizable).Select(Function(f) f.FieldName).ToList()
         For Each c As DataColumn In tot.Table.Columns
             If Not GetType(Double).Equals(c.DataType) Then Continue For
-            If det Is Nothing OrElse Not det.Columns.Contains(c.ColumnName) Then
+            If det Is Nothing OrElse Not det.Columns.Contains(c.ColumnName) OrElse Not totalized.Contains(c.ColumnName, StringComparer.OrdinalIgnoreCase) Then
                 tot(c) = DBNull.Value
             Else
                 tot(c) = SumColumn(det, c.ColumnName)

@@ -42,7 +42,8 @@ Public Class DocumentTests
             Load(c, "1")
             Assert.Equal("Comercial del Norte", Editor(c, "NOMBRE").Text)
             Assert.Equal({"Cuaderno profesional", "Bolígrafo azul"}, GridTexts(c))
-            Assert.Equal(375.0, CDbl(CType(c.dgvSummatories.DataSource, DataTable).Rows(0)("IMPORTE")))
+            Dim totals = CType(c.dgvSummatories.DataSource, DataTable).Rows(0)
+            Assert.Equal({375.0, Nothing}, {totals("IMPORTE"), If(IsDBNull(totals("CANTIDAD")), Nothing, totals("CANTIDAD"))})
             Assert.True(c.picEdit.Visible)
             Assert.Equal("Capturado por demo", c.lblDocumentInformation.Text)
 
