@@ -99,7 +99,7 @@ Public Class CLS_Book_Document
             Dim detFormulas = DetailFields().Where(Function(f) Not String.IsNullOrWhiteSpace(f.Formula)).OrderBy(Function(f) f.CalculationOrder).ToList()
             If det IsNot Nothing AndAlso detFormulas.Count > 0 Then
                 For Each r As DataRow In det.Rows
-                    If Not IsLive(r) OrElse IsBlankRow(r) Then Continue For
+                    If Not IsLive(r) OrElse BL.CLS_Book_Document.IsEmptyDetail(r) Then Continue For
                     For Each f In detFormulas
                         If det.Columns.Contains(f.FieldName) Then SetCalculated(r, f, hdr, det)
                     Next
@@ -243,7 +243,7 @@ Public Class CLS_Book_Document
                 If Not f.isMandatory OrElse Not det.Columns.Contains(f.FieldName) Then Continue For
                 Dim n As Integer = 0
                 For Each r As DataRow In det.Rows
-                    If Not IsLive(r) OrElse IsBlankRow(r) Then Continue For
+                    If Not IsLive(r) OrElse BL.CLS_Book_Document.IsEmptyDetail(r) Then Continue For
                     n += 1
                     If IsEmptyValue(r(f.FieldName)) Then
                         missing.Add(String.Format("{0} (renglón {1})", f.Description, n))
@@ -256,11 +256,6 @@ Public Class CLS_Book_Document
         MessageBox.Show("Los siguientes campos son obligatorios: " & String.Join(", ", missing), "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         If firstEditor IsNot Nothing AndAlso firstEditor.CanFocus Then firstEditor.Focus()
         Return False
-    End Function
-
-    ''' <summary>A detail row left blank (Mono's grid commits one when its new-row line is entered): neither calculated nor checked, and not saved.</summary>
-    Private Shared Function IsBlankRow(r As DataRow) As Boolean
-        Return r.Table.Columns.Cast(Of DataColumn)().All(Function(c) c.ColumnName.ToUpper = "IDDET" OrElse c.ColumnName.ToUpper = "CVE_ENC" OrElse IsEmptyValue(r(c)) OrElse False.Equals(r(c)))
     End Function
 
     Friend Shared Function IsLive(r As DataRow) As Boolean

@@ -237,7 +237,8 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
                                  String.Join(", ", cols.Select(Function(c, i) "@p" & i)))
         End Function
 
-        Private Shared Function IsEmptyDetail(r As DataRow) As Boolean
+        ''' <summary>A detail row with no value but its keys (Mono's grid commits one when its new-row line is entered): not saved, nor calculated or checked.</summary>
+        Friend Shared Function IsEmptyDetail(r As DataRow) As Boolean
             For Each c As DataColumn In r.Table.Columns
                 If IsKey(c.ColumnName, DetailKeys) Then Continue For
                 Dim v = r(c)
