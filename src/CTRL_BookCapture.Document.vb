@@ -31,8 +31,7 @@ Partial Public Class CTRL_BookCapture
     ''' <summary>True when the header row is a document not saved yet.</summary>
     Private Function HasNewDocumentRow() As Boolean
         If m_BookDoc Is Nothing OrElse m_BookDoc.dtEnc Is Nothing OrElse m_BookDoc.dtEnc.Rows.Count = 0 Then Return False
-        Dim v As Object = m_BookDoc.dtEnc.Rows(0)("NUM_DOC")
-        Return IsDBNull(v) OrElse Not IsNumeric(v) OrElse CInt(v) <= 0
+        Return LoadedDocumentNumber() <= 0
     End Function
 
     ''' <summary>The NUM_DOC of the loaded document, or 0.</summary>
