@@ -16,10 +16,15 @@ Partial Public Class CTRL_BookCapture
         End Try
     End Sub
 
-    ''' <summary>Windows Forms raises KeyDown on the focused child only: the command keys it gets reach EC110013_KeyDown too.</summary>
+    ''' <summary>The keys that EC110013_KeyDown answers.</summary>
+    Private Shared ReadOnly CommandKeys As Keys() = {Keys.N, Keys.G, Keys.B, Keys.I, Keys.A, Keys.S, Keys.R}.Select(Function(k) k Or Keys.Control).
+        Concat({Keys.A, Keys.S, Keys.D, Keys.C, Keys.P, Keys.L, Keys.Z}.Select(Function(k) k Or Keys.Alt)).ToArray()
+
+    ''' <summary>Windows Forms raises KeyDown on the focused child only: a command key it gets reaches EC110013_KeyDown instead, and goes no further.</summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        If msg.HWnd <> Handle AndAlso (keyData And (Keys.Control Or Keys.Alt)) <> Keys.None Then OnKeyDown(New KeyEventArgs(keyData))
-        Return MyBase.ProcessCmdKey(msg, keyData)
+        If msg.HWnd = Handle OrElse Not CommandKeys.Contains(keyData) Then Return MyBase.ProcessCmdKey(msg, keyData)
+        OnKeyDown(New KeyEventArgs(keyData))
+        Return True
     End Function
 
     ''' <summary>Creates the document object shared by the header controls and the grids.</summary>
@@ -107,8 +112,11 @@ Partial Public Class CTRL_BookCapture
             Exit Sub
         End If
 
+        If Me.dgvDetail IsNot Nothing AndAlso Not Me.dgvDetail.EndEdit() Then
+            MessageBox.Show("El detalle tiene un valor no válido; corríjalo antes de grabar.", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Exit Sub
+        End If
         SetProgramMessage("Grabando el documento...")
-        If Me.dgvDetail IsNot Nothing Then Me.dgvDetail.EndEdit()
         Dim number As Integer = m_BookDoc.Save()
         PerformStep()
 

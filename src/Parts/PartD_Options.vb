@@ -168,7 +168,7 @@ Public Class XtraMinetraToolBar
         Dim dt = SqlHelper.ExecuteDataTable(String.Format("SELECT NUM_DOC, {0} FROM {1} WHERE Usuario = @p0 ORDER BY NUM_DOC", String.Join(", ", columns), table), login)
         Using frm As New Form With {.Text = table, .Size = New Size(640, 400), .StartPosition = FormStartPosition.CenterScreen}
             Dim rows As New BindingSource(dt, "")
-            Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .DataSource = rows, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
+            Dim grid As New CLS_EBOOKCAPTURA_DATAGRIDVIEW With {.AutoGenerateColumns = True, .Dock = DockStyle.Fill, .DataSource = rows, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
             frm.Controls.Add(grid)
             PartsForms.AddOkCancel(frm)
             AddHandler frm.Load, Sub() grid.Columns("NUM_DOC").Visible = False

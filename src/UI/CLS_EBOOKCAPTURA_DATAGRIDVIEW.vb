@@ -33,18 +33,19 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
         AutoGenerateColumns = False
         AllowUserToAddRows = True
         AllowUserToDeleteRows = True
-        SelectionMode = DataGridViewSelectionMode.CellSelect
+        SelectionMode = DataGridViewSelectionMode.RowHeaderSelect
         EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
         RowHeadersWidth = 24
         BackgroundColor = SystemColors.Window
         MinimumSize = New Size(0, 120)
     End Sub
 
-    ''' <summary>The table a grid shows, directly or through a DataView.</summary>
+    ''' <summary>The table a grid shows, directly or through a DataView or a BindingSource.</summary>
     Friend Shared Function TableOf(grid As DataGridView) As DataTable
         If grid Is Nothing Then Return Nothing
         Dim dt = TryCast(grid.DataSource, DataTable)
         If dt Is Nothing AndAlso TypeOf grid.DataSource Is DataView Then dt = CType(grid.DataSource, DataView).Table
+        If dt Is Nothing AndAlso TypeOf grid.DataSource Is BindingSource Then dt = TryCast(CType(grid.DataSource, BindingSource).DataSource, DataTable)
         Return dt
     End Function
 
@@ -89,6 +90,45 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
         Next
     End Sub
 
+    ''' <summary>True while a key other than Delete moves the current cell.</summary>
+    Private m_KeyMove As Boolean
+
+    ''' <summary>Mono's Delete removes the chosen rows without UserDeletedRow: the totals follow here.</summary>
+    Protected Overrides Function ProcessDataGridViewKey(e As KeyEventArgs) As Boolean
+        m_KeyMove = e.KeyCode <> Keys.Delete
+        Try
+            Dim handled As Boolean = MyBase.ProcessDataGridViewKey(e)
+            If handled AndAlso e.KeyCode = Keys.Delete Then CLS_Book_Document.Recalculate(DocumentUI)
+            Return handled
+        Finally
+            m_KeyMove = False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Mono's grid turns its new-row line into a bound row in ways that lose or double rows. Here the
+    ''' user's step onto that line (a key or a click) adds an empty detail row in its place, or goes
+    ''' to the empty row above it; any other move there (rows removed under the current cell) leaves no current cell.
+    ''' </summary>
+    Protected Overrides Function SetCurrentCellAddressCore(columnIndex As Integer, rowIndex As Integer, setAnchorCellAddress As Boolean, validateCurrentCell As Boolean, throughMouseClick As Boolean) As Boolean
+        Dim dt = TableOf(Me)
+        If rowIndex < 0 OrElse rowIndex <> NewRowIndex OrElse dt Is Nothing Then Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+        If Not (m_KeyMove OrElse throughMouseClick) Then
+            MyBase.SetCurrentCellAddressCore(-1, -1, setAnchorCellAddress, validateCurrentCell, False)
+            Return False
+        End If
+        If Not EndEdit() Then Return False
+        Dim above = If(rowIndex > 0, TryCast(Rows(rowIndex - 1).DataBoundItem, DataRowView), Nothing)
+        If above IsNot Nothing AndAlso BL.CLS_Book_Document.IsEmptyDetail(above.Row) Then
+            rowIndex -= 1
+        Else
+            AllowUserToAddRows = False
+            dt.Rows.Add(dt.NewRow())
+            AllowUserToAddRows = True
+        End If
+        Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+    End Function
+
     Protected Overrides Sub OnCellEnter(e As DataGridViewCellEventArgs)
         MyBase.OnCellEnter(e)
         If e.ColumnIndex < 0 OrElse e.ColumnIndex >= Columns.Count Then Exit Sub
@@ -106,11 +146,6 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
     Protected Overrides Sub OnLeave(e As EventArgs)
         MyBase.OnLeave(e)
         If DataSource IsNot Nothing AndAlso EndEdit() Then BindingContext(DataSource).EndCurrentEdit()
-    End Sub
-
-    Protected Overrides Sub OnUserDeletedRow(e As DataGridViewRowEventArgs)
-        MyBase.OnUserDeletedRow(e)
-        CLS_Book_Document.Recalculate(DocumentUI)
     End Sub
 
     Protected Overrides Sub OnDataError(displayErrorDialogIfNoHandler As Boolean, e As DataGridViewDataErrorEventArgs)
@@ -179,6 +214,18 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
                 Return False
             End If
 
+            ' Every value is converted before the detail changes: a bad one leaves it as it was.
+            Dim newRows As New List(Of DataRow)
+            For k As Integer = 1 To records.Count - 1
+                Dim rec = records(k)
+                If rec.All(Function(s) s.Trim = "") Then Continue For
+                Dim nr = dt.NewRow()
+                For Each m In map
+                    If m.Key < rec.Count Then nr(m.Value) = ToColumnValue(rec(m.Key), m.Value.DataType)
+                Next
+                newRows.Add(nr)
+            Next
+
             CancelEdit()
             EndEdit()
             ' The grid's new-row placeholder must not become a row while the rows are replaced.
@@ -191,15 +238,7 @@ Public Class CLS_EBOOKCAPTURA_DATAGRIDVIEW
                     If r.RowState = DataRowState.Detached Then Continue For
                     If r.RowState <> DataRowState.Deleted Then r.Delete()
                 Next
-                For k As Integer = 1 To records.Count - 1
-                    Dim rec = records(k)
-                    If rec.All(Function(s) s.Trim = "") Then Continue For
-                    Dim nr = dt.NewRow()
-                    For Each m In map
-                        If m.Key < rec.Count Then nr(m.Value) = ToColumnValue(rec(m.Key), m.Value.DataType)
-                    Next
-                    dt.Rows.Add(nr)
-                Next
+                newRows.ForEach(AddressOf dt.Rows.Add)
             Finally
                 AllowUserToAddRows = allowAdd
             End Try

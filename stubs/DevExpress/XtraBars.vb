@@ -247,6 +247,14 @@ Namespace DevExpress.XtraBars.Ribbon
         End Sub
     End Class
 
+    ''' <summary>A ribbon's button: a click runs its item and leaves the focus where it was.</summary>
+    Friend Class RibbonButton
+        Inherits Button
+        Public Sub New()
+            SetStyle(ControlStyles.Selectable, False)
+        End Sub
+    End Class
+
     ''' <summary>
     ''' A ribbon docked at the top: one tab per page, each group a framed row of buttons, one
     ''' button per item link. A button runs its item's PerformClick; Enabled, Caption and
@@ -283,7 +291,7 @@ Namespace DevExpress.XtraBars.Ribbon
                     Dim box As New GroupBox With {.Text = group.Text, .Name = group.Name}
                     tp.Controls.Add(box)
                     For Each item As BarItem In group.ItemLinks
-                        Dim b As New Button With {.Tag = item, .TextImageRelation = TextImageRelation.ImageAboveText, .FlatStyle = FlatStyle.Flat}
+                        Dim b As New RibbonButton With {.Tag = item, .TextImageRelation = TextImageRelation.ImageAboveText, .FlatStyle = FlatStyle.Flat}
                         b.FlatAppearance.BorderSize = 0
                         AddHandler b.Click, Sub(s, e) DirectCast(DirectCast(s, Control).Tag, BarItem).PerformClick()
                         box.Controls.Add(b)

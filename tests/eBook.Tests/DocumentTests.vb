@@ -107,44 +107,71 @@ Public Class DocumentTests
         End Using
     End Sub
 
+    ''' <summary>Book 1's screen on a new document, the client's name typed.</summary>
+    Private Shared Function NewOrder(ui As Ui) As CTRL_BookCapture
+        Dim c = ui.OpenBook(1).BookCapture
+        Ui.Click(Editor(c, "NOMBRE"))
+        Ui.Input("type Cliente")
+        Return c
+    End Function
+
+    ''' <summary>Detail rows typed one after another with Tab are all saved, with the next number and their formulas.</summary>
     <Fact>
     Public Sub CtrlGSavesANewDocumentWithTheNextNumberAndItsFormulas()
         Using ui As New Ui()
-            Dim c = ui.OpenBook(1).BookCapture
-            Load(c, "")
-            Editor(c, "NOMBRE").Text = "Nuevo cliente"
-            Dim g = c.dgvDetail
-            g.Focus()
-            g.CurrentCell = g.Rows(0).Cells("DESCRIPCION")
-            For Each cell In {"DESCRIPCION=Lápiz", "CANTIDAD=4", "PRECIO=2.5"}
-                g.CurrentCell = g.Rows(g.CurrentCell.RowIndex).Cells(cell.Split("="c)(0))
-                g.BeginEdit(True)
-                g.EditingControl.Text = cell.Split("="c)(1)
-                g.NotifyCurrentCellDirty(True)
-            Next
-            Press(g.EditingControl, Keys.Control Or Keys.G)
+            Dim c = NewOrder(ui)
+            Ui.ClickCell(c.dgvDetail, "DESCRIPCION", 0)
+            Ui.Input("type Lapiz", "key Tab", "type 4", "key Tab", "type 2.5", "key Tab Tab", "type Sobres", "key Tab", "type 5", "key Tab", "type 3", "key ctrl+g")
             Assert.Equal({"Documento grabado correctamente."}, ui.Messages)
             Assert.Equal("3", c.txtNumDoc.Text)
-            Assert.Equal("demo", Scalar("SELECT usuario FROM PedidosENC WHERE NUM_DOC = 3 AND NOMBRE = 'Nuevo cliente'"))
-            Assert.Equal("Lápiz 10.0", Scalar("SELECT GROUP_CONCAT(DESCRIPCION || ' ' || IMPORTE) FROM PedidosDET d JOIN PedidosENC e ON e.CVE_ENC = d.CVE_ENC WHERE e.NUM_DOC = 3"))
-            Assert.Equal(10.0, CDbl(CType(c.dgvSummatories.DataSource, DataTable).Rows(0)("IMPORTE")))
+            Assert.Equal("demo", Scalar("SELECT usuario FROM PedidosENC WHERE NUM_DOC = 3 AND NOMBRE = 'Cliente'"))
+            Assert.Equal("Lapiz 10.0,Sobres 15.0", Scalar("SELECT GROUP_CONCAT(DESCRIPCION || ' ' || IMPORTE) FROM PedidosDET d JOIN PedidosENC e ON e.CVE_ENC = d.CVE_ENC WHERE e.NUM_DOC = 3"))
+            Assert.Equal(25.0, CDbl(CType(c.dgvSummatories.DataSource, DataTable).Rows(0)("IMPORTE")))
             Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM Bitacora WHERE Text LIKE '%Graba el documento [3]%'"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub SavesAnExistingDocumentAndDeletesItsRemovedDetailRows()
+    Public Sub ACommandKeyDoesItsJobAndTypesNothing()
+        Using ui As New Ui()
+            Dim c = ui.OpenBook(1).BookCapture
+            Ui.Click(c.txtNumDoc)
+            Ui.Input("type 1", "key Tab")
+            Ui.Click(Editor(c, "NOMBRE"))
+            Ui.Input("key End ctrl+g")
+            Assert.Equal({"Documento grabado correctamente."}, ui.Messages)
+            Assert.Equal("Comercial del Norte", Editor(c, "NOMBRE").Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADetailValueThatCannotBeTakenStopsTheSave()
+        Using ui As New Ui()
+            Dim c = NewOrder(ui)
+            Ui.ClickCell(c.dgvDetail, "CANTIDAD", 0)
+            Ui.Input("type muchos", "key ctrl+g")
+            Assert.Equal({"El detalle tiene un valor no válido; corríjalo antes de grabar."}, ui.Messages)
+            Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM PedidosENC"))
+        End Using
+    End Sub
+
+    ''' <summary>A row chosen by its header goes with Delete; Enter and Down step onto the new-row line, where the save finds the cursor.</summary>
+    <Fact>
+    Public Sub ARowChosenByItsHeaderIsDeletedAndTheSavedGridKeepsOneNewRowLine()
         Using ui As New Ui()
             Dim c = ui.OpenBook(1).BookCapture
             Load(c, "1")
-            c.BookDataset.dtDet.Rows(1).Delete()
-            c.BookDataset.dtDet.Rows(0)("CANTIDAD") = 2.0
-            c.SaveBarButtonItem.PerformClick()
-            Ui.Pump(100)
+            Dim g = c.dgvDetail
+            Ui.ClickCell(g, Nothing, 1)
+            Ui.Input("key Delete")
+            Assert.Equal(255.0, CDbl(CType(c.dgvSummatories.DataSource, DataTable).Rows(0)("IMPORTE")))
+            Ui.ClickCell(g, "CANTIDAD", 0)
+            Ui.Input("type 12", "key Return", "key Down", "key ctrl+g")
             Assert.Equal({"Documento grabado correctamente."}, ui.Messages)
-            Assert.Equal(51.0, Scalar("SELECT SUM(IMPORTE) FROM PedidosDET WHERE CVE_ENC = 1"))
-            Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM PedidosDET WHERE CVE_ENC = 1"))
-            Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM PedidosENC"))
+            Assert.Equal("Cuaderno profesional 306.0", Scalar("SELECT GROUP_CONCAT(DESCRIPCION || ' ' || IMPORTE) FROM PedidosDET WHERE CVE_ENC = 1"))
+            Assert.Equal({"Cuaderno profesional"}, GridTexts(c))
+            Assert.True(g.Rows(1).IsNewRow)
+            Ui.ClickCell(g, "PRECIO", 0)
         End Using
     End Sub
 

@@ -181,6 +181,7 @@ Public Class PartDTests
     <Theory>
     <InlineData("cantidad|Descripcion|IDDET|OTRA", "3|Sobre|99|x", "Sobre|3||")>
     <InlineData("OTRA", "x", "El archivo no tiene columnas del detalle.")>
+    <InlineData("CANTIDAD", "muchos", "ImportDetailDataFromTempExcel: 'muchos' no es un número.")>
     Public Sub SpreadsheetImportMatchesColumnsByName(header As String, values As String, expected As String)
         Using ui As New Ui()
             Dim capture = OpenDocument(ui, "1")

@@ -82,6 +82,18 @@ Public Class PartFTests
     End Sub
 
     <Fact>
+    Public Sub ADetailRowTypedInTheGeneralBookIsSavedWithTheRest()
+        Using ui As New Ui()
+            Dim host = Open()
+            Ui.ClickCell(host.Integrator.CtrL_BookCapture1.dgvDetail, "DESCRIPCION", 2)
+            Ui.Input("type Sobres", "key Tab", "type 2", "key Tab", "type 3", "key Tab")
+            host.SaveItem.PerformClick()
+            Ui.Pump()
+            Assert.Equal("255.0,120.0,6.0", SqlHelper.ExecuteScalar("SELECT GROUP_CONCAT(IMPORTE) FROM PedidosDET WHERE CVE_ENC = 1"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheProcessButtonRunsItsProcessForTheSavedDocument()
         Using ui As New Ui()
             Dim mark = IO.Path.Combine(IO.Path.GetTempPath(), "ebook-process-1")

@@ -36,6 +36,46 @@ Public Class Ui
         Loop While DateTime.Now < until
     End Sub
 
+    ''' <summary>
+    ''' Input as a user gives it: each xdotool command (type TEXT, key KEYS, ...) reaches the focused window, and
+    ''' the program's own message loop handles it until no dialog is open; an exception that the loop meets fails the test.
+    ''' </summary>
+    Public Shared Sub Input(ParamArray commands As String())
+        For Each line In commands
+            Process.Start("xdotool", line).WaitForExit()
+        Next
+        Dim failure As Exception = Nothing
+        Dim context As New ApplicationContext
+        Dim settle As New Timer With {.Interval = 400}
+        AddHandler settle.Tick, Sub()
+                                    If Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Modal) Then Return
+                                    settle.Stop()
+                                    context.ExitThread()
+                                End Sub
+        Dim onError As Threading.ThreadExceptionEventHandler = Sub(sender, e)
+                                                                    failure = e.Exception
+                                                                    context.ExitThread()
+                                                                End Sub
+        AddHandler Application.ThreadException, onError
+        settle.Start()
+        Application.Run(context)
+        RemoveHandler Application.ThreadException, onError
+        settle.Dispose()
+        If failure IsNot Nothing Then Throw failure
+    End Sub
+
+    ''' <summary>A click on a control, at the given point or in its middle.</summary>
+    Public Shared Sub Click(target As Control, Optional at As Point? = Nothing)
+        Dim p = target.PointToScreen(If(at, New Point(target.Width \ 2, target.Height \ 2)))
+        Input(String.Format("mousemove {0} {1}", p.X, p.Y), "click 1")
+    End Sub
+
+    ''' <summary>A click on a grid's cell, or on its row header when column is Nothing.</summary>
+    Public Shared Sub ClickCell(grid As DataGridView, column As String, row As Integer)
+        Dim r = grid.GetCellDisplayRectangle(If(column Is Nothing, -1, grid.Columns(column).Index), row, False)
+        Click(grid, New Point(r.X + 5, r.Y + r.Height \ 2))
+    End Sub
+
     ''' <summary>Opens the example's window for a book, as its start command does, and waits for the load.</summary>
     Public Function OpenBook(bookId As Integer) As eBookExample.HostForm
         Dim host = eBookExample.HostForm.ForBook(bookId)
