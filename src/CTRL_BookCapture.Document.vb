@@ -130,6 +130,19 @@ Partial Public Class CTRL_BookCapture
         End If
     End Sub
 
+    ''' <summary>Whether the last formIsValid passed: the save closes a child book with OK either way.</summary>
+    Private m_FormChecked As Boolean
+
+    ''' <summary>
+    ''' Saves a child book's accepted document as the book's own save does (numbering, log row, special
+    ''' events) when it passed the save's checks; returns its number, 0 when nothing was saved.
+    ''' </summary>
+    Friend Function SaveAcceptedChildDocument() As Integer
+        If Not m_FormChecked OrElse m_BookDoc.ValidateDocumentforModification() <= 0 Then Return 0
+        SaveDocument(False)
+        Return If(m_SavedDocument, SavedDocumentNumber, 0)
+    End Function
+
     ''' <summary>The header needs a row and every mandatory field a value.</summary>
     Private Function formIsValid() As Boolean
         If objDocumentUI Is Nothing OrElse m_BookDoc Is Nothing OrElse m_BookDoc.dtEnc Is Nothing Then Return False
@@ -144,7 +157,8 @@ Partial Public Class CTRL_BookCapture
             End If
             objDocumentUI.HeaderTable = m_BookDoc.dtEnc
         End If
-        Return objDocumentUI.DataIsValid()
+        m_FormChecked = objDocumentUI.DataIsValid()
+        Return m_FormChecked
     End Function
 
 End Class

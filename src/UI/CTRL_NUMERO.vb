@@ -66,11 +66,8 @@ Public Class CTRL_NUMERO
 
                 If frm.ShowDialog(FindFormOrOwner()) <> DialogResult.OK OrElse Not cap.SavedDocument Then Exit Sub
 
-                ' A child book does not save itself: its accepted document is saved here.
-                Dim saved As Integer = cap.SavedDocumentNumber
-                If saved <= 0 AndAlso cap.BookDataset IsNot Nothing AndAlso cap.BookDataset.dtEnc IsNot Nothing AndAlso cap.BookDataset.dtEnc.Rows.Count > 0 Then
-                    saved = cap.BookDataset.Save()
-                End If
+                ' A child book does not save itself: its accepted document is saved here when it passed the checks.
+                Dim saved As Integer = cap.SaveAcceptedChildDocument()
                 If saved > 0 Then
                     Editor.EditValue = CDbl(saved)
                     lnkNumero.Tag = saved

@@ -284,6 +284,27 @@ Public Class DocumentTests
         End Using
     End Sub
 
+    ''' <summary>Book 6's link opens a new order: Aceptar saves it as the book's own save does (log row) and links it, only when it is valid.</summary>
+    <Theory>
+    <InlineData("", 2L)>
+    <InlineData("Cliente ligado", 3L)>
+    Public Sub ALinkedNewDocumentIsSavedAndLinkedOnlyWhenValid(name As String, orders As Long)
+        Using ui As New Ui()
+            Dim field = ui.OpenBook(6).BookCapture.objDocumentUI.HeaderPanel.Controls.OfType(Of CTRL_NUMERO)().Single(Function(x) x.Field.LinkToBook > 0)
+            ui.OnDialog = Sub(f) f.BeginInvoke(Sub() ' its message box comes after this tick
+                                                   Ui.Pump()
+                                                   Dim child = f.Controls.OfType(Of CTRL_BookCapture)().Single()
+                                                   Editor(child, "NOMBRE").Text = name
+                                                   child.SaveBarButtonItem.PerformClick()
+                                               End Sub)
+            GetType(LinkLabel).GetMethod("OnLinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(field.lnkNumero, {New LinkLabelLinkClickedEventArgs(field.lnkNumero.Links(0))})
+            Ui.Pump(100)
+            Assert.Equal(orders, Scalar("SELECT COUNT(*) FROM PedidosENC"))
+            Assert.Equal(orders - 2, Scalar("SELECT COUNT(*) FROM Bitacora WHERE Text LIKE '%Graba el documento [3]%'"))
+            Assert.Equal(If(name = "", Nothing, CObj(3.0)), field.Editor.EditValue)
+        End Using
+    End Sub
+
     ''' <summary>Each special event runs eBookExample.Program.Confirm, which asks "¿Seguro?"; the before-save answer decides.</summary>
     <Theory>
     <InlineData(1, DialogResult.Yes, 2, True)>
