@@ -25,6 +25,8 @@ Namespace Forms
         Public Property PredefinedFilter As String = ""
         Public Property Book As CLS_BookInfo
         Public Property SelectedDocument As Integer
+        ''' <summary>True (all but the import) lists to a user with DocumentosLibro and without Admin_CatalogosGenerales his own documents only, as F4 help does.</summary>
+        Protected OwnDocumentsOnly As Boolean = True
 
         Public Sub New()
             Text = "Búsqueda avanzada"
@@ -90,6 +92,11 @@ Namespace Forms
             Dim args As New List(Of Object)
             Dim filter = BuildFilter(PredefinedFilter, valuesGrid.Rows.Cast(Of DataGridViewRow)().Select(
                                      Function(r) New KeyValuePair(Of CLS_Template_Fields, String)(CType(r.Tag, CLS_Template_Fields), CStr(r.Cells(1).Value))), args)
+            Dim user = Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario
+            If OwnDocumentsOnly AndAlso Not user.Permisos(Global.LORVAVEX.PROCNASA.EnumPermisos.Admin_CatalogosGenerales) AndAlso user.Permisos(Global.LORVAVEX.PROCNASA.EnumPermisos.DocumentosLibro) Then
+                filter = If(filter = "", "", filter & " AND ") & "usuario = @p" & args.Count
+                args.Add(user.Login)
+            End If
             Dim sql = String.Format("SELECT * FROM [{0}]{1} ORDER BY NUM_DOC", Book.HeaderTableName, If(filter = "", "", " WHERE " & filter))
             grid.DataSource = SqlHelper.ExecuteDataTable(sql, args.ToArray())
             ShowFieldColumns()
@@ -127,6 +134,7 @@ Namespace Forms
 
         Public Sub New()
             Text = "Importar documento"
+            OwnDocumentsOnly = False
             searchBar.Items.Insert(0, New ToolStripSeparator)
             searchBar.Items.Insert(0, tscBooks)
             searchBar.Items.Insert(0, New ToolStripLabel("Book:"))

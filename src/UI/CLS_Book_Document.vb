@@ -326,8 +326,11 @@ Public Class CLS_Book_Document
             Dim hdr = HeaderRow()
             If hdr IsNot Nothing AndAlso hdr.Table.Columns.Contains(n.Field.FieldName) Then hdr(n.Field.FieldName) = DBNull.Value
         Next
-        ' Called after an import filled the tables: Mono's grid leaves out the last row added while it shows the new-row line.
+        ' Called after an import filled the tables: Mono's grid leaves out the last row added while it shows the new-row line,
+        ' and the totals and the label are those of the imported rows and of a new document.
         If m_Detail IsNot Nothing AndAlso m_Detail.AllowUserToAddRows Then m_Detail.AllowUserToAddRows = False : m_Detail.AllowUserToAddRows = True
+        UpdateTotals()
+        If m_lblInfo IsNot Nothing Then m_lblInfo.Text = ""
     End Sub
 
 End Class

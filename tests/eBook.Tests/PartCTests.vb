@@ -58,17 +58,22 @@ Public Class PartCTests
         End Using
     End Sub
 
+    ''' <summary>Imports the first document of PEDIDOS_SUCURSAL through the import dialog.</summary>
+    Private Shared Sub ImportFromBranch(ui As Ui, c As CTRL_BookCapture)
+        ui.OnDialog = Sub(f)
+                          Dim books = CType(f, EB140016).tscBooks
+                          books.SelectedIndex = books.Items.Cast(Of Object)().ToList().FindIndex(Function(b) b.Name = "PEDIDOS_SUCURSAL")
+                          Click(f, "btnOK")
+                      End Sub
+        c.ImportDocumentBarButtonItem.PerformClick()
+        Ui.Pump()
+    End Sub
+
     <Fact>
     Public Sub ImportsADocumentOfAnotherBookAsANewUnsavedOne()
         Using ui As New Ui()
             Dim c = ui.OpenBook(1).BookCapture
-            ui.OnDialog = Sub(f)
-                              Dim books = CType(f, EB140016).tscBooks
-                              books.SelectedIndex = books.Items.Cast(Of Object)().ToList().FindIndex(Function(b) b.Name = "PEDIDOS_SUCURSAL")
-                              Click(f, "btnOK")
-                          End Sub
-            c.ImportDocumentBarButtonItem.PerformClick()
-            Ui.Pump()
+            ImportFromBranch(ui, c)
             Assert.Equal("Abarrotes del Sur", Header(c, "NOMBRE"))
             Assert.Equal({"Folder"}, c.dgvDetail.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells("DESCRIPCION").Value)))
             Assert.Equal("", c.txtNumDoc.Text)
@@ -76,6 +81,40 @@ Public Class PartCTests
             Assert.True(IsDBNull(c.BookDataset.dtEnc.Rows(0)("NUM_DOC")) AndAlso IsDBNull(c.BookDataset.dtEnc.Rows(0)("PEDIDO_ORIGEN")))
             Assert.Equal(1L, SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM Bitacora WHERE Text LIKE '%Intenta la importación del documento [1]'"))
             Assert.Empty(ui.Messages)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnImportOverALoadedDocumentShowsTheImportedTotalsAndANewDocumentsLabel()
+        Using ui As New Ui()
+            SqlHelper.ExecuteNonQuery("INSERT INTO PedidosSucDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES (1, 'Sobre', 2, 8.5, 17.0)")
+            Dim c = ui.OpenBook(1).BookCapture
+            c.txtNumDoc.Focus()
+            c.txtNumDoc.Text = "1"
+            c.SelectNextControl(c.txtNumDoc, True, True, True, True)
+            ImportFromBranch(ui, c)
+            Assert.Equal(31.0, CType(c.dgvSummatories.DataSource, DataTable).Rows(0)("IMPORTE"))
+            Assert.Equal("", c.lblDocumentInformation.Text)
+        End Using
+    End Sub
+
+    ''' <summary>Without Admin_CatalogosGenerales, DocumentosLibro lists the user's own documents only, as F4 help does.</summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub TheSearchAndNavigateListsShowOnlyTheDocumentsTheUserMayOpen(search As Boolean)
+        Using ui As New Ui()
+            Dim list = ""
+            ui.OnDialog = Sub(f)
+                              list = Found(f)
+                              Click(f, "btnCancel")
+                          End Sub
+            Dim c = ui.OpenBook(1).BookCapture
+            Dim button = If(search, c.AdvancedSearchBarButtonItem, c.NavigateRowsBarButtonItem)
+            button.Visibility = BarItemVisibility.Always
+            button.PerformClick()
+            Ui.Pump()
+            Assert.Equal("1", list)
         End Using
     End Sub
 
@@ -109,7 +148,7 @@ Public Class PartCTests
 
     <Fact>
     Public Sub NavigateRowsWhenShownLoadsTheChosenDocument()
-        Using ui As New Ui()
+        Using ui As New Ui("demo", "0,8")
             Dim c = ui.OpenBook(1).BookCapture
             Assert.Equal(BarItemVisibility.Never, c.NavigateRowsBarButtonItem.Visibility)
             c.NavigateRowsBarButtonItem.Visibility = BarItemVisibility.Always
@@ -133,7 +172,7 @@ Public Class PartCTests
     <InlineData("usuario = 'demo'", "", "", "1")>
     <InlineData("usuario = 'demo'", "Nombre del cliente", "papel", "")>
     Public Sub SearchFilterJoinsThePredefinedFilterAndTheGivenValues(predefined As String, caption As String, value As String, expected As String)
-        Using ui As New Ui()
+        Using ui As New Ui("demo", "0")
             Dim book = New BL.CLS_Book().GetBook(1)
             Using f As New xEBB140017 With {.Book = book, .PredefinedFilter = predefined,
                     .Fields = New BL.CLS_Book().GetFixedFields("E") + BL.CLS_Template_Field_Collection.getTemplateFields(book.TemplateId, "E")}
