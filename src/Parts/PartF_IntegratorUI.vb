@@ -196,10 +196,19 @@ Namespace Global.LORVAVEX.PROCNASA.Classes
             End Try
         End Sub
 
-        ''' <summary>Docks the panels on manager's form. The stored layout (xml) is not applied.</summary>
+        ''' <summary>
+        ''' Docks the panels on manager's form, each as the stored layout (xml), when there is one, says:
+        ''' &lt;Layout&gt;&lt;Panel Caption="..." Dock="Left" Width="220" Height="..."/&gt;...&lt;/Layout&gt; (each attribute optional).
+        ''' </summary>
         Public Sub AddProcessPanels(manager As DockManager, panels As List(Of DockPanel), xml As String)
             If manager Is Nothing OrElse manager.Form Is Nothing OrElse panels Is Nothing Then Return
+            Dim stored = If(String.IsNullOrWhiteSpace(xml), New List(Of XElement), XElement.Parse(xml).Elements("Panel").ToList())
             For Each panel In panels
+                For Each saved In stored.Where(Function(p) CStr(p.@Caption) = panel.Text)
+                    If saved.@Dock IsNot Nothing Then panel.Dock = CType([Enum].Parse(GetType(DockStyle), saved.@Dock, True), DockStyle)
+                    If saved.@Width IsNot Nothing Then panel.Width = CInt(saved.@Width)
+                    If saved.@Height IsNot Nothing Then panel.Height = CInt(saved.@Height)
+                Next
                 manager.Form.Controls.Add(panel)
             Next
         End Sub

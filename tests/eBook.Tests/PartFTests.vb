@@ -5,9 +5,9 @@ Imports LORVAVEX.PROCNASA.DataAccess
 
 Public Class PartFTests
 
-    ''' <summary>Opens the integrator on document 1 as the example's start command does and waits for the general book.</summary>
-    Private Shared Function Open() As eBookExample.HostForm
-        Dim host = eBookExample.HostForm.ForIntegrator("PEDIDO_CLIENTE", 1)
+    ''' <summary>Opens the integrator on a document (1 unless told) as the example's start command does and waits for the general book.</summary>
+    Private Shared Function Open(Optional document As Integer = 1) As eBookExample.HostForm
+        Dim host = eBookExample.HostForm.ForIntegrator("PEDIDO_CLIENTE", document)
         host.Show()
         Dim until = Now.AddSeconds(10)
         Do : Ui.Pump(100) : Loop Until host.Integrator.CtrL_BookCapture1 IsNot Nothing OrElse Now > until
@@ -81,17 +81,21 @@ Public Class PartFTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub TheProcessButtonRunsItsProcessForTheSavedDocument()
+    ''' <summary>Document 0 is a new order, not saved yet: its button runs nothing and tells nothing.</summary>
+    <Theory>
+    <InlineData(1)>
+    <InlineData(0)>
+    Public Sub TheProcessButtonRunsItsProcessForASavedDocumentOnly(document As Integer)
         Using ui As New Ui()
-            Dim mark = IO.Path.Combine(IO.Path.GetTempPath(), "ebook-process-1")
-            IO.File.Delete(mark)
-            SqlHelper.ExecuteNonQuery("UPDATE eBookProcessButtons SET Process = '/usr/bin/touch', Parameters = @p0", mark.Replace("-1", "-@NUM_DOC"))
-            Dim host = Open()
+            Dim mark = IO.Path.Combine(IO.Path.GetTempPath(), "ebook-process-")
+            IO.File.Delete(mark & document)
+            SqlHelper.ExecuteNonQuery("UPDATE eBookProcessButtons SET Process = '/usr/bin/touch', Parameters = @p0", mark & "@NUM_DOC")
+            Dim host = Open(document)
             Dim button = host.Integrator.Controls.OfType(Of DevExpress.XtraBars.Docking.DockPanel)().Single().Controls(0).Controls(0)
             DirectCast(button, Button).PerformClick()
             Ui.Pump(1000)
-            Assert.True(IO.File.Exists(mark))
+            Assert.Equal(document = 1, IO.File.Exists(mark & document))
+            Assert.Empty(ui.Messages)
         End Using
     End Sub
 

@@ -87,10 +87,11 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
             End If
         End Sub
 
-        ''' <summary>Clears both tables and adds one fresh header row (NUM_DOC and CVE_ENC DBNull, usuario the login).</summary>
+        ''' <summary>Clears both tables and adds one fresh header row (NUM_DOC 0, not saved yet; CVE_ENC DBNull; usuario the login).</summary>
         Public Sub NewDocument()
             ClearTables()
             Dim r As DataRow = dtEnc.NewRow()
+            If dtEnc.Columns.Contains("NUM_DOC") Then r("NUM_DOC") = 0
             If dtEnc.Columns.Contains("usuario") Then r("usuario") = gUsuario.Login
             dtEnc.Rows.Add(r)
         End Sub
