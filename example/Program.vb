@@ -13,7 +13,10 @@ Public Module Program
         Application.EnableVisualStyles()
         PrepareDatabase()
         SignIn(args)
-        Application.Run(CreateHost(args))
+        Dim context As New ApplicationContext(CreateHost(args))
+        ' On Mono the end of Application.Run goes to the closed window, lost when a message box followed its closing (a book not found).
+        AddHandler context.MainForm.Shown, Sub() If context.MainForm.IsDisposed Then context.MainForm = Nothing : Application.Exit()
+        Application.Run(context)
     End Sub
 
     ''' <summary>Creates the database named by the configuration, with the schema and the seed, when its file is missing.</summary>

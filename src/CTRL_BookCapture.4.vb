@@ -165,7 +165,9 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
             Try
                 Process.Start(TempDetailFileName)
             Catch ex As System.ComponentModel.Win32Exception
-                ' No program for spreadsheets on this desktop: the file waits to be edited elsewhere.
+                ' No program for spreadsheets on this desktop: the file waits to be edited elsewhere, the user is told where.
+                MessageBox.Show("No hay un programa para abrir hojas de cálculo. El detalle se exportó al archivo " & TempDetailFileName & ".",
+                                "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End Try
             ImportDetailFromExcelBarButtonItem.Enabled = True
         Catch ex As Exception

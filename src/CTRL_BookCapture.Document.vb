@@ -89,6 +89,7 @@ Partial Public Class CTRL_BookCapture
         End If
         picEdit.Visible = False
         m_SavedDocument = False
+        SetProgramMessage("")
     End Sub
 
     ''' <summary>Starts a new document and puts the cursor in the (empty) number box.</summary>

@@ -17,6 +17,7 @@ Namespace Forms
             Me.tableName = tableName
             Me.numDoc = numDoc
             Dim buttons = PartsForms.SetUpDialog(Me, String.Format("Notas del documento {0}", numDoc), New Size(520, 420), True, txtNote, txtHistory)
+            buttons.Item1.Parent.SendToBack() ' the bar docks first, so the new-note box stands above it
             AddHandler buttons.Item1.Click, AddressOf SaveNote
         End Sub
 
@@ -65,6 +66,7 @@ Namespace Forms
                 Next
             End If
             grid.DataSource = dt
+            grid.AutoResizeColumns() ' to the bound values, which Mono's DisplayedCells mode does not follow
         End Sub
     End Class
 
@@ -202,17 +204,19 @@ Public Class XtraMinetraToolBar
                 boxes.Add(New TextBox With {.UseSystemPasswordChar = True, .Location = New Point(140, 8 + boxes.Count * 30), .Width = 170})
                 frm.Controls.Add(boxes.Last)
             Next
-            AddHandler PartsForms.AddOkCancel(frm).Item1.Click,
+            ' Aceptar closes the dialog only on success, as the F4 picker: after an error it stays open for another try.
+            Dim btnOk = PartsForms.AddOkCancel(frm).Item1
+            btnOk.DialogResult = DialogResult.None
+            AddHandler btnOk.Click,
                 Sub()
                     If boxes(1).Text = "" OrElse boxes(1).Text <> boxes(2).Text Then
                         MessageBox.Show("La contraseña nueva y su confirmación no coinciden.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                        frm.DialogResult = DialogResult.None
                     ElseIf SqlHelper.ExecuteNonQuery("UPDATE Users SET Password = @p0 WHERE ID = @p1 AND Password = @p2", boxes(1).Text,
                                                      Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.ID, boxes(0).Text) = 0 Then
                         MessageBox.Show("La contraseña actual no es correcta.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                        frm.DialogResult = DialogResult.None
                     Else
                         MessageBox.Show("La contraseña se cambió.", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        frm.DialogResult = DialogResult.OK
                     End If
                 End Sub
             frm.ShowDialog()
