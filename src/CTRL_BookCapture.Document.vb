@@ -20,11 +20,11 @@ Partial Public Class CTRL_BookCapture
     Private Shared ReadOnly CommandKeys As Keys() = {Keys.N, Keys.G, Keys.B, Keys.I, Keys.A, Keys.S, Keys.R}.Select(Function(k) k Or Keys.Control).
         Concat({Keys.A, Keys.S, Keys.D, Keys.C, Keys.P, Keys.L, Keys.Z}.Select(Function(k) k Or Keys.Alt)).ToArray()
 
-    ''' <summary>Windows Forms raises KeyDown on the focused child only: a command key it gets reaches EC110013_KeyDown instead, and goes no further.</summary>
+    ''' <summary>Windows Forms raises KeyDown on the focused child only: the Ctrl and Alt keys it gets reach EC110013_KeyDown too, and one that it answers goes no further.</summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        If msg.HWnd = Handle OrElse Not CommandKeys.Contains(keyData) Then Return MyBase.ProcessCmdKey(msg, keyData)
+        If msg.HWnd = Handle OrElse (keyData And (Keys.Control Or Keys.Alt)) = Keys.None Then Return MyBase.ProcessCmdKey(msg, keyData)
         OnKeyDown(New KeyEventArgs(keyData))
-        Return True
+        Return CommandKeys.Contains(keyData And Not Keys.Shift) OrElse MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
     ''' <summary>Creates the document object shared by the header controls and the grids.</summary>
