@@ -156,14 +156,8 @@ Partial Public Class CTRL_BookCapture
     Private Function formIsValid() As Boolean
         If objDocumentUI Is Nothing OrElse m_BookDoc Is Nothing OrElse m_BookDoc.dtEnc Is Nothing Then Return False
         If m_BookDoc.dtEnc.Rows.Count = 0 Then
-            If m_BookDoc.dtDet Is Nothing OrElse m_BookDoc.dtDet.Rows.Count = 0 Then
-                m_BookDoc.NewDocument()
-            Else
-                ' Keep the captured detail: only the header row is added.
-                Dim r As DataRow = m_BookDoc.dtEnc.NewRow()
-                If m_BookDoc.dtEnc.Columns.Contains("usuario") AndAlso Global.LORVAVEX.PROCNASA.[GLOBAL].gUsuario IsNot Nothing Then r("usuario") = Global.LORVAVEX.PROCNASA.[GLOBAL].gUsuario.Login
-                m_BookDoc.dtEnc.Rows.Add(r)
-            End If
+            ' Keep the captured detail: only the header row is added.
+            m_BookDoc.AddHeaderRow()
             objDocumentUI.HeaderTable = m_BookDoc.dtEnc
         End If
         m_FormChecked = objDocumentUI.DataIsValid()

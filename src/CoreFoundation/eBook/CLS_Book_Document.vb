@@ -87,9 +87,14 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
             End If
         End Sub
 
-        ''' <summary>Clears both tables and adds one fresh header row (NUM_DOC 0, not saved yet; CVE_ENC DBNull; usuario the login).</summary>
+        ''' <summary>Clears both tables and adds one fresh header row.</summary>
         Public Sub NewDocument()
             ClearTables()
+            AddHeaderRow()
+        End Sub
+
+        ''' <summary>Adds a header row of a document not saved yet (NUM_DOC 0, CVE_ENC DBNull, usuario the login).</summary>
+        Friend Sub AddHeaderRow()
             Dim r As DataRow = dtEnc.NewRow()
             If dtEnc.Columns.Contains("NUM_DOC") Then r("NUM_DOC") = 0
             If dtEnc.Columns.Contains("usuario") Then r("usuario") = gUsuario.Login
