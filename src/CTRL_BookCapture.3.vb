@@ -319,7 +319,8 @@ Partial Public Class CTRL_BookCapture
 
                         ' The external process gets the document number in its parameters, or 0
                         ' when the box is blank, non-numeric or zero.
-                        Dim Optional_Process As String = m_objBook.OptionalProcess + " " + parseParametros(m_objBook.OptionalParameters, IIf(txtNumDoc.Text.Trim <> "" AndAlso IsNumeric(txtNumDoc.Text.Trim) AndAlso CInt(txtNumDoc.Text.Trim) <> 0, txtNumDoc.Text, 0))
+                        Dim Optional_Parameters As String = parseParametros(m_objBook.OptionalParameters, IIf(txtNumDoc.Text.Trim <> "" AndAlso IsNumeric(txtNumDoc.Text.Trim) AndAlso CInt(txtNumDoc.Text.Trim) <> 0, txtNumDoc.Text, 0))
+                        Dim Optional_Process As String = m_objBook.OptionalProcess + " " + Optional_Parameters
 
                         ' The existence check uses only the executable path. Optional_Process also
                         ' contains the parameters.
@@ -328,10 +329,11 @@ Partial Public Class CTRL_BookCapture
                             System.Windows.Forms.MessageBox.Show("El proceso especificado no se encuentra", "Alerta", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
                         Else
 
-                            ' The launch is logged before Shell runs. Shell returns as soon as the
-                            ' process starts and does not wait for it.
+                            ' The launch is logged before the process starts. The executable path and
+                            ' its parameters go apart, so a path with spaces stays whole. Nothing waits
+                            ' for the process.
                             BitacoraBAL.PushBitacora(gUsuario.ID, CLS_BitacoraInfo.eType.eBookCaptura, String.Format("eBookCaptura: Book [{0}] Se manda a ejecutar el proceso [{1}].", m_objBook.Name, Optional_Process))
-                            Shell(Optional_Process, AppWinStyle.NormalFocus)
+                            Process.Start(m_objBook.OptionalProcess.Trim, Optional_Parameters)
 
                         End If
 
@@ -385,10 +387,10 @@ Partial Public Class CTRL_BookCapture
                 If frmNotes Is Nothing OrElse frmNotes.DialogResult = Windows.Forms.DialogResult.Cancel Then
 
                     ' the data object name of the notes form it`s the name of the main table of this book
-                    If txtNumDoc.Text.Trim <> "" Then
+                    If txtNumDoc.Text.Trim <> "" AndAlso IsNumeric(txtNumDoc.Text.Trim) Then
                         frmNotes = New LORVAVEX.MINETRA.WinForms.eBook.Forms.xEBN180021(m_objBook.HeaderTableName, CInt(txtNumDoc.Text.Trim()))
                     Else
-                        ' A blank number box opens the notes for document 0.
+                        ' A blank or non-numeric number box opens the notes for document 0.
                         frmNotes = New LORVAVEX.MINETRA.WinForms.eBook.Forms.xEBN180021(m_objBook.HeaderTableName, 0)
                     End If
 
@@ -559,7 +561,7 @@ Partial Public Class CTRL_BookCapture
                 Me.Cursor = Cursors.WaitCursor
 
 
-                Dim findBook As New EB140016
+                Using findBook As New EB140016
 
                 With findBook
                     ' Unlike advanced search, this field list is not sorted by tab index.
@@ -607,6 +609,7 @@ Partial Public Class CTRL_BookCapture
 
 
                 End With
+                End Using
 
                 ' borrar el contenido de la captura después de seleccionar el documento que sería importado 
                 If txtNumDoc.Text.Trim.Trim <> "" Then

@@ -114,6 +114,7 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
                             MessageBox.Show("El documento pertenece a otra persona y no puede ser alterado. Favor de revisar el permiso TODOS LOS DOCUMENTOS " &
                                             "con su administrador.",
                                             "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                            bValid = False
                             Exit Sub
                         End If
                     End If
@@ -123,6 +124,7 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
                     If m_BookParent = 0 Then
                         'Guardamos los Datos Capturados
                         Call SaveDocument(True)
+                        bValid = m_SavedDocument
                     End If
 
 
@@ -132,6 +134,7 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
             End If
 
         Catch ex As Exception
+            bValid = False
             MessageBox.Show($"tsbSave_Click: {ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Finally
             If ProgressBarEditItem IsNot Nothing Then ProgressBarEditItem.EditValue = RepositoryItemProgressBar1.Maximum
@@ -139,10 +142,10 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
             If ProgramMessageBarStaticItem IsNot Nothing Then ProgramMessageBarStaticItem.Caption = ""
             Cursor = Cursors.Default
             bEnableEvents = True
-            ' Finally also runs after the Exit Sub on the ownership check and after a caught
-            ' exception. bValid is still True in both cases, so a one-document screen closes with
-            ' OK then too. Child books (m_BookParent > 0) always close here, because they skip
-            ' SaveDocument above.
+            ' Finally also runs after the Exit Sub on the ownership check, after a caught exception
+            ' and after a save that saved nothing. bValid is False in those cases, so a
+            ' one-document screen stays open. Child books (m_BookParent > 0) always close here,
+            ' because they skip SaveDocument above.
             If m_BookParent > 0 OrElse (m_OneDocument AndAlso bValid) Then
                 m_SavedDocument = True
                 If FormParent IsNot Nothing Then FormParent.DialogResult = DialogResult.OK

@@ -262,6 +262,8 @@ Partial Public Class CTRL_BookCapture
                                     End If
 
                                     AddHandler demo.My_Message, AddressOf ControlMessaging
+
+                                    .BindTable(Me.m_BookDoc.dtEnc)
                                 End With
                             Case "CLAVE"
                                 Dim demo As New CTRL_CLAVE(fld, Me.objDocumentUI)

@@ -48,7 +48,7 @@ Partial Public Class CTRL_BookCapture
                     End If
                 End Using
 
-            ElseIf CiclosDT.Rows.Count = 1 Then
+            ElseIf CiclosDT IsNot Nothing AndAlso CiclosDT.Rows.Count = 1 Then
                 ' A single cycle is taken without asking. With no cycles the book cannot sign.
                 CicloInfo = SignCycleBAL.GetEntityObject(CiclosDT.Rows(0))
             Else
@@ -90,7 +90,7 @@ Partial Public Class CTRL_BookCapture
                     Dim UserList As DataTable = UsuariosBAL.GetEntityObjects(ClaveDeGrupo)
                     ' Only users listed in the chosen group may sign, and they are matched by
                     ' Iniciales.
-                    If UserList IsNot Nothing And UserList.Rows.Count > 0 Then
+                    If UserList IsNot Nothing AndAlso UserList.Rows.Count > 0 Then
                         Dim UserNameList As DataRow() = UserList.Select(String.Format("{0} = '{1}'", CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_UsuariosFirmantesInfo.Field.Iniciales.ToString(), gUsuario.Iniciales))
                         If UserNameList.Length > 0 Then
                             'Puede Firmar

@@ -268,11 +268,15 @@ Public Class CTRL_IntegratorCapture
     ''' Saves the header and all loaded pages in one transaction. Errors are shown, not rethrown.
     ''' </summary>
     Public Sub Save()
+        Dim bSaved As Boolean = False
         Try
             ' Moving focus off the active editor lets it post its pending value before validation
             ' reads the data.
             Me.ParentRibbonControl.Focus()
             If (Me.FormIsValid) Then
+                ' The rows as they stand before the save: a rollback puts them back, so that a new
+                ' try writes them all again.
+                Dim Snapshots As List(Of KeyValuePair(Of DataTable, DataTable)) = TakeSnapshots()
                 Try
                     'Marcamos el inicio de la transacción
                     PROCNASA.DataAccess.SqlHelper.CHKConnections = New CLS_CHKConnections
@@ -318,11 +322,16 @@ Public Class CTRL_IntegratorCapture
 
                         'Cerramos la transación correctamente.
                         PROCNASA.DataAccess.SqlHelper.CHKConnections.CloseWithCommit()
+                        bSaved = True
                         MessageBox.Show(String.Format("Documento grabado correctamente."), "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    Else
+                        ' The general book saved nothing, so the started transaction ends here.
+                        PROCNASA.DataAccess.SqlHelper.CHKConnections.CloseWithRollBack()
                     End If
 
                 Catch ex As Exception
                     PROCNASA.DataAccess.SqlHelper.CHKConnections.CloseWithRollBack()
+                    RestoreSnapshots(Snapshots)
                     ' The rollback runs first, then the outer catch shows the message.
                     Throw ex
                 End Try
@@ -331,13 +340,36 @@ Public Class CTRL_IntegratorCapture
         Catch ex As Exception
             MessageBox.Show(String.Format("Save: {0}", ex.Message), "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Finally
-            ' Runs even after an exception. The form closes with OK whenever the general document
-            ' reports it was saved.
-            If Not (Me.ParentForm Is Nothing) AndAlso CtrL_BookCapture1.SavedDocument = True Then
+            ' Runs even after an exception. The form closes with OK only when the transaction was
+            ' committed.
+            If Not (Me.ParentForm Is Nothing) AndAlso bSaved Then
                 Me.ParentForm.DialogResult = Windows.Forms.DialogResult.OK
                 Me.ParentForm.Close()
             End If
         End Try
+    End Sub
+
+    ''' <summary>Each table that Save writes (the general book's and the loaded pages'), paired with a copy of its rows.</summary>
+    Private Function TakeSnapshots() As List(Of KeyValuePair(Of DataTable, DataTable))
+        Dim Tables As New List(Of DataTable) From {CtrL_BookCapture1.BookDataset.dtEnc, CtrL_BookCapture1.BookDataset.dtDet}
+        For Each oPage In PagesList
+            If TypeOf oPage.Editor Is CTRL_BookCapture Then
+                Tables.AddRange({DirectCast(oPage.Editor, CTRL_BookCapture).BookDataset.dtEnc, DirectCast(oPage.Editor, CTRL_BookCapture).BookDataset.dtDet})
+            ElseIf TypeOf oPage.Editor Is TabularBookXtraUserControl Then
+                Tables.Add(DirectCast(oPage.Editor, TabularBookXtraUserControl).BookDataset.HeaderTable)
+            End If
+        Next
+        Return Tables.Where(Function(t) t IsNot Nothing).Select(Function(t) New KeyValuePair(Of DataTable, DataTable)(t, t.Copy())).ToList()
+    End Function
+
+    ''' <summary>Gives each table back the copied rows, with their pending changes.</summary>
+    Private Shared Sub RestoreSnapshots(Snapshots As List(Of KeyValuePair(Of DataTable, DataTable)))
+        For Each Snapshot In Snapshots
+            Snapshot.Key.Clear()
+            For Each Row As DataRow In Snapshot.Value.Rows
+                Snapshot.Key.ImportRow(Row)
+            Next
+        Next
     End Sub
 
     ''' <summary>

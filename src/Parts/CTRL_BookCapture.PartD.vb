@@ -31,15 +31,18 @@ Partial Public Class CTRL_BookCapture
             If listId <= 0 Then Continue For
             For Each row As DataRow In SqlHelper.ExecuteDataTable("SELECT Process, Parameters FROM eBookTaskListProcesses WHERE TaskListId = @p0 ORDER BY [Order]", listId).Rows
                 Dim program As String = row("Process").ToString.Trim
-                Dim command As String = program & " " & Global.LORVAVEX.PROCNASA.Funciones.parseParametros(row("Parameters").ToString, txtNumDoc.Text.Trim)
+                Dim parameters As String = Global.LORVAVEX.PROCNASA.Funciones.parseParametros(row("Parameters").ToString, txtNumDoc.Text.Trim)
+                Dim command As String = program & " " & parameters
                 If Not IO.File.Exists(program) Then
                     MessageBox.Show("El proceso especificado no se encuentra", "Alerta", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Continue For
                 End If
                 BitacoraBAL.PushBitacora(Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.ID, CLS_BitacoraInfo.eType.eBookCaptura,
                                          String.Format("eBookCaptura: Book [{0}] Lista de tareas [{1}]: se manda a ejecutar el proceso [{2}].", m_objBook.Name, listId, command))
-                ' Each process ends before the next one of the list starts.
-                Shell(command, AppWinStyle.NormalFocus, True)
+                ' Each process ends before the next one of the list starts; a path with spaces stays whole.
+                Using p As Process = Process.Start(program, parameters)
+                    p.WaitForExit()
+                End Using
             Next
         Next
     End Sub

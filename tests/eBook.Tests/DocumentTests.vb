@@ -286,6 +286,26 @@ Public Class DocumentTests
         End Using
     End Sub
 
+    ''' <summary>A one-document screen closes only when the save wrote the document.</summary>
+    <Theory>
+    <InlineData("otro", "type 3", "El documento pertenece a otra persona y no puede ser alterado. Favor de revisar el permiso TODOS LOS DOCUMENTOS con su administrador.")>
+    <InlineData("demo", "type muchos", "El detalle tiene un valor no válido; corríjalo antes de grabar.")>
+    Public Sub AOneDocumentScreenStaysOpenWhenItsSaveWritesNothing(login As String, typed As String, message As String)
+        Using ui As New Ui(login, "")
+            Dim host = eBookExample.HostForm.ForBook(1)
+            Dim c = host.BookCapture
+            c.OnlyOneDocument = True
+            c.DocumentNumber = 1
+            host.Show()
+            Ui.Pump()
+            Ui.ClickCell(c.dgvDetail, "CANTIDAD", 0)
+            Ui.Input(typed, "key ctrl+g")
+            Assert.Equal({message}, ui.Messages)
+            Assert.True(host.Visible)
+            Assert.False(c.SavedDocument)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ALinkedNumberOpensTheOtherBooksDocumentAsAChildBook()
         Using ui As New Ui("demo", "0")

@@ -145,19 +145,44 @@ Public Class PartFTests
         End Using
     End Sub
 
+    ''' <summary>The general book refuses the save without an error: the transaction ends and the screen stays.</summary>
+    <Fact>
+    Public Sub ARefusedGeneralSaveEndsTheTransaction()
+        Using ui As New Ui("otro", "")
+            Dim host = Open()
+            host.SaveItem.PerformClick()
+            Ui.Pump()
+            Assert.StartsWith("El documento pertenece a otra persona", ui.Messages.Single())
+            Assert.False(SqlHelper.CHKConnections.IsStarted)
+            Assert.True(host.Visible)
+        End Using
+    End Sub
+
+    ''' <summary>A failure in a page leaves nothing saved and the screen open; the next try saves every edit.</summary>
     <Fact>
     Public Sub AFailureInAPageLeavesNothingSaved()
         Using ui As New Ui()
             Dim host = Open()
+            Ui.ClickCell(host.Integrator.CtrL_BookCapture1.dgvDetail, "DESCRIPCION", 2)
+            Ui.Input("type Sobres", "key Tab", "type 2", "key Tab", "type 3", "key Tab")
             Field(host.Integrator.CtrL_BookCapture1, "DESCUENTO").Editor.EditValue = 7.0
             Field(ShowPage(host, "Cliente"), "RFC").Editor.EditValue = "XAXX010101000"
             ' A contact without a name breaks the NOT NULL rule of its table.
-            AddContact(DirectCast(ShowPage(host, "Contactos"), TabularBookXtraUserControl), Nothing)
+            Dim contacts = DirectCast(ShowPage(host, "Contactos"), TabularBookXtraUserControl)
+            AddContact(contacts, Nothing)
             host.SaveItem.PerformClick()
             Ui.Pump()
             Assert.StartsWith("Save: ", ui.Messages.Last())
             Assert.Contains("NOT NULL", ui.Messages.Last())
             Assert.Equal("5|CNO800101AB1|Ana Ruiz", Stored())
+            Assert.True(host.Visible)
+
+            contacts.BookDataset.HeaderTable.Rows(1)("CONTACTO") = "Luz Mar"
+            host.SaveItem.PerformClick()
+            Ui.Pump()
+            Assert.Equal("Documento grabado correctamente.", ui.Messages.Last())
+            Assert.Equal("7|XAXX010101000|Ana Ruiz,Luz Mar", Stored())
+            Assert.Equal("255.0,120.0,6.0", SqlHelper.ExecuteScalar("SELECT GROUP_CONCAT(IMPORTE) FROM PedidosDET WHERE CVE_ENC = 1"))
         End Using
     End Sub
 
