@@ -68,7 +68,7 @@ INSERT INTO PedidosDET (CVE_ENC, DESCRIPCION, CANTIDAD, PRECIO, IMPORTE) VALUES
     (2, 'Engrapadora',           1, 95.0,  95.0),
     (2, 'Caja de grapas',        3, 18.0,  54.0);
 
--- Part E: signing. Book 1 has a hierarchical cycle (group 1, then group 2) and a non-hierarchical one (group 3); jefe signs in none.
+-- Signing. Book 1 has a hierarchical cycle (group 1, then group 2) and a non-hierarchical one (group 3); jefe signs in none.
 INSERT INTO eBookSignatureCycles (NUM_DOC, BookId, Description, TipodeCiclo) VALUES
     (1, 1, 'Autorización del pedido', 0),
     (2, 1, 'Revisión del pedido', 1);
@@ -79,7 +79,7 @@ INSERT INTO eBookSignerGroups (NUM_DOC, CicloId, Descripcion, OrdenJerarquico) V
 INSERT INTO eBookSigners (GrupoId, Iniciales) VALUES (1, 'DEM'), (2, 'OTR'), (3, 'DEM'), (3, 'OTR');
 INSERT INTO Users (ID, Login, Iniciales, Password) VALUES (3, 'jefe', 'JEF', 'jefe');
 
--- Part F: integrator PEDIDO_CLIENTE: the order (book 1) with its client's file (one-to-one), contacts (one-to-many)
+-- Integrator PEDIDO_CLIENTE: the order (book 1) with its client's file (one-to-one), contacts (one-to-many)
 -- and other orders (query), all related by CLIENTE; one process button.
 INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName) VALUES
     (3, 'CLIENTES', 'Clientes', 2, 'ClientesENC', 'ClientesDET'),
@@ -105,7 +105,7 @@ INSERT INTO eBookIntegratorFieldRelations (PageId, FieldName, ParentFieldName) V
 INSERT INTO eBookProcessButtons (ProgramName, SectionName, ProgramId, PanelCaption, Caption, Process, Parameters) VALUES
     ('Integrator', 'CapturaInsumos', 1, 'Procesos', 'Ejecutar proceso', '/bin/true', '@NUM_DOC');
 
--- Part B: a linked number field, a monthly book (March 2024) whose document links to order 1, a stored filter and a session.
+-- A linked number field, a monthly book (March 2024) whose document links to order 1, a stored filter and a session.
 ALTER TABLE PedidosENC ADD COLUMN PEDIDO_ORIGEN REAL;
 INSERT INTO eBookTemplateFields (TemplateId, Section, FieldName, Description, FieldType, PageIndex, Coord_Y, Width, TabIndex, LinkToBook) VALUES
     (1, 'E', 'PEDIDO_ORIGEN', 'Pedido de origen', 'NUMERO', 1, 90, 200, 9, 1);
@@ -119,7 +119,7 @@ INSERT INTO eBookFilters (Id, Description, FilterText) VALUES (1, 'Pedidos de un
 INSERT INTO SessionVariables (SessionId, Name, Value) VALUES
     (1, 'BOOK.BOOK_ID', '1'), (1, 'BOOK.VIEW_ID', '1'), (1, 'BOOK.DOC_NUMBER', '1'), (1, 'BOOK.FILTER_ID', '1'), (1, 'BOOK.FILTER_PARM01', 'demo');
 
--- Part D: two reports on the book (the user picks one), its optional process and a task list.
+-- Two reports on the book (the user picks one), its optional process and a task list.
 INSERT INTO eBookReports (Id, [Key], Title, Query) VALUES
     (1, 'PEDIDO_DETALLE', 'Partidas del pedido', 'SELECT d.DESCRIPCION, d.CANTIDAD, d.PRECIO, d.IMPORTE FROM PedidosDET d JOIN PedidosENC e ON e.CVE_ENC = d.CVE_ENC WHERE e.NUM_DOC = @p0 ORDER BY d.IDDET'),
     (2, 'PEDIDO_DATOS', 'Datos del pedido', 'SELECT NUM_DOC, CLIENTE, NOMBRE, FECHA FROM PedidosENC WHERE NUM_DOC = @p0');
@@ -128,7 +128,7 @@ INSERT INTO eBookTaskListProcesses (NUM_DOC, TaskListId, [Order], Process, Param
     (2, 1, 2, '/bin/echo', 'pedido');
 UPDATE eBooks SET Report1 = '1', Report2 = '2', OptionalProcess = '/bin/true', OptionalParameters = '--pedido @NUM_DOC', TaskList1 = 1 WHERE Id = 1;
 
--- Part C: a second book of template 1 (its own tables), to import from and export to.
+-- A second book of template 1 (its own tables), to import from and export to.
 INSERT INTO eBooks (Id, Name, Description, TemplateId, HeaderTableName, DetailTableName, Report1, Report2,
                     OptionalProcess, OptionalParameters, TaskList1, TaskList2, isMonthlyBook) VALUES
     (6, 'PEDIDOS_SUCURSAL', 'Pedidos de la sucursal', 1, 'PedidosSucENC', 'PedidosSucDET', '', '', '', '', 0, 0, 0);

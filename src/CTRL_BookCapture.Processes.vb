@@ -1,4 +1,3 @@
-' Part D: the capture's members behind the optional process, the reports and the task lists.
 Imports LORVAVEX.MINETRA.CoreFoundation.Estuder.EntityObjects
 Imports LORVAVEX.PROCNASA.DataAccess
 

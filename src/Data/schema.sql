@@ -115,9 +115,9 @@ CREATE TABLE IF NOT EXISTS Users (
     Password TEXT
 );
 
--- Tables of the other parts (search, notes, reports, signing, integrator). Internal books are keyed by NUM_DOC.
+-- Tables of search, notes, reports, signing and the integrator. Internal books are keyed by NUM_DOC.
 
--- Part C/D: notes of documents (xEBN180021).
+-- Notes of documents (xEBN180021).
 CREATE TABLE IF NOT EXISTS eBookNotes (
     NUM_DOC INTEGER PRIMARY KEY,
     TableName TEXT NOT NULL,          -- the book's header table
@@ -127,7 +127,7 @@ CREATE TABLE IF NOT EXISTS eBookNotes (
     Nota TEXT
 );
 
--- Part D: reports. Query is a SELECT whose @p0, @p1 ... take the caller's parameters (a book's report: @p0 = NUM_DOC as text).
+-- Reports. Query is a SELECT whose @p0, @p1 ... take the caller's parameters (a book's report: @p0 = NUM_DOC as text).
 CREATE TABLE IF NOT EXISTS eBookReports (
     Id INTEGER PRIMARY KEY,
     [Key] TEXT,
@@ -141,7 +141,7 @@ CREATE TABLE IF NOT EXISTS eBookReportVariables (
     Question TEXT
 );
 
--- Part E: signers. The cycles themselves are eBookSignatureCycles (src/Data/schema.sql; TipodeCiclo 0 Jerarquico, 1 NoJerarquico).
+-- Signers. The cycles themselves are eBookSignatureCycles (above; TipodeCiclo 0 Jerarquico, 1 NoJerarquico).
 CREATE TABLE IF NOT EXISTS eBookSignerGroups (
     NUM_DOC INTEGER PRIMARY KEY,
     CicloId INTEGER NOT NULL,
@@ -162,7 +162,7 @@ CREATE TABLE IF NOT EXISTS eBookDocumentSignatures (
     Ciclo INTEGER NOT NULL
 );
 
--- Part F: integrators, their pages and the pages' field relations.
+-- Integrators, their pages and the pages' field relations.
 -- PageType: 0 Header, 1 Query. RelationType: 0 OneToOne, 1 OneToMany.
 CREATE TABLE IF NOT EXISTS eBookIntegrators (
     NUM_DOC INTEGER PRIMARY KEY,
@@ -189,14 +189,14 @@ CREATE TABLE IF NOT EXISTS eBookIntegratorFieldRelations (
     ParentFieldName TEXT NOT NULL   -- field of the integrator's general book
 );
 
--- Part F: views (a key naming a template).
+-- Views (a key naming a template).
 CREATE TABLE IF NOT EXISTS eBookViews (
     NUM_DOC INTEGER PRIMARY KEY,
     [Key] TEXT NOT NULL,
     TemplateId INTEGER NOT NULL
 );
 
--- Part F: process buttons. ProgramName/SectionName are CLS_ButtonInfo's enum names (Integrator, CapturaInsumos);
+-- Process buttons. ProgramName/SectionName are CLS_ButtonInfo's enum names (Integrator, CapturaInsumos);
 -- ProgramId is the integrator's id; buttons are grouped in one dock panel per PanelCaption.
 CREATE TABLE IF NOT EXISTS eBookProcessButtons (
     NUM_DOC INTEGER PRIMARY KEY,
@@ -210,7 +210,7 @@ CREATE TABLE IF NOT EXISTS eBookProcessButtons (
     [Order] INTEGER NOT NULL DEFAULT 0
 );
 
--- Part F: stored layouts of controls.
+-- Stored layouts of controls.
 CREATE TABLE IF NOT EXISTS eBookControlsLayouts (
     NUM_DOC INTEGER PRIMARY KEY,
     FormName TEXT NOT NULL,
@@ -219,7 +219,7 @@ CREATE TABLE IF NOT EXISTS eBookControlsLayouts (
     LayoutXml TEXT
 );
 
--- Part F: files attached to fields (UploadFile).
+-- Files attached to fields (UploadFile).
 CREATE TABLE IF NOT EXISTS eBookFileAttachments (
     NUM_DOC INTEGER PRIMARY KEY,
     BookId INTEGER NOT NULL,
@@ -232,7 +232,7 @@ CREATE TABLE IF NOT EXISTS eBookFileAttachments (
     Fecha TEXT
 );
 
--- Part D: task lists. A book's TaskList1/TaskList2 name a TaskListId; its processes run in [Order] for the current
+-- Task lists. A book's TaskList1/TaskList2 name a TaskListId; its processes run in [Order] for the current
 -- document, Parameters with @NUM_DOC as for the book's optional process.
 CREATE TABLE IF NOT EXISTS eBookTaskListProcesses (
     NUM_DOC INTEGER PRIMARY KEY,
@@ -242,6 +242,6 @@ CREATE TABLE IF NOT EXISTS eBookTaskListProcesses (
     Parameters TEXT
 );
 
--- Part D: the toolbar's Agenda and Contactos, the rows of each user (Usuario is his login).
+-- The toolbar's Agenda and Contactos, the rows of each user (Usuario is his login).
 CREATE TABLE IF NOT EXISTS Agenda (NUM_DOC INTEGER PRIMARY KEY, Usuario TEXT NOT NULL, Fecha TEXT, Asunto TEXT);
 CREATE TABLE IF NOT EXISTS Contactos (NUM_DOC INTEGER PRIMARY KEY, Usuario TEXT NOT NULL, Nombre TEXT, Telefono TEXT, Correo TEXT);

@@ -1,4 +1,4 @@
-' Part C: finding documents and moving them between books.
+' Finding documents and moving them between books.
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects
 Imports LORVAVEX.PROCNASA.DataAccess
@@ -12,7 +12,7 @@ Namespace Forms
     Public Class xEBB140017
         Inherits Form
 
-        Protected ReadOnly grid As DataGridView = PartsForms.NewListGrid()
+        Protected ReadOnly grid As DataGridView = Dialogs.NewListGrid()
         Protected ReadOnly searchBar As New ToolStrip With {.GripStyle = ToolStripGripStyle.Hidden}
         ''' <summary>One row per field of Fields: its description and the value to look for.</summary>
         Protected ReadOnly valuesGrid As New DataGridView With {.Dock = DockStyle.Top, .Height = 150, .AllowUserToAddRows = False,
@@ -32,7 +32,7 @@ Namespace Forms
             Text = "Búsqueda avanzada"
             Size = New Size(800, 560)
             StartPosition = FormStartPosition.CenterParent
-            Dim buttons = PartsForms.AddOkCancel(Me)
+            Dim buttons = Dialogs.AddOkCancel(Me)
             valuesGrid.Columns(valuesGrid.Columns.Add("Campo", "Campo")).ReadOnly = True
             valuesGrid.Columns.Add("Valor", "Valor")
             searchBar.Items.Add(btnSearch)
@@ -142,7 +142,7 @@ Namespace Forms
 
         Protected Overrides Sub OnLoad(e As EventArgs)
             ' Books with a template: they hold documents.
-            Dim books = If(AllowImport, PartsData.GetBooks().Where(Function(b) b.TemplateId > 0).ToList(), New List(Of CLS_BookInfo))
+            Dim books = If(AllowImport, BookLists.GetBooks().Where(Function(b) b.TemplateId > 0).ToList(), New List(Of CLS_BookInfo))
             If Book IsNot Nothing AndAlso Not books.Any(Function(b) b.Id = Book.Id) Then books.Insert(0, Book)
             tscBooks.ComboBox.BindingContext = BindingContext
             tscBooks.ComboBox.DisplayMember = "Name"
@@ -201,7 +201,7 @@ Namespace Forms
             Controls.Add(New Label With {.Text = "Book destino:", .Location = New Point(12, 12), .AutoSize = True})
             Controls.Add(cboBooks)
             Controls.Add(chkClear)
-            Dim buttons = PartsForms.AddOkCancel(Me)
+            Dim buttons = Dialogs.AddOkCancel(Me)
             AddHandler buttons.Item1.Click, AddressOf Export
         End Sub
 
@@ -209,7 +209,7 @@ Namespace Forms
             MyBase.OnLoad(e)
             Dim source = New CLS_Book().GetBook(SourceBookId)
             cboBooks.DisplayMember = "Name"
-            cboBooks.DataSource = PartsData.GetBooks().Where(Function(b) b.Id <> SourceBookId AndAlso b.TemplateId = source.TemplateId).ToList()
+            cboBooks.DataSource = BookLists.GetBooks().Where(Function(b) b.Id <> SourceBookId AndAlso b.TemplateId = source.TemplateId).ToList()
         End Sub
 
         Private Sub Export(sender As Object, e As EventArgs)

@@ -1,8 +1,8 @@
-' Small helpers shared by the forms and data classes of Parts C-G.
+' Small helpers shared by the dialogs: their buttons, their list grids and the books they offer.
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects
 Imports LORVAVEX.PROCNASA.DataAccess
 
-Friend Module PartsForms
+Friend Module Dialogs
 
     ''' <summary>Adds a bottom bar with Aceptar (OK) and Cancelar (Cancel) to the form; returns both buttons.</summary>
     Friend Function AddOkCancel(form As Form, Optional withCancel As Boolean = True) As Tuple(Of Button, Button)
@@ -36,7 +36,7 @@ Friend Module PartsForms
 
 End Module
 
-Friend Module PartsData
+Friend Module BookLists
 
     ''' <summary>Every registered book, by name.</summary>
     Friend Function GetBooks() As List(Of CLS_BookInfo)

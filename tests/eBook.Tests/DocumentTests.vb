@@ -1,4 +1,4 @@
-' Part B: a document's life in CTRL_BookCapture, run through the example's window.
+' A document's life in CTRL_BookCapture, run through the example's window.
 Imports System.Reflection
 Imports DevExpress.XtraBars
 Imports LORVAVEX.MINETRA.WinForms.eBOOK

@@ -3,7 +3,7 @@ Imports LORVAVEX.MINETRA.WinForms.eBOOK
 Imports LORVAVEX.MINETRA.WinForms.eBOOK.Controls
 Imports LORVAVEX.PROCNASA.DataAccess
 
-Public Class PartFTests
+Public Class IntegratorCaptureTests
 
     ''' <summary>Opens the integrator on a document (1 unless told) as the example's start command does and waits for the general book.</summary>
     Private Shared Function Open(Optional document As Integer = 1) As eBookExample.HostForm

@@ -4,7 +4,7 @@ Imports LORVAVEX.MINETRA.WinForms.eBOOK
 Imports LORVAVEX.MINETRA.WinForms.eBOOK.Forms
 Imports LORVAVEX.PROCNASA.DataAccess
 
-Public Class PartDTests
+Public Class RibbonOptionsTests
 
     ''' <summary>Opens the book and loads a document as a user does: types its number and leaves the box.</summary>
     Private Shared Function OpenDocument(ui As Ui, number As String) As CTRL_BookCapture

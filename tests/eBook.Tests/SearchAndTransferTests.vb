@@ -1,11 +1,11 @@
-' Part C: finding documents and moving them between books, run through the example's window.
+' Finding documents and moving them between books, run through the example's window.
 Imports DevExpress.XtraBars
 Imports BL = LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
 Imports LORVAVEX.MINETRA.WinForms.eBOOK
 Imports LORVAVEX.MINETRA.WinForms.eBOOK.Forms
 Imports LORVAVEX.PROCNASA.DataAccess
 
-Public Class PartCTests
+Public Class SearchAndTransferTests
 
     Private Shared Function Header(c As CTRL_BookCapture, field As String) As String
         Return Convert.ToString(c.objDocumentUI.HeaderPanel.Controls.OfType(Of CTRL_BASE)().Single(Function(x) x.Field.FieldName = field).Editor.EditValue)

@@ -1,7 +1,7 @@
 Imports LORVAVEX.MINETRA.WinForms.eBOOK
 Imports LORVAVEX.PROCNASA.DataAccess
 
-Public Class PartETests
+Public Class SigningTests
 
     ''' <summary>Signs document 1 as login, typed into the number box, picking the cycle in row pick of xEBD320010 (-1 cancels); returns the messages shown.</summary>
     Private Shared Function Sign(ui As Ui, c As CTRL_BookCapture, login As String, Optional pick As Integer = 1) As String()

@@ -248,12 +248,4 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBoo
         End Function
     End Class
 
-    ''' <summary>Signature cycles (internal table eBookSignatureCycles, key NUM_DOC). The rest of Part E is in src/Parts.</summary>
-    Partial Public Class CLS_CicloDeFirmasBAL
-        ''' <summary>The cycles of a book: NUM_DOC, BookId, Description, TipodeCiclo.</summary>
-        Public Function GetCiclosByBookId(bookId As Integer) As DataTable
-            Return SqlHelper.ExecuteDataTable("SELECT * FROM eBookSignatureCycles WHERE BookId = @p0 ORDER BY NUM_DOC", bookId)
-        End Function
-    End Class
-
 End Namespace

@@ -1,5 +1,5 @@
-' Part F: the integrator's configuration and data (CTRL_IntegratorCapture).
-' Internal books keep their rows in tables keyed by NUM_DOC (see schema-parts.sql).
+' The integrator's configuration and data (CTRL_IntegratorCapture).
+' Internal books keep their rows in tables keyed by NUM_DOC (see src/Data/schema.sql).
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects
 Imports LORVAVEX.PROCNASA.DataAccess
 

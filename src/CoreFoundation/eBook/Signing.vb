@@ -1,5 +1,5 @@
-' Part E: signing documents. Cycles of a book, their groups of signers, the signers and the signatures.
-' Internal books: every table's key column is NUM_DOC (see schema-parts.sql).
+' Signing documents: the cycles of a book, their groups of signers, the signers and the signatures.
+' Internal books: every table's key column is NUM_DOC (see src/Data/schema.sql).
 Imports LORVAVEX.PROCNASA.DataAccess
 
 Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.InternalBooks
@@ -53,7 +53,13 @@ End Namespace
 
 Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBooks
 
-    Partial Public Class CLS_CicloDeFirmasBAL
+    ''' <summary>Signature cycles (internal table eBookSignatureCycles, key NUM_DOC).</summary>
+    Public Class CLS_CicloDeFirmasBAL
+
+        ''' <summary>The cycles of a book: NUM_DOC, BookId, Description, TipodeCiclo.</summary>
+        Public Function GetCiclosByBookId(bookId As Integer) As DataTable
+            Return SqlHelper.ExecuteDataTable("SELECT * FROM eBookSignatureCycles WHERE BookId = @p0 ORDER BY NUM_DOC", bookId)
+        End Function
 
         ''' <summary>The book's first cycle, or Nothing when it has none.</summary>
         Public Function GetCicloByBookId(bookId As Integer) As EntityObjects.InternalBooks.CLS_CicloDeFirmasInfo
@@ -98,30 +104,3 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBoo
     End Class
 
 End Namespace
-
-''' <summary>Picks one of a book's signature cycles.</summary>
-Public Class xEBD320010
-    Inherits Form
-
-    Private ReadOnly grid As New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
-        .AllowUserToDeleteRows = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .MultiSelect = False}
-
-    ''' <summary>The cycles to choose from; NUM_DOC is the cycle's id.</summary>
-    Public Property CicloDAtaTable As DataTable
-    ''' <summary>The chosen cycle's NUM_DOC, after OK.</summary>
-    Public Property CicloId As Integer
-
-    Public Sub New()
-        Dim buttons = PartsForms.SetUpDialog(Me, "Ciclos de firmas", New Size(480, 320), True, grid)
-        AddHandler grid.CellDoubleClick, Sub() buttons.Item1.PerformClick()
-        AddHandler buttons.Item1.Click, Sub()
-                                            If grid.CurrentRow Is Nothing Then DialogResult = DialogResult.None : Return
-                                            CicloId = CInt(DirectCast(grid.CurrentRow.DataBoundItem, DataRowView)("NUM_DOC"))
-                                        End Sub
-    End Sub
-
-    Protected Overrides Sub OnLoad(e As EventArgs)
-        MyBase.OnLoad(e)
-        grid.DataSource = CicloDAtaTable
-    End Sub
-End Class
