@@ -180,10 +180,10 @@ Partial Public Class CTRL_BookCapture
                     ' > 0".
                     finalFilter = IIf(PredefinedFilter.Trim <> String.Empty, "(" + PredefinedFilter + ") AND ", "")
 
-                    ' A user without Permisos(0) but with Permisos(8) only sees documents whose
-                    ' usuario column equals their login. Every other user sees all documents with
-                    ' a positive number.
-                    If (Not gUsuario.Permisos(0)) AndAlso (gUsuario.Permisos(8)) Then
+                    ' A user without Admin_CatalogosGenerales but with DocumentosLibro only sees
+                    ' documents whose usuario column equals their login. Every other user sees all
+                    ' documents with a positive number.
+                    If (Not gUsuario.Permisos(EnumPermisos.Admin_CatalogosGenerales)) AndAlso (gUsuario.Permisos(EnumPermisos.DocumentosLibro)) Then
                         finalFilter += "usuario = '" & gUsuario.Login & "' and num_doc > 0"
                     Else
                         finalFilter += "num_doc > 0"
