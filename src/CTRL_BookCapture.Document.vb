@@ -29,7 +29,7 @@ Partial Public Class CTRL_BookCapture
 
     ''' <summary>Creates the document object shared by the header controls and the grids.</summary>
     Private Sub LoadDocumentUI()
-        Me.objDocumentUI = New CLS_Book_Document(Me.txtNumDoc, CObj(HeaderControls), CType(Me.dgvDetail, DataGridView), Me.dgvSummatories, Nothing, Me.lblDocumentInformation)
+        Me.objDocumentUI = New CLS_Book_Document(Me.txtNumDoc, HeaderControls, Me.dgvDetail, Me.dgvSummatories, Nothing, Me.lblDocumentInformation)
         If m_BookDoc IsNot Nothing Then Me.objDocumentUI.HeaderTable = m_BookDoc.dtEnc
     End Sub
 

@@ -21,9 +21,9 @@ Partial Public Class CTRL_BookCapture
                 ' CreateControls_ hands objDocumentUI to every header control and to dgvDetail. It
                 ' must be assigned here before that method runs, so that all of them share this
                 ' document object.
-                Me.objDocumentUI = New CLS_Book_Document(Me.txtNumDoc, CObj(HeaderControls), CType(Me.dgvDetail, DataGridView), Me.dgvSummatories, Nothing, Me.lblDocumentInformation)
+                Me.objDocumentUI = New CLS_Book_Document(Me.txtNumDoc, HeaderControls, Me.dgvDetail, Me.dgvSummatories, Nothing, Me.lblDocumentInformation)
             Else
-                Me.objDocumentUI = New CLS_Book_Document(Me.txtNumDoc, CObj(HeaderControls), CType(Me.dgvDetail, DataGridView), Me.dgvSummatories, Nothing, Me.lblDocumentInformation)
+                Me.objDocumentUI = New CLS_Book_Document(Me.txtNumDoc, HeaderControls, Me.dgvDetail, Me.dgvSummatories, Nothing, Me.lblDocumentInformation)
             End If
 
             If Me.m_Template IsNot Nothing Then
@@ -111,7 +111,7 @@ Partial Public Class CTRL_BookCapture
                                         .Text = ctci.Caption
                                         ' Appending Id keeps item names distinct when two entries
                                         ' share a Name.
-                                        .Name = String.Concat(CStr(ctci.Name), CStr(ctci.Id))
+                                        .Name = String.Concat(ctci.Name, CStr(ctci.Id))
                                         .TextAlignMode = DevExpress.XtraLayout.TextAlignModeItem.CustomSize
                                         ' X snaps to the nearest multiple of GRID_SIZE and Y to
                                         ' the nearest multiple of MARGIN, using Math.Round's

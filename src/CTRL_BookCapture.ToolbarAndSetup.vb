@@ -317,7 +317,7 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
 
                 ' A session id that no longer exists returns 0 and leaves all settings as they
                 ' are.
-                If CInt(sesObj.getSessionId) = 0 Then Exit Sub
+                If sesObj.getSessionId = 0 Then Exit Sub
 
                 Dim bDelete As Boolean
 
