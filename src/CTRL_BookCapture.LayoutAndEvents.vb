@@ -370,7 +370,6 @@ Partial Public Class CTRL_BookCapture
     ''' </summary>
     Private Function GetEventHandler(EventType As CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType) As CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo
         Try
-            Dim delegateName As String = ""
             Dim bookEvent As New CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo
             If BookSpecialEvents IsNot Nothing Then
                 For Each _bookevent As CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo In BookSpecialEvents
@@ -391,8 +390,7 @@ Partial Public Class CTRL_BookCapture
         Try
             'Esta funcion ejecuta el evento para cuando hay una selección de documentos
             Dim delegateName As String = GetDelegateNameForEvent(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_SelectionChanged)
-            Dim _bookevent As New CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo
-            _bookevent = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_SelectionChanged)
+            Dim _bookevent As CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_SelectionChanged)
             ' The handler runs only when a delegate name was found.
             If Not String.IsNullOrEmpty(delegateName) Then xBook.BookEventHandlers.ExecuteHandler(FormParent, delegateName, _bookevent.InParameters, _bookevent.OutParameters)
         Catch ex As Exception
@@ -403,8 +401,7 @@ Partial Public Class CTRL_BookCapture
     Private Sub FireAfterDocumentIsSaved()
         Try
             Dim delegateName As String = GetDelegateNameForEvent(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_AfterDocumentIsSaved)
-            Dim _bookevent As New CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo
-            _bookevent = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_AfterDocumentIsSaved)
+            Dim _bookevent As CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_AfterDocumentIsSaved)
             If Not String.IsNullOrEmpty(delegateName) Then xBook.BookEventHandlers.ExecuteHandler(FormParent, delegateName, _bookevent.InParameters, _bookevent.OutParameters)
         Catch ex As Exception
             MessageBox.Show(String.Format("FireAfterDocumentIsSaved: {0}", ex.Message))
@@ -414,8 +411,7 @@ Partial Public Class CTRL_BookCapture
     Private Sub FireNewDocumentCreating()
         Try
             Dim delegateName As String = GetDelegateNameForEvent(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_OnBeforeNewDocumentsActivated)
-            Dim _bookevent As New CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo
-            _bookevent = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_OnBeforeNewDocumentsActivated)
+            Dim _bookevent As CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.eb_OnBeforeNewDocumentsActivated)
             If Not String.IsNullOrEmpty(delegateName) Then xBook.BookEventHandlers.ExecuteHandler(FormParent, delegateName, _bookevent.InParameters, _bookevent.OutParameters)
         Catch ex As Exception
             MessageBox.Show(String.Format("FireNewDocumentCreating: {0}", ex.Message))
@@ -429,8 +425,7 @@ Partial Public Class CTRL_BookCapture
     ''' </summary>
     Private Function FireBeforeSavingDocument() As Boolean
         Dim delegateName As String = GetDelegateNameForEvent(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.evento19_BeforeSavingDocument)
-        Dim _bookevent As New CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo
-        _bookevent = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.evento19_BeforeSavingDocument)
+        Dim _bookevent As CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo = GetEventHandler(CoreFoundation.eBook.EntityObjects.InternalBooks.BookSpecialEventInfo.eEventType.evento19_BeforeSavingDocument)
         If Not String.IsNullOrEmpty(delegateName) Then
             Return xBook.BookEventHandlers.ExecuteHandler(FormParent, delegateName, _bookevent.InParameters, _bookevent.OutParameters)
         Else
