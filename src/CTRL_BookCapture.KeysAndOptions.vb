@@ -409,7 +409,6 @@ Partial Public Class CTRL_BookCapture
     End Sub
 
     Private Sub tsbReport_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ReportsBarButtonItem.ItemClick
-        Dim sPathBaseLocal As String = mod_path_(Application.StartupPath)
         Dim reportId As Integer = 0
 
         If bEnableEvents Then

@@ -36,13 +36,11 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
                         ' document refers to this one.
                         If Not m_BookDoc.DocumentisUsedbyAnother OrElse MessageBox.Show("Existen otros documentos que están haciendo referencia a este mediante una ayuda, ¿Desea eliminar de todos modos?", "Pregunta", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                             Try
-                                Dim DocsBorrados As Integer
-
                                 ' The audit entry is written before Delete runs, so an attempt is
                                 ' logged even when Delete throws.
                                 BitacoraBAL.PushBitacora(LORVAVEX.PROCNASA.GLOBAL.gUsuario.ID, CLS_BitacoraInfo.eType.Operation, String.Format("eBookCaptura: Book [{0}] Intenta el borrado del documento [{1}]", m_objBook.Name, txtNumDoc.Text))
 
-                                DocsBorrados = m_BookDoc.Delete()
+                                m_BookDoc.Delete()
 
                                 MessageBox.Show("Documento eliminado correctamente", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
@@ -429,8 +427,6 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
     End Sub
 
     Protected Overridable Sub getTableSchema()
-
-        Dim TempDetalle As New DataTable
 
         Try
             SetProgramMessage("Cargando la configuración principal del Book...")
