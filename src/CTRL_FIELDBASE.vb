@@ -34,7 +34,7 @@ Partial Public Class CTRL_FIELDBASE
                 If LnkNumero IsNot Nothing Then
                     ' Find searches direct children only. Adding the link label here moves it out
                     ' of the CTRL_NUMERO, since a control has a single parent.
-                    Dim LnkObjects() As Control = LnkNumero.Controls.Find("lnkNumero", False).ToArray()
+                    Dim LnkObjects() As Control = LnkNumero.Controls.Find("lnkNumero", False)
                     If LnkObjects IsNot Nothing AndAlso LnkObjects.Length > 0 Then
                         Controls.Add(LnkObjects(0))
                     End If
