@@ -192,7 +192,7 @@ Public Class CTRL_IntegratorCapture
                             ' Button panel layouts are stored per parent form name and integrator
                             ' key.
                             Dim xmlProcessLayout As String = CLS_ControlsLayouts.GetLayoutXml(Me.ParentForm.Name, "ButtonsDockManager", IntegratorKey)
-                            ProcessButtons.AddProcessPanels(ButtonsDockManager, TryCast(e.Response.Obj, List(Of DockPanel)), xmlProcessLayout)
+                            ProcessButtons.AddProcessPanels(ButtonsDockManager, Buttons, xmlProcessLayout)
                         End If
                     End If
             End Select
@@ -241,7 +241,7 @@ Public Class CTRL_IntegratorCapture
                     If (CtrlBook IsNot Nothing AndAlso CtrlBook.objDocumentUI.DataIsValid = False) Then
                         ' The page may be missing from the tabbed group after layout restore, so
                         ' the tab is selected only when present.
-                        If (TabbedPagesGroups.Contains(DirectCast(oPage, BaseLayoutItem))) Then
+                        If (TabbedPagesGroups.Contains(oPage)) Then
                             TabbedPagesGroups.SelectedTabPage = oPage
                         End If
                         Return False
@@ -251,7 +251,7 @@ Public Class CTRL_IntegratorCapture
                     ' An enabled header panel means a row is still being edited in that list.
                     If Ctrlbook IsNot Nothing AndAlso Ctrlbook.HeaderViewPanelControl.Enabled = True Then
                         MessageBox.Show(String.Format("Primero finalice la captura de la página <{0}>.", oPage.IntegratorPageInfo.Description), "Información", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
-                        If (TabbedPagesGroups.Contains(DirectCast(oPage, BaseLayoutItem))) Then
+                        If (TabbedPagesGroups.Contains(oPage)) Then
                             TabbedPagesGroups.SelectedTabPage = oPage
                         End If
                         Return False
