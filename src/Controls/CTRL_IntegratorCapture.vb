@@ -410,7 +410,6 @@ Public Class CTRL_IntegratorCapture
     ''' Carga los archivos cargados en cada tabular
     ''' </summary>
     Private Sub upLoadFiles_FromGrid_AdditionalBooks(ByVal HeaderEditor As TabularBookXtraUserControl, ByVal BookId As Integer)
-        Dim fs As System.IO.FileStream = Nothing
         Try
             Dim dt As DataTable = HeaderEditor.BookDataset.HeaderTable
 
