@@ -63,7 +63,7 @@ Namespace Global.LORVAVEX.PROCNASA.Classes
             If manager Is Nothing OrElse manager.Form Is Nothing OrElse panels Is Nothing Then Return
             Dim stored = If(String.IsNullOrWhiteSpace(xml), New List(Of XElement), XElement.Parse(xml).Elements("Panel").ToList())
             For Each panel In panels
-                For Each saved In stored.Where(Function(p) CStr(p.@Caption) = panel.Text)
+                For Each saved In stored.Where(Function(p) p.@Caption = panel.Text)
                     If saved.@Dock IsNot Nothing Then panel.Dock = CType([Enum].Parse(GetType(DockStyle), saved.@Dock, True), DockStyle)
                     If saved.@Width IsNot Nothing Then panel.Width = CInt(saved.@Width)
                     If saved.@Height IsNot Nothing Then panel.Height = CInt(saved.@Height)

@@ -21,9 +21,9 @@ Namespace Global.LORVAVEX.MINETRA.WinForms.Common.Classes
             Dim xml = GetLayoutXml(formName, controlName, key)
             If xml.Trim = "" OrElse layout Is Nothing Then Return
             For Each saved In XElement.Parse(xml).Elements("TabbedGroup")
-                Dim tabbed = TryCast(layout.Items.FindByName(CStr(saved.@Name)), DevExpress.XtraLayout.TabbedControlGroup)
+                Dim tabbed = TryCast(layout.Items.FindByName(saved.@Name), DevExpress.XtraLayout.TabbedControlGroup)
                 If tabbed Is Nothing Then Continue For
-                Dim order = saved.Elements("Page").Select(Function(p) CStr(p.@Name)).ToList()
+                Dim order = saved.Elements("Page").Select(Function(p) p.@Name).ToList()
                 For Each page In tabbed.TabPages.Where(Function(p) Not order.Contains(p.Name))
                     tabbed.RemoveTabPage(page)
                 Next
@@ -31,7 +31,7 @@ Namespace Global.LORVAVEX.MINETRA.WinForms.Common.Classes
                     Dim page = tabbed.TabPages.FirstOrDefault(Function(p) p.Name = name)
                     If page IsNot Nothing Then tabbed.InsertTabPage(order.IndexOf(name), page)
                 Next
-                tabbed.SelectedTabPage = tabbed.TabPages.FirstOrDefault(Function(p) p.Name = CStr(saved.@Selected))
+                tabbed.SelectedTabPage = tabbed.TabPages.FirstOrDefault(Function(p) p.Name = saved.@Selected)
             Next
         End Sub
 
