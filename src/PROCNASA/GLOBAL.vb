@@ -22,9 +22,6 @@ Namespace Global.LORVAVEX.PROCNASA
     Public Class CLS_PERMISOS
         Private ReadOnly m_Values As New Dictionary(Of Integer, Boolean)
 
-        Public Sub New()
-        End Sub
-
         Default Public Property Item(index As Integer) As Boolean
             Get
                 Dim v As Boolean = False
