@@ -202,7 +202,7 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
                                 If newRow AndAlso IsEmptyDetail(r) Then Continue For
                                 Dim dv As New List(Of Object)
                                 For Each c In dcols
-                                    dv.Add(If(String.Equals(c.ColumnName, "CVE_ENC", StringComparison.OrdinalIgnoreCase), CObj(cve), r(c)))
+                                    dv.Add(If(String.Equals(c.ColumnName, "CVE_ENC", StringComparison.OrdinalIgnoreCase), cve, r(c)))
                                 Next
                                 If newRow Then
                                     SqlHelper.ExecuteNonQuery(InsertSql(DetailTable, dcols), dv.ToArray())
