@@ -115,8 +115,6 @@ CREATE TABLE IF NOT EXISTS Users (
     Password TEXT
 );
 
--- Tables of search, notes, reports, signing and the integrator. Internal books are keyed by NUM_DOC.
-
 -- Notes of documents (xEBN180021).
 CREATE TABLE IF NOT EXISTS eBookNotes (
     NUM_DOC INTEGER PRIMARY KEY,
