@@ -178,7 +178,7 @@ Namespace DevExpress.XtraBars.Ribbon
         End Sub
 
         Private Sub Hook(item As T, add As Boolean)
-            Dim p = TryCast(CObj(item), RibbonPart)
+            Dim p = TryCast(item, RibbonPart)
             If p Is Nothing Then Return
             If add Then AddHandler p.Changed, AddressOf Relay Else RemoveHandler p.Changed, AddressOf Relay
         End Sub
