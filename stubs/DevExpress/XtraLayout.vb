@@ -923,8 +923,7 @@ Namespace DevExpress.XtraLayout
             m_Root.CollectShownGroups(groups)
             For Each g In groups.Where(Function(x) Not x.WasShown)
                 g.WasShown = True
-                Dim target = g
-                BeginInvoke(New Action(Sub() target.RaiseShown()))
+                BeginInvoke(New Action(Sub() g.RaiseShown()))
             Next
         End Sub
     End Class
