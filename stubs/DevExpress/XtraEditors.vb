@@ -170,11 +170,6 @@ Namespace DevExpress.XtraEditors
             End Set
         End Property
 
-        ''' <summary>Focuses the inner control (the editor itself never holds the focus).</summary>
-        Public Shadows Function Focus() As Boolean
-            Return InnerControl.Focus()
-        End Function
-
         Protected Overrides Sub OnGotFocus(e As EventArgs)
             MyBase.OnGotFocus(e)
             InnerControl.Focus()
