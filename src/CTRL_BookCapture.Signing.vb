@@ -39,7 +39,7 @@ Partial Public Class CTRL_BookCapture
             ' the signature.
             If CiclosDT IsNot Nothing AndAlso CiclosDT.Rows.Count > 1 Then
                 Using SelectedSignCycle As New xEBD320010
-                    SelectedSignCycle.CicloDAtaTable = CiclosDT
+                    SelectedSignCycle.CicloDataTable = CiclosDT
                     If SelectedSignCycle.ShowDialog() = Windows.Forms.DialogResult.OK Then
                         CicloInfo = SignCycleBAL.GetEntityObject(SelectedSignCycle.CicloId)
                     Else

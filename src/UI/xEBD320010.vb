@@ -6,7 +6,7 @@ Public Class xEBD320010
         .AllowUserToDeleteRows = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .MultiSelect = False}
 
     ''' <summary>The cycles to choose from; NUM_DOC is the cycle's id.</summary>
-    Public Property CicloDAtaTable As DataTable
+    Public Property CicloDataTable As DataTable
     ''' <summary>The chosen cycle's NUM_DOC, after OK.</summary>
     Public Property CicloId As Integer
 
@@ -21,6 +21,6 @@ Public Class xEBD320010
 
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
-        grid.DataSource = CicloDAtaTable
+        grid.DataSource = CicloDataTable
     End Sub
 End Class
