@@ -12,13 +12,6 @@ Namespace Global.LORVAVEX.PROCNASA
             Return sb.ToString()
         End Function
 
-        ''' <summary>The path with a trailing directory separator.</summary>
-        Public Function mod_path_(path As String) As String
-            If String.IsNullOrEmpty(path) Then Return System.IO.Path.DirectorySeparatorChar
-            If path.EndsWith(System.IO.Path.DirectorySeparatorChar) OrElse path.EndsWith(System.IO.Path.AltDirectorySeparatorChar) Then Return path
-            Return path & System.IO.Path.DirectorySeparatorChar
-        End Function
-
         ''' <summary>
         ''' Puts the document number into a process's parameters: every @NUM_DOC (any case) is
         ''' replaced by the number; when the text has no @NUM_DOC the number is appended after a space.
