@@ -42,18 +42,18 @@ Partial Public Class CTRL_BookCapture
                                 With CCTC
                                     Select Case .ControlType
                                         Case CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_ComplementaryTemplateControlInfo.eTemplateComplementaryControlTypes.DataGridView
-                                            Dim demo As New CTRL_ComplementaryDataGridView(CCTC)
-                                            demo.Dock = DockStyle.Fill
-                                            demo.DocumentUI = objDocumentUI
+                                            Dim complementaryControl As New CTRL_ComplementaryDataGridView(CCTC)
+                                            complementaryControl.Dock = DockStyle.Fill
+                                            complementaryControl.DocumentUI = objDocumentUI
                                             ' A grid entry needs tbcEncabezado and a PageIndex
                                             ' within its pages. Otherwise the call throws, the
                                             ' Catch shows the message and the remaining entries
                                             ' are skipped. Label entries fall back to
                                             ' GeneralLayoutControl instead.
-                                            Me.tbcEncabezado.TabPages.Item(CCTC.PageIndex).Controls.Add(demo)
+                                            Me.tbcEncabezado.TabPages.Item(CCTC.PageIndex).Controls.Add(complementaryControl)
 
                                         Case CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_ComplementaryTemplateControlInfo.eTemplateComplementaryControlTypes.Label
-                                            Dim demo As New Controls.CTRL_ComplementaryLabelXtraUserControl With {
+                                            Dim complementaryControl As New Controls.CTRL_ComplementaryLabelXtraUserControl With {
                                                 .ControlConfig = CCTC,
                                                 .Height = CCTC.Height,
                                                 .Width = CCTC.Width
@@ -61,11 +61,11 @@ Partial Public Class CTRL_BookCapture
                                             ' Labels keep the template's exact coordinates, unlike
                                             ' LoadComplementaryControls, which snaps them to a
                                             ' grid.
-                                            demo.Location = New System.Drawing.Point(CCTC.CoordX, CCTC.CoordY)
+                                            complementaryControl.Location = New System.Drawing.Point(CCTC.CoordX, CCTC.CoordY)
                                             If Me.tbcEncabezado IsNot Nothing Then
-                                                Me.tbcEncabezado.TabPages.Item(CCTC.PageIndex).Controls.Add(demo)
+                                                Me.tbcEncabezado.TabPages.Item(CCTC.PageIndex).Controls.Add(complementaryControl)
                                             Else
-                                                Me.GeneralLayoutControl.Controls.Add(demo)
+                                                Me.GeneralLayoutControl.Controls.Add(complementaryControl)
                                             End If
 
                                     End Select
@@ -106,8 +106,8 @@ Partial Public Class CTRL_BookCapture
                         With ctci
                             Select Case .ControlType
                                 Case CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_ComplementaryTemplateControlInfo.eTemplateComplementaryControlTypes.Label
-                                    Dim demo As New DevExpress.XtraLayout.SimpleLabelItem
-                                    With demo
+                                    Dim labelItem As New DevExpress.XtraLayout.SimpleLabelItem
+                                    With labelItem
                                         .Text = ctci.Caption
                                         ' Appending Id keeps item names distinct when two entries
                                         ' share a Name.
@@ -123,7 +123,7 @@ Partial Public Class CTRL_BookCapture
                                         .X = CInt((Math.Round((CDbl(ctci.CoordX) / CDbl(GRID_SIZE)))) * GRID_SIZE)
                                         .Y = CInt((Math.Round((CDbl(ctci.CoordY) / CDbl(MARGIN)))) * MARGIN)
                                     End With
-                                    result.Add(demo)
+                                    result.Add(labelItem)
 
                                 Case CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_ComplementaryTemplateControlInfo.eTemplateComplementaryControlTypes.DataGridView
 
@@ -178,8 +178,8 @@ Partial Public Class CTRL_BookCapture
                         ' control.
                         Select Case fld.FieldType.Trim.ToUpper
                             Case "ARCHIVO"
-                                Dim demo As New CTRL_FILE(fld, Me.objDocumentUI)
-                                With demo
+                                Dim fieldControl As New CTRL_FILE(fld, Me.objDocumentUI)
+                                With fieldControl
                                     .Book = Me.m_objBook
 
                                     If Me.tbcEncabezado IsNot Nothing Then
@@ -189,16 +189,16 @@ Partial Public Class CTRL_BookCapture
                                         ' Item throw. The Catch then ends the whole method, so
                                         ' later fields and the detail grid are not built.
                                         If fld.PageIndex < Me.tbcEncabezado.TabPages.Count Then
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(demo)
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(demo)
-                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(demo)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(fieldControl)
                                         End If
                                     Else
-                                        Me.GeneralLayoutControl.Controls.Add(demo)
+                                        Me.GeneralLayoutControl.Controls.Add(fieldControl)
                                     End If
 
-                                    AddHandler demo.My_Message, AddressOf Me.ControlMessaging
-                                    AddHandler demo.My_TextMessaging, AddressOf Me.ControlMessaging
+                                    AddHandler fieldControl.My_Message, AddressOf Me.ControlMessaging
+                                    AddHandler fieldControl.My_TextMessaging, AddressOf Me.ControlMessaging
 
                                     .BindTable(Me.m_BookDoc.dtEnc)
                                 End With
@@ -206,119 +206,119 @@ Partial Public Class CTRL_BookCapture
                                 ' Multi-line text fields get a memo editor instead of a
                                 ' single-line text box.
                                 If fld.MultiLine Then
-                                    Dim demo As New CTRL_MEMO(fld, Me.objDocumentUI)
-                                    With demo
+                                    Dim fieldControl As New CTRL_MEMO(fld, Me.objDocumentUI)
+                                    With fieldControl
                                         .Book = Me.m_objBook
 
                                         If Me.tbcEncabezado IsNot Nothing Then
                                             If fld.PageIndex < Me.tbcEncabezado.TabPages.Count Then
-                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Add(demo)
-                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(demo)
-                                                Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(demo)
+                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Add(fieldControl)
+                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(fieldControl)
+                                                Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(fieldControl)
                                             End If
                                         Else
-                                            Me.GeneralLayoutControl.Controls.Add(demo)
+                                            Me.GeneralLayoutControl.Controls.Add(fieldControl)
                                         End If
 
-                                        AddHandler demo.My_Message, AddressOf Me.ControlMessaging
-                                        AddHandler demo.My_TextMessaging, AddressOf Me.ControlMessaging
+                                        AddHandler fieldControl.My_Message, AddressOf Me.ControlMessaging
+                                        AddHandler fieldControl.My_TextMessaging, AddressOf Me.ControlMessaging
 
                                         .BindTable(Me.m_BookDoc.dtEnc)
                                     End With
                                 Else
-                                    Dim demo As New CTRL_TEXTO(fld, Me.objDocumentUI)
-                                    With demo
+                                    Dim fieldControl As New CTRL_TEXTO(fld, Me.objDocumentUI)
+                                    With fieldControl
                                         .Book = Me.m_objBook
 
                                         If Me.tbcEncabezado IsNot Nothing Then
                                             If fld.PageIndex < Me.tbcEncabezado.TabPages.Count Then
-                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Add(demo)
-                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(demo)
-                                                Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(demo)
+                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Add(fieldControl)
+                                                Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(fieldControl)
+                                                Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(fieldControl)
                                             End If
                                         Else
-                                            Me.GeneralLayoutControl.Controls.Add(demo)
+                                            Me.GeneralLayoutControl.Controls.Add(fieldControl)
                                         End If
 
-                                        AddHandler demo.My_Message, AddressOf ControlMessaging
-                                        AddHandler demo.My_TextMessaging, AddressOf Me.ControlMessaging
+                                        AddHandler fieldControl.My_Message, AddressOf ControlMessaging
+                                        AddHandler fieldControl.My_TextMessaging, AddressOf Me.ControlMessaging
 
                                         .BindTable(Me.m_BookDoc.dtEnc)
                                     End With
                                 End If
                             Case "FECHA"
-                                Dim demo As New CTRL_FECHA(fld, Me.objDocumentUI)
-                                With demo
+                                Dim fieldControl As New CTRL_FECHA(fld, Me.objDocumentUI)
+                                With fieldControl
                                     .Book = Me.m_objBook
 
                                     If Me.tbcEncabezado IsNot Nothing Then
                                         If fld.PageIndex < Me.tbcEncabezado.TabPages.Count Then
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(demo)
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(demo)
-                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(demo)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(fieldControl)
                                         End If
                                     Else
-                                        Me.GeneralLayoutControl.Controls.Add(demo)
+                                        Me.GeneralLayoutControl.Controls.Add(fieldControl)
                                     End If
 
-                                    AddHandler demo.My_Message, AddressOf ControlMessaging
+                                    AddHandler fieldControl.My_Message, AddressOf ControlMessaging
 
                                     .BindTable(Me.m_BookDoc.dtEnc)
                                 End With
                             Case "CLAVE"
-                                Dim demo As New CTRL_CLAVE(fld, Me.objDocumentUI)
-                                With demo
+                                Dim fieldControl As New CTRL_CLAVE(fld, Me.objDocumentUI)
+                                With fieldControl
                                     .Book = Me.m_objBook
 
                                     If Me.tbcEncabezado IsNot Nothing Then
                                         If fld.PageIndex < Me.tbcEncabezado.TabPages.Count Then
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(demo)
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(demo)
-                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(demo)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(fieldControl)
                                         End If
                                     Else
-                                        Me.GeneralLayoutControl.Controls.Add(demo)
+                                        Me.GeneralLayoutControl.Controls.Add(fieldControl)
                                     End If
 
-                                    AddHandler demo.My_Message, AddressOf Me.ControlMessaging
+                                    AddHandler fieldControl.My_Message, AddressOf Me.ControlMessaging
 
                                     .BindTable(Me.m_BookDoc.dtEnc)
                                 End With
                             Case "NUMERO"
-                                Dim demo As New CTRL_NUMERO(fld, Me.objDocumentUI)
-                                With demo
+                                Dim fieldControl As New CTRL_NUMERO(fld, Me.objDocumentUI)
+                                With fieldControl
                                     .Book = Me.m_objBook
 
                                     If Me.tbcEncabezado IsNot Nothing Then
                                         If fld.PageIndex < Me.tbcEncabezado.TabPages.Count Then
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(demo)
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(demo)
-                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(demo)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(fieldControl)
                                         End If
                                     Else
-                                        Me.GeneralLayoutControl.Controls.Add(demo)
+                                        Me.GeneralLayoutControl.Controls.Add(fieldControl)
                                     End If
 
-                                    AddHandler demo.My_Message, AddressOf Me.ControlMessaging
+                                    AddHandler fieldControl.My_Message, AddressOf Me.ControlMessaging
 
                                     .BindTable(Me.m_BookDoc.dtEnc)
                                 End With
                             Case "SINO"
-                                Dim demo As New CTRL_CheckBox(fld, Me.objDocumentUI)
-                                With demo
+                                Dim fieldControl As New CTRL_CheckBox(fld, Me.objDocumentUI)
+                                With fieldControl
                                     .Book = Me.m_objBook
 
                                     If Me.tbcEncabezado IsNot Nothing Then
                                         If fld.PageIndex < Me.tbcEncabezado.TabPages.Count Then
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(demo)
-                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(demo)
-                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(demo)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Add(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(0).Controls.Remove(fieldControl)
+                                            Me.tbcEncabezado.TabPages.Item(fld.PageIndex).Controls.Add(fieldControl)
                                         End If
                                     Else
-                                        Me.GeneralLayoutControl.Controls.Add(demo)
+                                        Me.GeneralLayoutControl.Controls.Add(fieldControl)
                                     End If
 
-                                    AddHandler demo.My_Message, AddressOf Me.ControlMessaging
+                                    AddHandler fieldControl.My_Message, AddressOf Me.ControlMessaging
                                     .BindTable(Me.m_BookDoc.dtEnc)
                                 End With
                         End Select
