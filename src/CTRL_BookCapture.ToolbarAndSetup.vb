@@ -490,9 +490,9 @@ Partial Public Class CTRL_BookCapture : Inherits DevExpress.XtraEditors.XtraUser
             ' starts with DBNull in every column.
             Dim dtSumatorias = New DataTable
             With m_BookDoc
-                For Each dt As DataColumn In .dtDet.Columns
-                    If GetType(Double).Equals(dt.DataType) Then
-                        dtSumatorias.Columns.Add(dt.ColumnName, GetType(Double))
+                For Each dc As DataColumn In .dtDet.Columns
+                    If GetType(Double).Equals(dc.DataType) Then
+                        dtSumatorias.Columns.Add(dc.ColumnName, GetType(Double))
                     End If
                 Next
             End With
